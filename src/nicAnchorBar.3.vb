@@ -671,9 +671,9 @@ Partial Public Class nicAnchorBar
                 Case 1
                     prods = theDrawing.Products.Where(Function(p As nicProduct) p.Description.Contains(criteria))
                 Case 2
-                    prods = theDrawing.Products.Where(Function(p As nicProduct) p.ProductGroupName.Contains(criteria))
+                    prods = theDrawing.Products.Where(Function(p As nicProduct) p.MasterName.Contains(criteria))
                 Case 3
-                    prods = theDrawing.Products.Where(Function(p As nicProduct) p.UniqueID.Contains(criteria))
+                    prods = theDrawing.Products.Where(Function(p As nicProduct) p.ProductLine.Contains(criteria))
                 Case 4
                     prods = theDrawing.Products.Where(Function(p As nicProduct) p.Range.ToString.Contains(criteria))
                 Case 5

@@ -116,7 +116,6 @@ Partial Public Class nicAnchorBar
         End If
     End Sub
 
-    Private Delegate Function AddDelegate(ByVal key As String, ByVal text As String, ByVal imgIdx As Integer, ByVal selImgIdx As Integer) As TreeNode
     Private Delegate Function AddNodeDelegate(ByVal node As TreeNode) As Integer
     Private Delegate Sub SuspendLayoutDelegate()
     Private Delegate Sub ResumeLayoutDelegate(ByVal performLayout As Boolean)

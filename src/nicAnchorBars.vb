@@ -30,8 +30,8 @@ Partial Public Class nicAnchorBar
                     bChildren = True
             End Select
             If isItemNode(node) Then
-                If theDrawing.Items.Any(Function(x) x.id = CStr(node.Tag)) Then
-                    treebeedItem = theDrawing.Items.First(Function(x) x.id = CStr(node.Tag))
+                If theDrawing.Items.Any(Function(x) x.UniqueID = CStr(node.Tag)) Then
+                    treebeedItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(node.Tag))
                     GetConnectedItems(node, bChildren, bContained, treebeedItems)
                 End If
             ElseIf isPageNode(node) Then
@@ -44,8 +44,8 @@ Partial Public Class nicAnchorBar
 
                 For Each childNode As TreeNode In node.Nodes
                     If isItemNode(childNode) Then
-                        If theDrawing.Items.Any(Function(x) x.id = CStr(childNode.Tag)) Then
-                            treebeedItem = theDrawing.Items.First(Function(x) x.id = CStr(childNode.Tag))
+                        If theDrawing.Items.Any(Function(x) x.UniqueID = CStr(childNode.Tag)) Then
+                            treebeedItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(childNode.Tag))
                             If bContained Then treebeedItems.Add(treebeedItem)
                             GetConnectedItems(node, bChildren, bContained, treebeedItems)
 
@@ -65,8 +65,8 @@ Partial Public Class nicAnchorBar
                         End If
                         For Each secondChildNode As TreeNode In childNode.Nodes
                             If isItemNode(secondChildNode) Then
-                                If theDrawing.Items.Any(Function(x) x.id = CStr(secondChildNode.Tag)) Then
-                                    treebeedItem = theDrawing.Items.First(Function(x) x.id = CStr(secondChildNode.Tag))
+                                If theDrawing.Items.Any(Function(x) x.UniqueID = CStr(secondChildNode.Tag)) Then
+                                    treebeedItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(secondChildNode.Tag))
                                     If bContained Then treebeedItems.Add(treebeedItem)
                                     GetConnectedItems(node, bChildren, bContained, treebeedItems)
 
@@ -98,8 +98,8 @@ Partial Public Class nicAnchorBar
             Dim nicItem As nicItem = Nothing
             ' Exits without adding anything when the tag is not the id of a drawing item, such as
             ' a group or page tag.
-            If theDrawing.Items.Any(Function(x) x.id = CStr(shpNode.Tag)) Then
-                nicItem = theDrawing.Items.First(Function(x) x.id = CStr(shpNode.Tag))
+            If theDrawing.Items.Any(Function(x) x.UniqueID = CStr(shpNode.Tag)) Then
+                nicItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(shpNode.Tag))
             Else
                 Exit Sub
             End If

@@ -1,0 +1,78 @@
+Imports Microsoft.VisualStudio.Tools.Applications
+Imports Visio = Microsoft.Office.Interop.Visio
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The add-in loaded on the Visio stand-in as VSTO loads it, for one test: the application, the
+''' add-in, its ribbon; Dispose shuts the add-in down.
+''' </summary>
+Friend NotInheritable Class TestHost
+    Implements IDisposable
+
+    Public ReadOnly App As Visio.Application
+    Public ReadOnly Loader As AddInLoader
+
+    Public Sub New(Optional ByVal version As String = "16.0", Optional ByVal language As Integer = 1033)
+        App = New Visio.Application(version, language)
+        Loader = AddInLoader.Load(GetType(ThisAddIn).Assembly, New Dictionary(Of String, Object) From {{"Application", App}})
+    End Sub
+
+    Public ReadOnly Property AddIn() As ThisAddIn
+        Get
+            Return DirectCast(Loader.AddIn, ThisAddIn)
+        End Get
+    End Property
+
+    Public Shared Function DataFile(ByVal name As String) As String
+        Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", name)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Loader.Unload()
+    End Sub
+End Class
+
+''' <summary>
+''' Answers the message boxes and dialogs the code under test shows: a timer in the dialog's own
+''' modal loop records each one's caption and text and closes it with the chosen result.
+''' </summary>
+Friend NotInheritable Class DialogAnswerer
+    Implements IDisposable
+
+    Private ReadOnly _timer As New Timer() With {.Interval = 50}
+    Private ReadOnly _answer As DialogResult
+    Private ReadOnly _known As New HashSet(Of Form)
+    Public ReadOnly Shown As New List(Of String)
+
+    Public Sub New(Optional ByVal answer As DialogResult = DialogResult.OK)
+        _answer = answer
+        For Each f As Form In Application.OpenForms
+            _known.Add(f)
+        Next
+        AddHandler _timer.Tick, AddressOf Tick
+        _timer.Start()
+    End Sub
+
+    Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs)
+        For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+            If _known.Contains(f) OrElse Not f.Modal Then Continue For
+            _known.Add(f)
+            Shown.Add(f.Text & ": " & DialogText(f))
+            f.DialogResult = _answer
+            f.Close()
+        Next
+    End Sub
+
+    ''' <summary>The text of a message box (Mono keeps it in a field), else the dialog's labels.</summary>
+    Private Shared Function DialogText(ByVal f As Form) As String
+        Dim field = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        If field IsNot Nothing Then Return CStr(field.GetValue(f))
+        Return String.Join(" ", f.Controls.OfType(Of Label)().Select(Function(l) l.Text))
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _timer.Stop()
+        _timer.Dispose()
+    End Sub
+End Class
