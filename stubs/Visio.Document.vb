@@ -462,10 +462,7 @@ Namespace Microsoft.Office.Interop.Visio
             End If
             Dim shape = CopyShape(source, Nothing)
             shape._master = master
-            If master IsNot Nothing Then
-                Dim baseName = master.NameU
-                shape._name = If(AllShapes().Any(Function(s) s.Name = baseName), baseName & "." & shape.ID.ToString(CultureInfo.InvariantCulture), baseName)
-            End If
+            If master IsNot Nothing Then shape._name = UniqueName(master.NameU, shape)
             Dim x, y As Double
             x = shape.Cells("PinX").ResultIU
             y = shape.Cells("PinY").ResultIU
@@ -529,10 +526,17 @@ Namespace Microsoft.Office.Interop.Visio
             Application.Fire(VisEventCodes.visEvtAdd + VisEventCodes.visEvtShape, _doc, shape, _doc)
         End Sub
 
+        ''' <summary>A shape's name as Visio gives it: the base name, or "Base.ID" once it is taken.</summary>
+        Friend Function UniqueName(ByVal baseName As String, ByVal shape As Shape) As String
+            If baseName.Length = 0 OrElse baseName.StartsWith("Sheet.") Then Return shape.NameID
+            If AllShapes().Any(Function(s) s IsNot shape AndAlso s.Name = baseName) Then Return baseName & "." & shape.ID.ToString(CultureInfo.InvariantCulture)
+            Return baseName
+        End Function
+
         ''' <summary>A copy of a shape (cells, sections, sub-shapes) with new IDs on this page.</summary>
         Friend Function CopyShape(ByVal source As IVShape, ByVal parent As Shape) As Shape
             Dim shape As New Shape() With {._app = _doc.Application, ._document = _doc, ._page = Me, ._parentShape = parent, ._id = NextShapeId()}
-            shape._name = If(source._name.Length > 0 AndAlso Not source._name.StartsWith("Sheet."), source._name, shape.NameID)
+            shape._name = UniqueName(source._name, shape)
             shape._master = source._master
             shape.CopySheetFrom(source)
             For Each child In source._subShapes

@@ -57,7 +57,7 @@ Namespace Microsoft.Office.Interop.Visio
         Private Shared Sub ReadCells(ByVal element As XElement, ByVal sheet As IVShape)
             If element Is Nothing Then Return
             For Each c In element.Elements("Cell")
-                sheet.EnsureCell(CStr(c.Attribute("N"))).SetFormula(If(CStr(c.Attribute("F")), ""), False)
+                sheet.EnsureCell(CStr(c.Attribute("N"))).LoadFormula(CStr(c.Attribute("F")))
             Next
         End Sub
 

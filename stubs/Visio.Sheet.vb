@@ -143,6 +143,11 @@ Namespace Microsoft.Office.Interop.Visio
             End If
         End Sub
 
+        ''' <summary>A formula as a file holds it, unchecked (report definitions hold plain XML).</summary>
+        Friend Sub LoadFormula(ByVal value As String)
+            _formula = If(value, "")
+        End Sub
+
         Friend Sub CopyFrom(ByVal other As Cell)
             _formula = other._formula
         End Sub
@@ -221,14 +226,24 @@ Namespace Microsoft.Office.Interop.Visio
 
         Private Shared ReadOnly XForm As String() = {"PinX", "PinY", "Width", "Height", "LocPinX", "LocPinY", "Angle", "FlipX", "FlipY", "ResizeMode"}
         Private Shared ReadOnly XForm1D As String() = {"BeginX", "BeginY", "EndX", "EndY"}
-        Private Shared ReadOnly PropCells As String() = {"Value", "Prompt", "Label", "Format", "SortKey", "Type", "Invisible", "Verify", "LangID", "Calendar"}
-        Private Shared ReadOnly UserCells As String() = {"Value", "Prompt"}
-        Private Shared ReadOnly ConnectionCells As String() = {"X", "Y", "DirX", "DirY", "Type", "D"}
-        Private Shared ReadOnly ConnectionOldCells As String() = {"X", "Y", "A", "B", "C", "D"}
-        Private Shared ReadOnly ActionCells As String() = {"Menu", "Prompt", "Help", "Action", "Checked", "Disabled", "ReadOnly", "Invisible", "BeginGroup", "ButtonFace", "SortKey", "TagName", "FlyoutChild"}
-        Private Shared ReadOnly SmartTagCells As String() = {"X", "Y", "DisplayMode", "ButtonFace", "Description", "TagName", "XJustify", "YJustify", "Disabled"}
-        Private Shared ReadOnly ControlCells As String() = {"X", "Y", "XDyn", "YDyn", "XCon", "YCon", "CanGlue", "Prompt"}
-        Private Shared ReadOnly HyperlinkCells As String() = {"Description", "Address", "SubAddress", "ExtraInfo", "Frame", "NewWindow", "Default", "Invisible", "SortKey"}
+        ' Each section's cell names with Visio's column numbers (VisCellIndices).
+        Private Shared ReadOnly PropCells As String() = Columns("Value", 0, "Prompt", 1, "Label", 2, "Format", 3, "SortKey", 4, "Type", 5, "Invisible", 6, "Verify", 7, "LangID", 14, "Calendar", 15)
+        Private Shared ReadOnly UserCells As String() = Columns("Value", 0, "Prompt", 1)
+        Private Shared ReadOnly ConnectionCells As String() = Columns("X", 0, "Y", 1, "DirX", 2, "DirY", 3, "Type", 4, "D", 5)
+        Private Shared ReadOnly ConnectionOldCells As String() = Columns("X", 0, "Y", 1, "A", 2, "B", 3, "C", 4, "D", 5)
+        Private Shared ReadOnly ActionCells As String() = Columns("Menu", 0, "Prompt", 1, "Help", 2, "Action", 3, "Checked", 4, "Disabled", 5, "ReadOnly", 6, "Invisible", 7, "BeginGroup", 8, "TagName", 14, "ButtonFace", 15, "SortKey", 16)
+        Private Shared ReadOnly SmartTagCells As String() = Columns("X", 0, "Y", 1, "TagName", 2, "XJustify", 3, "YJustify", 4, "DisplayMode", 5, "ButtonFace", 6, "Disabled", 7, "Description", 15)
+        Private Shared ReadOnly ControlCells As String() = Columns("X", 0, "Y", 1, "XDyn", 2, "YDyn", 3, "XCon", 4, "YCon", 5, "CanGlue", 6, "Prompt", 8)
+        Private Shared ReadOnly HyperlinkCells As String() = Columns("Description", 0, "Address", 1, "SubAddress", 2, "ExtraInfo", 3, "Frame", 4, "NewWindow", 5, "Default", 6, "Invisible", 7, "SortKey", 8)
+
+        ' A table of cell names by column number, from name/number pairs.
+        Private Shared Function Columns(ParamArray pairs As Object()) As String()
+            Dim table(CInt(pairs(pairs.Length - 1))) As String
+            For i = 0 To pairs.Length - 1 Step 2
+                table(CInt(pairs(i + 1))) = CStr(pairs(i))
+            Next
+            Return table
+        End Function
 
         ''' <summary>Object-section row of the other single cells, kept by name.</summary>
         Friend Const MiscRow As Short = 200
@@ -348,7 +363,7 @@ Namespace Microsoft.Office.Interop.Visio
             Dim prefix = PrefixOf(cell.SectionIndex)
             Dim columns = ColumnsOf(cell.SectionIndex)
             If prefix Is Nothing Then Return ""
-            Dim col = If(cell.ColumnIndex < columns.Length, columns(cell.ColumnIndex), CStr(cell.ColumnIndex))
+            Dim col = If(cell.ColumnIndex < columns.Length AndAlso columns(cell.ColumnIndex) IsNot Nothing, columns(cell.ColumnIndex), CStr(cell.ColumnIndex))
             If cell.SheetRow.Name = "" Then Return prefix & "." & col & (cell.Row + 1).ToString(CultureInfo.InvariantCulture)
             If cell.ColumnIndex = 0 AndAlso cell.SectionIndex <> VisSectionIndices.visSectionConnectionPts Then Return prefix & "." & cell.SheetRow.Name
             Return prefix & "." & cell.SheetRow.Name & "." & col
