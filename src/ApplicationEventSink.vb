@@ -1077,73 +1077,73 @@ Public Class ApplicationEventSink
             ' later.
             beforeQuitEvent.Enabled = 0
             beforeQuitEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(beforeQuitEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(beforeQuitEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(beforeQuitEvent)
             beforeQuitEvent = Nothing
         End If
         If Not selectionDeletedEvent Is Nothing Then
             selectionDeletedEvent.Enabled = 0
             selectionDeletedEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(selectionDeletedEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(selectionDeletedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(selectionDeletedEvent)
             selectionDeletedEvent = Nothing
         End If
         If Not windowActivatedEvent Is Nothing Then
             windowActivatedEvent.Enabled = 0
             windowActivatedEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(windowActivatedEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(windowActivatedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(windowActivatedEvent)
             windowActivatedEvent = Nothing
         End If
         If Not windowChangedEvent Is Nothing Then
             windowChangedEvent.Enabled = 0
             windowChangedEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(windowChangedEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(windowChangedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(windowChangedEvent)
             windowChangedEvent = Nothing
         End If
         If Not windowPageTurnEvent Is Nothing Then
             windowPageTurnEvent.Enabled = 0
             windowPageTurnEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(windowPageTurnEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(windowPageTurnEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(windowPageTurnEvent)
             windowPageTurnEvent = Nothing
         End If
         If Not windowClosedEvent Is Nothing Then
             windowClosedEvent.Enabled = 0
             windowClosedEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(windowClosedEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(windowClosedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(windowClosedEvent)
             windowClosedEvent = Nothing
         End If
         If Not windowOpenedEvent Is Nothing Then
             windowOpenedEvent.Enabled = 0
             windowOpenedEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(windowOpenedEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(windowOpenedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(windowOpenedEvent)
             windowOpenedEvent = Nothing
         End If
         If Not documentClosedEvent Is Nothing Then
             documentClosedEvent.Enabled = 0
             documentClosedEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(documentClosedEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(documentClosedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(documentClosedEvent)
             documentClosedEvent = Nothing
         End If
         If Not nonePendingEvent Is Nothing Then
             nonePendingEvent.Enabled = 0
             nonePendingEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(nonePendingEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(nonePendingEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(nonePendingEvent)
             nonePendingEvent = Nothing
         End If
         If Not selectionChangedEvent Is Nothing Then
             selectionChangedEvent.Enabled = 0
             selectionChangedEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(selectionChangedEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(selectionChangedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(selectionChangedEvent)
             selectionChangedEvent = Nothing
         End If
         If Not beforeWindowSelDeleteEvent Is Nothing Then
             beforeWindowSelDeleteEvent.Enabled = 0
             beforeWindowSelDeleteEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(beforeWindowSelDeleteEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(beforeWindowSelDeleteEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(beforeWindowSelDeleteEvent)
             beforeWindowSelDeleteEvent = Nothing
         End If
         If Not queryCancelSelDelEvent Is Nothing Then
             queryCancelSelDelEvent.Enabled = 0
             queryCancelSelDelEvent.Delete()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(queryCancelSelDelEvent)
+            If System.Runtime.InteropServices.Marshal.IsComObject(queryCancelSelDelEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(queryCancelSelDelEvent)
             queryCancelSelDelEvent = Nothing
         End If
 

@@ -201,91 +201,91 @@ Public Class nicDrawing
             If (Me.masterAddedEvent IsNot Nothing) Then
                 Me.masterAddedEvent.Enabled = 0
                 Me.masterAddedEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.masterAddedEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.masterAddedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.masterAddedEvent)
                 Me.masterAddedEvent = Nothing
             End If
 
             If (Me.connectionsAddedEvent IsNot Nothing) Then
                 Me.connectionsAddedEvent.Enabled = 0
                 Me.connectionsAddedEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.connectionsAddedEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.connectionsAddedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.connectionsAddedEvent)
                 Me.connectionsAddedEvent = Nothing
             End If
 
             If (Me.connectionsDeletedEvent IsNot Nothing) Then
                 Me.connectionsDeletedEvent.Enabled = 0
                 Me.connectionsDeletedEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.connectionsDeletedEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.connectionsDeletedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.connectionsDeletedEvent)
                 Me.connectionsDeletedEvent = Nothing
             End If
 
             If (Me.shapeAddedEvent IsNot Nothing) Then
                 Me.shapeAddedEvent.Enabled = 0
                 Me.shapeAddedEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.shapeAddedEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.shapeAddedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.shapeAddedEvent)
                 Me.shapeAddedEvent = Nothing
             End If
 
             If (Me.selectionDeletedEvent IsNot Nothing) Then
                 Me.selectionDeletedEvent.Enabled = 0
                 Me.selectionDeletedEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.selectionDeletedEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.selectionDeletedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.selectionDeletedEvent)
                 Me.selectionDeletedEvent = Nothing
             End If
 
             If (Me.pageAddedEvent IsNot Nothing) Then
                 Me.pageAddedEvent.Enabled = 0
                 Me.pageAddedEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.pageAddedEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.pageAddedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.pageAddedEvent)
                 Me.pageAddedEvent = Nothing
             End If
 
             If (Me.pageDeletedEvent IsNot Nothing) Then
                 Me.pageDeletedEvent.Enabled = 0
                 Me.pageDeletedEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.pageDeletedEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.pageDeletedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.pageDeletedEvent)
                 Me.pageDeletedEvent = Nothing
             End If
 
             If (Me.pageChangedEvent IsNot Nothing) Then
                 Me.pageChangedEvent.Enabled = 0
                 Me.pageChangedEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.pageChangedEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.pageChangedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.pageChangedEvent)
                 Me.pageChangedEvent = Nothing
             End If
 
             If (Me.BeforeShapeTextEditEvent IsNot Nothing) Then
                 Me.BeforeShapeTextEditEvent.Enabled = 0
                 Me.BeforeShapeTextEditEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.BeforeShapeTextEditEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.BeforeShapeTextEditEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.BeforeShapeTextEditEvent)
                 Me.BeforeShapeTextEditEvent = Nothing
             End If
 
             If (Me.textChangedEvent IsNot Nothing) Then
                 Me.textChangedEvent.Enabled = 0
                 Me.textChangedEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.textChangedEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.textChangedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.textChangedEvent)
                 Me.textChangedEvent = Nothing
             End If
 
             If (Me.formulaChangedEvent IsNot Nothing) Then
                 Me.formulaChangedEvent.Enabled = 0
                 Me.formulaChangedEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.formulaChangedEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.formulaChangedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.formulaChangedEvent)
                 Me.formulaChangedEvent = Nothing
             End If
 
             If (Me.docSavedEvent IsNot Nothing) Then
                 Me.docSavedEvent.Enabled = 0
                 Me.docSavedEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.docSavedEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.docSavedEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.docSavedEvent)
                 Me.docSavedEvent = Nothing
             End If
 
             If (Me.docSavedAsEvent IsNot Nothing) Then
                 Me.docSavedAsEvent.Enabled = 0
                 Me.docSavedAsEvent.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.docSavedAsEvent)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me.docSavedAsEvent) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.docSavedAsEvent)
                 Me.docSavedAsEvent = Nothing
             End If
 
@@ -3355,12 +3355,12 @@ Public Class nicDrawing
             End If
 
             If (Me.visioDocument IsNot Nothing) Then
-                Marshal.ReleaseComObject(Me.visioDocument)
+                If Marshal.IsComObject(Me.visioDocument) Then Marshal.ReleaseComObject(Me.visioDocument)
                 Me.visioDocument = Nothing
             End If
 
             If (Me.visioApplication IsNot Nothing) Then
-                Marshal.ReleaseComObject(Me.visioApplication)
+                If Marshal.IsComObject(Me.visioApplication) Then Marshal.ReleaseComObject(Me.visioApplication)
                 Me.visioApplication = Nothing
             End If
 
