@@ -28,6 +28,30 @@ Friend NotInheritable Class TestHost
         Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", name)
     End Function
 
+    ''' <summary>The example Nortavel stencil, opened read-only as the add-in's host opens it.</summary>
+    Public Function OpenStencil() As Visio.Document
+        Return App.Documents.OpenEx(DataFile("Nortavel.vss"), Visio.VisOpenSaveArgs.visOpenRO)
+    End Function
+
+    ''' <summary>
+    ''' Runs code that should show no message box. The add-in reports its errors in message boxes:
+    ''' one shown anyway is closed and fails the test instead of blocking it.
+    ''' </summary>
+    Public Shared Function Quietly(Of T)(ByVal body As Func(Of T)) As T
+        Using dialogs As New DialogAnswerer()
+            Dim result = body()
+            Assert.Empty(dialogs.Shown)
+            Return result
+        End Using
+    End Function
+
+    Public Shared Sub Quietly(ByVal body As Action)
+        Quietly(Function()
+                    body()
+                    Return True
+                End Function)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Loader.Unload()
     End Sub
@@ -56,7 +80,7 @@ Friend NotInheritable Class DialogAnswerer
 
     Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs)
         For Each f In Application.OpenForms.Cast(Of Form)().ToList()
-            If _known.Contains(f) OrElse Not f.Modal Then Continue For
+            If _known.Contains(f) OrElse Not f.Modal OrElse Not f.Visible Then Continue For
             _known.Add(f)
             Shown.Add(f.Text & ": " & DialogText(f))
             f.DialogResult = _answer
