@@ -1,0 +1,93 @@
+Imports Visio = Microsoft.Office.Interop.Visio
+
+''' <summary>The products the add-in reads from the Nortavel stencil's masters, and how it indexes them.</summary>
+Public Class ProductTests
+
+    Private Shared Sub SetLists(ByVal master As Visio.Master, ByVal descriptions As String, ByVal partNumbers As String)
+        master.Shapes(1).Cells("Prop.ProductDescription.Format").FormulaU = """" & descriptions & """"
+        master.Shapes(1).Cells("Prop.PartNumber.Format").FormulaU = """" & partNumbers & """"
+    End Sub
+
+    Private Shared Function PartNumbers(ByVal products As IEnumerable(Of nicProduct)) As String()
+        Return products.Select(Function(p) p.PartNumber).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub MasterPairsDescriptionsWithPartNumbersByIndex()
+        Using host As New TestHost()
+            Dim master = host.OpenStencil().Masters("Patch Panel")
+            SetLists(master, "24 port;48 port;96 port", "CP-24;CP-48")
+            Dim m = TestHost.Quietly(Function() New nicMaster With {.Master = master})
+            Assert.Equal({"CP-24 : 24 port", "CP-48 : 48 port"}, m.Products.Select(Function(p) p.FullDescription).ToArray())
+            Assert.Equal({"Cat6A"}, m.Ranges.Keys.ToArray())
+            Assert.Equal(m.Products, m.Ranges("Cat6A"))
+            Assert.Equal("Copper", m.ProductLine)
+            Assert.All(m.Products, Sub(p) Assert.Same(m, p.Master))
+            Assert.Same(master, m.Master)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MasterWithoutRangeHasNoProducts()
+        Using host As New TestHost()
+            Dim shape = host.OpenStencil().Masters("Cabinet").Shapes(1)
+            Dim range = shape.Cells("Prop.Range")
+            shape.DeleteRow(range.Section, range.Row)
+            Dim m = TestHost.Quietly(Function() New nicMaster With {.Master = shape.ContainingMaster})
+            Assert.Equal("Cabinet", m.Name)
+            Assert.Empty(m.Products)
+            Assert.Empty(m.Ranges)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddProductIndexesTheStencilsProducts()
+        Using host As New TestHost()
+            Dim stencil = host.OpenStencil()
+            SetLists(stencil.Masters("Patch Panel"), "24 port;48 port;Blank", "CP.24;CP.48;CP")
+            Dim products As New nicProducts()
+            TestHost.Quietly(Sub() products.AddProduct(stencil))
+            Dim all = {"NR-42-68", "NR-42-88", "CP.24", "CP.48", "CP", "FO-1U-12", "FO-2U-24", "PC-6A-1", "PC-6A-2"}
+            Assert.Equal(all, PartNumbers(products.Products))
+            ' Part numbers of two characters or fewer are not looked up by number.
+            Assert.Equal(all.Where(Function(n) n <> "CP").OrderBy(Function(n) n, StringComparer.Ordinal), products.ListOfProducts.Keys)
+            Assert.Equal({"CP", "CP.24", "CP.48"}, products.ListOfPrefixes("CP").Keys.ToArray())
+            Dim copper = {"CP.24", "CP.48", "CP", "PC-6A-1", "PC-6A-2"}
+            Assert.Equal(copper, PartNumbers(products.ListOfRanges("Cat6A")))
+            Assert.Equal(copper, PartNumbers(products.ListOfProductLines("Copper")))
+            Dim masters = {"Cabinet", "Fibre Enclosure", "Patch Cord", "Patch Panel"}
+            Assert.Equal(masters, products.ListOfMasters.Keys.ToArray())
+            Assert.Equal({"Nortavel.vss"}, products.ListOfStencils.Keys.ToArray())
+            Assert.Equal(masters, products.ListOfStencils("Nortavel.vss").Keys.ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddProductSkipsAStencilItHasAlready()
+        Using host As New TestHost()
+            Dim stencil = host.OpenStencil()
+            Dim products As New nicProducts()
+            Assert.False(products.ContainsStencil("Nortavel.vss"))
+            TestHost.Quietly(Sub() products.AddProduct(stencil))
+            Assert.True(products.ContainsStencil("Nortavel.vss"))
+            ' Read again, its masters would be listed twice under the stencil: an error box.
+            TestHost.Quietly(Sub() products.AddProduct(stencil))
+            Assert.Equal(8, products.Products.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddProductsReadsOnlyNortavelStencils()
+        Using host As New TestHost()
+            Dim stencil = host.OpenStencil()
+            Dim products As New nicProducts()
+            stencil.Company = "Someone Else"
+            TestHost.Quietly(Sub() products.AddProducts(New String() {"Nortavel.vss"}))
+            Assert.Empty(products.Products)
+            stencil.Company = "Nortavel Cabling Solutions"
+            TestHost.Quietly(Sub() products.AddProducts(New String() {"Nortavel.vss"}))
+            Assert.Equal({"Nortavel.vss"}, products.ListOfStencils.Keys.ToArray())
+        End Using
+    End Sub
+
+End Class
