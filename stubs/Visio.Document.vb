@@ -449,6 +449,12 @@ Namespace Microsoft.Office.Interop.Visio
         ''' master is made (MasterAdded) the first time, and the new shape is announced (ShapeAdded).
         ''' </summary>
         Public Function Drop(ByVal ObjectToDrop As Object, ByVal xPos As Double, ByVal yPos As Double) As Shape
+            Dim dropped As Shape = Nothing
+            Application.RunOperation(Sub() dropped = DropNow(ObjectToDrop, xPos, yPos))
+            Return dropped
+        End Function
+
+        Private Function DropNow(ByVal ObjectToDrop As Object, ByVal xPos As Double, ByVal yPos As Double) As Shape
             Dim source As Shape
             Dim master As Master = Nothing
             If TypeOf ObjectToDrop Is Master Then
@@ -577,11 +583,13 @@ Namespace Microsoft.Office.Interop.Visio
         ''' <summary>Deletes the page, announcing BeforePageDelete first.</summary>
         Public Sub Delete(ByVal fRenumberPages As Short)
             Dim app = Application
-            app.Fire(VisEventCodes.visEvtDel + VisEventCodes.visEvtPage, _doc, Me, _doc)
-            Dim index = _doc.Pages.List.IndexOf(Me)
-            _doc.Pages.List.Remove(Me)
-            app.Undo_Record(Sub() _doc.Pages.List.Insert(index, Me), Sub() _doc.Pages.List.Remove(Me))
-            app.PageDeleted(Me)
+            app.RunOperation(Sub()
+                                 app.Fire(VisEventCodes.visEvtDel + VisEventCodes.visEvtPage, _doc, Me, _doc)
+                                 Dim index = _doc.Pages.List.IndexOf(Me)
+                                 _doc.Pages.List.Remove(Me)
+                                 app.Undo_Record(Sub() _doc.Pages.List.Insert(index, Me), Sub() _doc.Pages.List.Remove(Me))
+                                 app.PageDeleted(Me)
+                             End Sub)
         End Sub
 
         Public Overrides Function ToString() As String

@@ -1,7 +1,7 @@
 ' Stand-in for Visio's formula engine (Microsoft.Office.Interop.Visio): a small evaluator for the
 ' formulas the add-in writes and reads: strings, numbers with units, booleans, cell references
-' (local and Sheet.n!Cell), arithmetic, "&", comparisons and a few functions (INDEX, SHAPETEXT,
-' IF, GUARD, STRSAME, NOT, AND, OR, LEN, INT, ABS).
+' (local and Sheet.n!Cell), arithmetic, "&", comparisons and a few functions (INDEX, LOOKUP,
+' SHAPETEXT, IF, GUARD, STRSAME, NOT, AND, OR, LEN, INT, ABS).
 Imports System.Globalization
 Imports System.Runtime.InteropServices
 
@@ -245,6 +245,14 @@ Namespace Microsoft.Office.Interop.Visio
                     Dim items = ToText(args(1)).Split(New String() {If(args.Count > 2, ToText(args(2)), ";")}, StringSplitOptions.None)
                     Dim n = CInt(Math.Truncate(ToNumber(args(0))))
                     Return If(n >= 0 AndAlso n < items.Length, items(n), "")
+                Case "LOOKUP"
+                    ' LOOKUP(key, "a;b;c"[, delimiter]): the 0-based index of key in the list, ignoring
+                    ' case; -1 when it isn't there or holds the delimiter.
+                    Dim delimiter = If(args.Count > 2, ToText(args(2)), ";")
+                    Dim key = ToText(args(0))
+                    If key.Contains(delimiter) Then Return -1.0
+                    Dim found = Array.FindIndex(ToText(args(1)).Split(New String() {delimiter}, StringSplitOptions.None), Function(item) String.Equals(item, key, StringComparison.OrdinalIgnoreCase))
+                    Return CDbl(found)
                 Case "SHAPETEXT"
                     Return ToText(args(0))
                 Case "IF"

@@ -20,6 +20,7 @@ Namespace Microsoft.Office.Interop.Visio
         Friend _type As Short = 3
         Friend _master As Master
         Friend _deleted As Boolean
+        Private _gluing As Boolean
         Friend ReadOnly _sections As New Dictionary(Of Short, SheetSection)
         Friend ReadOnly _subShapes As New List(Of Shape)
         Friend ReadOnly _connects As New List(Of Connect)
@@ -390,8 +391,11 @@ Namespace Microsoft.Office.Interop.Visio
         ''' <summary>Announces a formula change as Visio does: FormulaChanged and CellChanged.</summary>
         Friend Sub CellChangedByFormula(ByVal cell As Cell)
             If _deleted Then Return
-            _app.Fire(VisEventCodes.visEvtMod + VisEventCodes.visEvtFormula, cell, cell, _document)
-            _app.Fire(VisEventCodes.visEvtMod + VisEventCodes.visEvtCell, cell, cell, _document)
+            _app.RunOperation(Sub()
+                                  BreakGlueOf(cell)
+                                  _app.Fire(VisEventCodes.visEvtMod + VisEventCodes.visEvtFormula, cell, cell, _document)
+                                  _app.Fire(VisEventCodes.visEvtMod + VisEventCodes.visEvtCell, cell, cell, _document)
+                              End Sub)
         End Sub
 
         ''' <summary>Copies the sheet, text and sub-shapes of another shape into this one.</summary>
@@ -514,43 +518,81 @@ Namespace Microsoft.Office.Interop.Visio
         ''' </summary>
         Friend Sub GlueCellTo(ByVal fromCell As Cell, ByVal toCell As Cell)
             Dim target = toCell.Shape
-            If toCell.SectionIndex <> VisSectionIndices.visSectionConnectionPts OrElse target Is Me Then
+            If toCell.SectionIndex <> VisSectionIndices.visSectionConnectionPts OrElse target Is Me OrElse target._page IsNot _page Then
                 Throw New COMException("Inappropriate target object for this action.", &H86DB0898)
             End If
             Dim fromPart As Short
             Dim fromName = fromCell.Name
-            If fromName.StartsWith("Begin") Then
+            If _oneD AndAlso fromName.StartsWith("Begin") Then
                 fromPart = 9
-            ElseIf fromName.StartsWith("End") Then
+            ElseIf _oneD AndAlso fromName.StartsWith("End") Then
                 fromPart = 12
             ElseIf fromCell.SectionIndex = VisSectionIndices.visSectionConnectionPts Then
                 fromPart = CShort(100 + fromCell.Row)
             Else
                 Throw New COMException("Inappropriate source object for this action.", &H86DB0898)
             End If
+            _app.RunOperation(Sub() Glue(fromCell, fromPart, target, toCell.Row))
+        End Sub
+
+        Private Sub Glue(ByVal fromCell As Cell, ByVal fromPart As Short, ByVal target As Shape, ByVal toRow As Short)
             Unglue(_connects.Where(Function(c) c.FromPart = fromPart).ToList())
-
-            Dim toRow = toCell.Row
+            Dim section = CShort(VisSectionIndices.visSectionConnectionPts)
             Dim tx, ty As Double
-            target.XYToPage(target.CellsSRC(toCell.SectionIndex, CShort(toRow), 0).ResultIU, target.CellsSRC(toCell.SectionIndex, CShort(toRow), 1).ResultIU, tx, ty)
-            If fromPart = 9 OrElse fromPart = 12 Then
-                Dim prefix = If(fromPart = 9, "Begin", "End")
-                SetNumber(prefix & "X", tx)
-                SetNumber(prefix & "Y", ty)
-            Else
-                Dim fx, fy As Double
-                XYToPage(CellsSRC(fromCell.SectionIndex, fromCell.Row, 0).ResultIU, CellsSRC(fromCell.SectionIndex, fromCell.Row, 1).ResultIU, fx, fy)
-                MoveBy(tx - fx, ty - fy)
-            End If
+            target.XYToPage(target.CellsSRC(section, toRow, 0).ResultIU, target.CellsSRC(section, toRow, 1).ResultIU, tx, ty)
+            _gluing = True
+            Try
+                If fromPart = 9 OrElse fromPart = 12 Then
+                    Dim prefix = If(fromPart = 9, "Begin", "End")
+                    SetNumber(prefix & "X", tx)
+                    SetNumber(prefix & "Y", ty)
+                    FollowEnds()
+                Else
+                    Dim fx, fy As Double
+                    XYToPage(CellsSRC(section, fromCell.Row, 0).ResultIU, CellsSRC(section, fromCell.Row, 1).ResultIU, fx, fy)
+                    MoveBy(tx - fx, ty - fy)
+                End If
+            Finally
+                _gluing = False
+            End Try
 
-            Dim fromX = If(fromPart = 9 OrElse fromPart = 12, EnsureCell(If(fromPart = 9, "BeginX", "EndX")), CellsSRC(fromCell.SectionIndex, fromCell.Row, 0))
-            Dim connect As New Connect(Self, fromX, fromPart, target, target.CellsSRC(toCell.SectionIndex, CShort(toRow), 0), CShort(100 + toRow))
+            Dim fromX = If(fromPart = 9 OrElse fromPart = 12, EnsureCell(If(fromPart = 9, "BeginX", "EndX")), CellsSRC(section, fromCell.Row, 0))
+            Dim connect As New Connect(Self, fromX, fromPart, target, target.CellsSRC(section, toRow, 0), CShort(100 + toRow))
             _connects.Add(connect)
             _app.Undo_Record(Sub() _connects.Remove(connect), Sub() _connects.Add(connect))
             _app.Fire(VisEventCodes.visEvtAdd + VisEventCodes.visEvtConnect, _document, New Connects(New List(Of Connect) From {connect}, Self), _document)
         End Sub
 
-        ''' <summary>Removes glue and announces ConnectionsDeleted.</summary>
+        ''' <summary>A 1-D shape's pin, width and angle follow its ends, as Visio's 1-D formulas make them.</summary>
+        Private Sub FollowEnds()
+            Dim bx = Num("BeginX"), by = Num("BeginY"), ex = Num("EndX"), ey = Num("EndY")
+            SetNumber("Width", Math.Sqrt((ex - bx) ^ 2 + (ey - by) ^ 2))
+            SetNumber("Angle", Math.Atan2(ey - by, ex - bx))
+            SetNumber("PinX", (bx + ex) / 2)
+            SetNumber("PinY", (by + ey) / 2)
+        End Sub
+
+        ''' <summary>
+        ''' A new formula in a cell that holds glue breaks it, as moving a glued shape does in Visio:
+        ''' BeginX/BeginY or EndX/EndY of a 1-D shape, PinX/PinY of a 2-D shape glued by its points.
+        ''' </summary>
+        Private Sub BreakGlueOf(ByVal cell As Cell)
+            If _gluing OrElse _connects.Count = 0 OrElse cell.SectionIndex <> VisSectionIndices.visSectionObject Then Return
+            Dim name = cell.Name
+            Dim part As Func(Of Connect, Boolean)
+            If _oneD AndAlso (name = "BeginX" OrElse name = "BeginY") Then
+                part = Function(c) c.FromPart = 9
+            ElseIf _oneD AndAlso (name = "EndX" OrElse name = "EndY") Then
+                part = Function(c) c.FromPart = 12
+            ElseIf Not _oneD AndAlso (name = "PinX" OrElse name = "PinY") Then
+                part = Function(c) c.FromPart >= 100
+            Else
+                Return
+            End If
+            Unglue(_connects.Where(part).ToList())
+        End Sub
+
+        ''' <summary>Removes glue and announces ConnectionsDeleted, once for each shape the glue was from.</summary>
         Friend Sub Unglue(ByVal connects As List(Of Connect))
             If connects.Count = 0 Then Return
             For Each c In connects
@@ -559,7 +601,9 @@ Namespace Microsoft.Office.Interop.Visio
                 owner._connects.Remove(c)
                 _app.Undo_Record(Sub() owner._connects.Add(removed), Sub() owner._connects.Remove(removed))
             Next
-            _app.Fire(VisEventCodes.visEvtDel + VisEventCodes.visEvtConnect, _document, New Connects(connects, Self), _document)
+            For Each group In connects.GroupBy(Function(c) c.FromSheet)
+                _app.Fire(VisEventCodes.visEvtDel + VisEventCodes.visEvtConnect, _document, New Connects(group.ToList(), group.Key), _document)
+            Next
         End Sub
 
 #End Region
@@ -567,7 +611,7 @@ Namespace Microsoft.Office.Interop.Visio
         ''' <summary>Deletes the shape: BeforeSelectionDelete first, then its glue and the shape.</summary>
         Public Sub Delete()
             If _page Is Nothing OrElse _deleted Then Return
-            _page.DeleteShapes(New List(Of Shape) From {Self})
+            _app.RunOperation(Sub() _page.DeleteShapes(New List(Of Shape) From {Self}))
         End Sub
 
         Public Overrides Function ToString() As String
