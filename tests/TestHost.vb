@@ -59,18 +59,21 @@ End Class
 
 ''' <summary>
 ''' Answers the message boxes and dialogs the code under test shows: a timer in the dialog's own
-''' modal loop records each one's caption and text and closes it with the chosen result.
+''' modal loop records each one's caption and text and closes it with the chosen result, after
+''' prepare (when given) has filled it in as a user would.
 ''' </summary>
 Friend NotInheritable Class DialogAnswerer
     Implements IDisposable
 
     Private ReadOnly _timer As New Timer() With {.Interval = 50}
     Private ReadOnly _answer As DialogResult
+    Private ReadOnly _prepare As Action(Of Form)
     Private ReadOnly _known As New HashSet(Of Form)
     Public ReadOnly Shown As New List(Of String)
 
-    Public Sub New(Optional ByVal answer As DialogResult = DialogResult.OK)
+    Public Sub New(Optional ByVal answer As DialogResult = DialogResult.OK, Optional ByVal prepare As Action(Of Form) = Nothing)
         _answer = answer
+        _prepare = prepare
         For Each f As Form In Application.OpenForms
             _known.Add(f)
         Next
@@ -83,6 +86,7 @@ Friend NotInheritable Class DialogAnswerer
             If _known.Contains(f) OrElse Not f.Modal OrElse Not f.Visible Then Continue For
             _known.Add(f)
             Shown.Add(f.Text & ": " & DialogText(f))
+            If _prepare IsNot Nothing Then _prepare(f)
             f.DialogResult = _answer
             f.Close()
         Next
