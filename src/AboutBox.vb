@@ -10,29 +10,31 @@ Imports System.Reflection
 Public NotInheritable Class AboutBox
 
     Private Sub AboutBox_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' The add-in's own assembly: My.Application.Info reads a managed host program's instead.
+        Dim info As New ApplicationServices.AssemblyInfo(Assembly.GetExecutingAssembly())
         ' Set the title of the form.
         Dim ApplicationTitle As String
-        If My.Application.Info.Title <> "" Then
-            ApplicationTitle = My.Application.Info.Title
+        If info.Title <> "" Then
+            ApplicationTitle = info.Title
         Else
-            ApplicationTitle = System.IO.Path.GetFileNameWithoutExtension(My.Application.Info.AssemblyName)
+            ApplicationTitle = System.IO.Path.GetFileNameWithoutExtension(info.AssemblyName)
         End If
         Me.Text = String.Format("About {0}", ApplicationTitle)
         ' Initialize all of the text displayed on the About Box.
-        Me.LabelProductName.Text = My.Application.Info.ProductName
-        Me.LabelVersion.Text = String.Format("Version {0}", My.Application.Info.Version.ToString)
-        Me.LabelCopyright.Text = My.Application.Info.Copyright
-        Me.LabelCompanyName.Text = My.Application.Info.CompanyName
-        Me.TextBoxDescription.Text = My.Application.Info.Description
+        Me.LabelProductName.Text = info.ProductName
+        Me.LabelVersion.Text = String.Format("Version {0}", info.Version.ToString)
+        Me.LabelCopyright.Text = info.Copyright
+        Me.LabelCompanyName.Text = info.CompanyName
+        Me.TextBoxDescription.Text = info.Description
 
         Dim HelpFileName As String = My.Resources.Resources.HelpFileName
         ' Starts as the bare file name, so if no search finds the file, the final check and
         ' message use this name.
         HelpProvider1.HelpNamespace = HelpFileName
-        ' CodeBase is a file URI; stripping its prefix gives the assembly's original folder, which
-        ' can differ from Location when the assembly is shadow-copied.
+        ' CodeBase is a file URI; its local path gives the assembly's original folder, which can
+        ' differ from Location when the assembly is shadow-copied.
         Dim helpFilePath As String = Path.Combine _
-            (Path.GetDirectoryName(Assembly.GetExecutingAssembly.CodeBase.Replace("file:///", "")), HelpFileName)
+            (Path.GetDirectoryName(New Uri(Assembly.GetExecutingAssembly.CodeBase).LocalPath), HelpFileName)
         If File.Exists(helpFilePath) Then
             HelpProvider1.HelpNamespace = helpFilePath
         ElseIf File.Exists(My.Computer.FileSystem.CurrentDirectory & "\" & HelpFileName) Then
@@ -41,6 +43,8 @@ Public NotInheritable Class AboutBox
             HelpProvider1.HelpNamespace = My.Application.Info.DirectoryPath & "\" & HelpFileName
         ElseIf Not File.Exists(HelpProvider1.HelpNamespace) Then
             For i As Integer = 0 To My.Application.Info.LoadedAssemblies.Count - 1
+                ' Assemblies made in memory (dynamic) have no folder, and their Location throws.
+                If My.Application.Info.LoadedAssemblies(i).IsDynamic Then Continue For
                 Dim assemblyDirectory As String = My.Application.Info.LoadedAssemblies(i).Location
                 ' Assemblies with no file have an empty Location; GetDirectoryName would throw on
                 ' it.

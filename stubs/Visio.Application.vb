@@ -212,10 +212,13 @@ Namespace Microsoft.Office.Interop.Visio
         ''' <summary>
         ''' Delivers an event to the application's sinks and to those of the document's EventList
         ''' that are advised for its code. Queued markers and NonePending follow once the outermost
-        ''' event has returned.
+        ''' event has returned. With events off the operation still ends its undo step.
         ''' </summary>
         Friend Sub Fire(ByVal code As Integer, ByVal source As Object, ByVal subject As Object, ByVal document As Document, Optional ByVal moreInfo As Object = Nothing)
-            If Not _eventsEnabled Then Return
+            If Not _eventsEnabled Then
+                CloseUndoStep()
+                Return
+            End If
             Dim shortCode = AsShort(code)
             _sequence += 1
             Dim seq = _sequence
@@ -377,6 +380,7 @@ Namespace Microsoft.Office.Interop.Visio
         Private ReadOnly _redoStack As New List(Of List(Of UndoEntry))
         Private ReadOnly _scopes As New List(Of UndoScope)
         Private _currentStep As List(Of UndoEntry)
+        Private _lastUnit As IVBUndoUnit
         Private _undoing As Boolean
         Private _nextScopeId As Integer = 1
 
@@ -402,54 +406,62 @@ Namespace Microsoft.Office.Interop.Visio
             End Get
         End Property
 
+        ''' <summary>Opens a scope: what is done until it ends is one undo step (or part of the step under way).</summary>
         Public Function BeginUndoScope(ByVal bstrUndoScopeName As String) As Integer
+            If _scopes.Count = 0 Then CloseUndoStep()
             Dim scope As New UndoScope With {.ID = _nextScopeId, .Name = bstrUndoScopeName}
             _nextScopeId += 1
             _scopes.Add(scope)
             Return scope.ID
         End Function
 
-        ''' <summary>Ends a scope: committed it is one undo step; not committed its changes are undone.</summary>
+        ''' <summary>
+        ''' Ends a scope: committed, its changes join the enclosing scope or the operation under way,
+        ''' else they are an undo step of their own; not committed, its changes are undone.
+        ''' </summary>
         Public Sub EndUndoScope(ByVal nScopeID As Integer, ByVal bCommit As Boolean)
             Dim scope = _scopes.FirstOrDefault(Function(s) s.ID = nScopeID)
             If scope Is Nothing Then Throw New COMException("No undo scope has that ID.", &H86DB0898)
             _scopes.Remove(scope)
             If Not bCommit Then
                 RunStep(scope.Entries, True)
-            ElseIf _scopes.Count > 0 Then
-                _scopes(_scopes.Count - 1).Entries.AddRange(scope.Entries)
-            ElseIf scope.Entries.Count > 0 Then
-                CloseUndoStep()
-                _undoStack.Add(scope.Entries)
-                _redoStack.Clear()
+                Return
             End If
+            For Each e In scope.Entries
+                Record(e, False)
+            Next
+            If _scopes.Count = 0 Then CloseUndoStep()
         End Sub
 
         Public Sub PurgeUndo()
             _undoStack.Clear()
             _redoStack.Clear()
             _currentStep = Nothing
+            _lastUnit = Nothing
         End Sub
 
+        ''' <summary>Adds an add-in's unit to the current undo step (the operation under way, or the open scope).</summary>
         Public Sub AddUndoUnit(ByVal pUndoUnit As Object)
-            Record(New UndoEntry With {.Unit = DirectCast(pUndoUnit, IVBUndoUnit)})
+            Record(New UndoEntry With {.Unit = DirectCast(pUndoUnit, IVBUndoUnit)}, True)
         End Sub
 
         ''' <summary>Records a change of the stand-in's own state in the current undo step.</summary>
         Friend Sub Undo_Record(ByVal undo As Action, ByVal redo As Action)
-            Record(New UndoEntry With {.Undo = undo, .Redo = redo})
+            Record(New UndoEntry With {.Undo = undo, .Redo = redo}, True)
         End Sub
 
-        Private Sub Record(ByVal entry As UndoEntry)
+        ''' <summary>Adds an entry to the open scope or the current step; the unit added last hears of a new one (OnNextAdd).</summary>
+        Private Sub Record(ByVal entry As UndoEntry, ByVal isNew As Boolean)
             If _undoing OrElse Not _undoEnabled Then Return
+            If isNew Then
+                If _lastUnit IsNot Nothing Then _lastUnit.OnNextAdd()
+                _lastUnit = entry.Unit
+            End If
             If _scopes.Count > 0 Then
                 _scopes(_scopes.Count - 1).Entries.Add(entry)
                 Return
             End If
             If _currentStep Is Nothing Then
-                For Each e In _undoStack.SelectMany(Function(s) s).Where(Function(x) x.Unit IsNot Nothing)
-                    e.Unit.OnNextAdd()
-                Next
                 _currentStep = New List(Of UndoEntry)
                 _undoStack.Add(_currentStep)
                 _redoStack.Clear()
@@ -462,6 +474,7 @@ Namespace Microsoft.Office.Interop.Visio
             If _depth = 0 Then _currentStep = Nothing
         End Sub
 
+        ''' <summary>Reverses a step, last change first; each unit's Do hands back what reverses it again.</summary>
         Private Function RunStep(ByVal entries As List(Of UndoEntry), ByVal undo As Boolean) As List(Of UndoEntry)
             Dim collector As New UndoCollector()
             _undoing = True
@@ -478,24 +491,31 @@ Namespace Microsoft.Office.Interop.Visio
             Finally
                 _undoing = False
             End Try
+            _lastUnit = Nothing
             Return collector.Entries
         End Function
 
-        ''' <summary>Undoes the last step: the stand-in's changes and the add-ins' units.</summary>
-        Public Sub Undo()
+        ''' <summary>
+        ''' Undo and Redo are refused, as Visio refuses them, inside an event, an open scope or
+        ''' another undo; each runs as an operation, so NonePending follows it.
+        ''' </summary>
+        Private Sub UndoOrRedo(ByVal source As List(Of List(Of UndoEntry)), ByVal target As List(Of List(Of UndoEntry)), ByVal undo As Boolean)
+            If _depth > 0 OrElse _scopes.Count > 0 OrElse _undoing Then Throw New COMException("Requested operation is presently disabled.", &H86DB0898)
             CloseUndoStep()
-            If _undoStack.Count = 0 Then Return
-            Dim stepEntries = _undoStack(_undoStack.Count - 1)
-            _undoStack.RemoveAt(_undoStack.Count - 1)
-            _redoStack.Add(RunStep(stepEntries, True))
+            If source.Count = 0 Then Return
+            Dim stepEntries = source(source.Count - 1)
+            source.RemoveAt(source.Count - 1)
+            RunOperation(Sub() target.Add(RunStep(stepEntries, undo)))
         End Sub
 
+        ''' <summary>Undoes the last step: the stand-in's changes and the add-ins' units.</summary>
+        Public Sub Undo()
+            UndoOrRedo(_undoStack, _redoStack, True)
+        End Sub
+
+        ''' <summary>Redoes the last undone step.</summary>
         Public Sub Redo()
-            CloseUndoStep()
-            If _redoStack.Count = 0 Then Return
-            Dim stepEntries = _redoStack(_redoStack.Count - 1)
-            _redoStack.RemoveAt(_redoStack.Count - 1)
-            _undoStack.Add(RunStep(stepEntries, False))
+            UndoOrRedo(_redoStack, _undoStack, False)
         End Sub
 
 #End Region

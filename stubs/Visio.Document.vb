@@ -574,14 +574,16 @@ Namespace Microsoft.Office.Interop.Visio
             app.Selections_Remove(shapes)
         End Sub
 
-        ''' <summary>Deletes the page, announcing BeforePageDelete first.</summary>
+        ''' <summary>Deletes the page as one operation (one undo step), announcing BeforePageDelete first.</summary>
         Public Sub Delete(ByVal fRenumberPages As Short)
             Dim app = Application
-            app.Fire(VisEventCodes.visEvtDel + VisEventCodes.visEvtPage, _doc, Me, _doc)
-            Dim index = _doc.Pages.List.IndexOf(Me)
-            _doc.Pages.List.Remove(Me)
-            app.Undo_Record(Sub() _doc.Pages.List.Insert(index, Me), Sub() _doc.Pages.List.Remove(Me))
-            app.PageDeleted(Me)
+            app.RunOperation(Sub()
+                                 app.Fire(VisEventCodes.visEvtDel + VisEventCodes.visEvtPage, _doc, Me, _doc)
+                                 Dim index = _doc.Pages.List.IndexOf(Me)
+                                 _doc.Pages.List.Remove(Me)
+                                 app.Undo_Record(Sub() _doc.Pages.List.Insert(index, Me), Sub() _doc.Pages.List.Remove(Me))
+                                 app.PageDeleted(Me)
+                             End Sub)
         End Sub
 
         Public Overrides Function ToString() As String

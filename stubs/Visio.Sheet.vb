@@ -209,7 +209,7 @@ Namespace Microsoft.Office.Interop.Visio
 
         ''' <summary>Glues this cell's point of its shape to a connection point of another shape.</summary>
         Public Sub GlueTo(ByVal CellObject As Cell)
-            _shape.GlueCellTo(Me, CellObject)
+            _shape.Application.RunOperation(Sub() _shape.GlueCellTo(Me, CellObject))
         End Sub
 
         Public ReadOnly Property ContainingPageID() As Integer
