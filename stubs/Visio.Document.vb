@@ -580,7 +580,7 @@ Namespace Microsoft.Office.Interop.Visio
             app.Selections_Remove(shapes)
         End Sub
 
-        ''' <summary>Deletes the page, announcing BeforePageDelete first.</summary>
+        ''' <summary>Deletes the page as one operation (one undo step), announcing BeforePageDelete first.</summary>
         Public Sub Delete(ByVal fRenumberPages As Short)
             Dim app = Application
             app.RunOperation(Sub()
