@@ -47,7 +47,7 @@ Public Class ProductTests
             SetLists(stencil.Masters("Patch Panel"), "24 port;48 port;Blank", "CP.24;CP.48;CP")
             Dim products As New nicProducts()
             TestHost.Quietly(Sub() products.AddProduct(stencil))
-            Dim all = {"NR-42-68", "NR-42-88", "CP.24", "CP.48", "CP", "FO-1U-12", "FO-2U-24", "PC-6A-1", "PC-6A-2"}
+            Dim all = {"NR-42-68", "NR-42-88", "CP.24", "CP.48", "CP", "FO-1U-12", "FO-2U-24", "PC-6A-1", "PC-6A-2", "VF-4", "VM-8"}
             Assert.Equal(all, PartNumbers(products.Products))
             ' Part numbers of two characters or fewer are not looked up by number.
             Assert.Equal(all.Where(Function(n) n <> "CP").OrderBy(Function(n) n, StringComparer.Ordinal), products.ListOfProducts.Keys)
@@ -55,7 +55,7 @@ Public Class ProductTests
             Dim copper = {"CP.24", "CP.48", "CP", "PC-6A-1", "PC-6A-2"}
             Assert.Equal(copper, PartNumbers(products.ListOfRanges("Cat6A")))
             Assert.Equal(copper, PartNumbers(products.ListOfProductLines("Copper")))
-            Dim masters = {"Cabinet", "Fibre Enclosure", "Patch Cord", "Patch Panel"}
+            Dim masters = {"Cabinet", "Fibre Enclosure", "Patch Cord", "Patch Panel", "Voice Frame", "Voice Module"}
             Assert.Equal(masters, products.ListOfMasters.Keys.ToArray())
             Assert.Equal({"Nortavel.vss"}, products.ListOfStencils.Keys.ToArray())
             Assert.Equal(masters, products.ListOfStencils("Nortavel.vss").Keys.ToArray())
@@ -72,7 +72,7 @@ Public Class ProductTests
             Assert.True(products.ContainsStencil("Nortavel.vss"))
             ' Read again, its masters would be listed twice under the stencil: an error box.
             TestHost.Quietly(Sub() products.AddProduct(stencil))
-            Assert.Equal(8, products.Products.Count)
+            Assert.Equal(10, products.Products.Count)
         End Using
     End Sub
 
