@@ -1,7 +1,8 @@
 ' Stand-in for Visio's main window (Microsoft.Office.Interop.Visio): a plain WinForms host window
 ' for the stand-in application. It shows the add-in's ribbon buttons (played by RibbonHost), the
 ' active page's shapes as outlines, and the anchor-bar windows that Windows.Add creates, docked on
-' the right. It is no renderer: it draws outlines and names only.
+' the right; a master dragged onto the page (from the add-in's panel) is dropped there. It is no
+' renderer: it draws outlines and names only.
 Imports System.Drawing
 Imports Microsoft.Office.Core
 
@@ -104,7 +105,11 @@ Namespace Microsoft.Office.Interop.Visio
         End Sub
     End Class
 
-    ''' <summary>The active page: shape outlines and names; a click selects a shape in the active window.</summary>
+    ''' <summary>
+    ''' The active page: shape outlines and names; a click selects a shape in the active window. It
+    ''' takes a master dragged onto it as Visio's drawing window does: Page.Drop at the drop point,
+    ''' and the new shape selected.
+    ''' </summary>
     Friend Class DrawingView
         Inherits Panel
 
@@ -113,6 +118,7 @@ Namespace Microsoft.Office.Interop.Visio
         Public Sub New()
             DoubleBuffered = True
             BackColor = System.Drawing.Color.White
+            AllowDrop = True
         End Sub
 
         Private Function Scale() As Double
@@ -154,6 +160,33 @@ Namespace Microsoft.Office.Interop.Visio
                                                                                Return x >= l AndAlso x <= r AndAlso y >= b AndAlso y <= t
                                                                            End Function)
             If hit Is Nothing Then window.DeselectAll() Else window.Select(hit, CShort(VisSelectArgs.visDeselectAll + VisSelectArgs.visSelect))
+            Invalidate()
+        End Sub
+
+        Private Function DraggedMaster(ByVal data As IDataObject) As Master
+            If data Is Nothing OrElse App Is Nothing OrElse App.ActivePage Is Nothing Then Return Nothing
+            Return TryCast(data.GetData(GetType(Master)), Master)
+        End Function
+
+        Protected Overrides Sub OnDragEnter(ByVal e As DragEventArgs)
+            MyBase.OnDragEnter(e)
+            e.Effect = If(DraggedMaster(e.Data) Is Nothing, DragDropEffects.None, e.AllowedEffect And DragDropEffects.Copy)
+        End Sub
+
+        Protected Overrides Sub OnDragOver(ByVal e As DragEventArgs)
+            MyBase.OnDragOver(e)
+            e.Effect = If(DraggedMaster(e.Data) Is Nothing, DragDropEffects.None, e.AllowedEffect And DragDropEffects.Copy)
+        End Sub
+
+        ''' <summary>Drops the master on the active page where the mouse let go (e.X, e.Y are screen points).</summary>
+        Protected Overrides Sub OnDragDrop(ByVal e As DragEventArgs)
+            MyBase.OnDragDrop(e)
+            Dim master = DraggedMaster(e.Data)
+            If master Is Nothing Then Return
+            Dim at = PointToClient(New Point(e.X, e.Y))
+            Dim window = App.ActiveWindow
+            Dim shape = DirectCast(window.Page, Page).Drop(master, (at.X - 20) / Scale(), (ClientSize.Height - 20 - at.Y) / Scale())
+            window.Select(shape, CShort(VisSelectArgs.visDeselectAll + VisSelectArgs.visSelect))
             Invalidate()
         End Sub
     End Class
