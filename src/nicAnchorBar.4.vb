@@ -641,9 +641,9 @@ Partial Public Class nicAnchorBar
     End Sub
 
     Private Sub RefreshToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles RefreshToolStripMenuItem.Click
-        ' The first tab refreshes the product list as well as the explorer tree; any other tab
-        ' refreshes only the tree.
-        If tbcMain.SelectedIndex = 0 Then
+        ' The selector tab (the second, after the search) refreshes the product list as well as
+        ' the explorer tree; any other tab refreshes only the tree.
+        If tbcMain.SelectedIndex = 1 Then
             SyncProducts()
             SyncTreeWithDrawing(False, False)
         Else
