@@ -60,15 +60,15 @@ Public Class SelectorTests
             Dim bar = Panel(host, other, TestHost.DataFile("Nortavel.vss"))
             Dim bands = bar.tvwSelector.Nodes
             Assert.Equal({"By Product Line / Master : Range", "By Range / Master : Product Line", "By Stencil / Master", "By Part Number"}, Texts(bands))
-            Assert.Equal({"Cabinets", "Copper", "Fibre"}, Texts(bands(0).Nodes))
+            Assert.Equal({"Cabinets", "Copper", "Fibre", "Voice Connectivity"}, Texts(bands(0).Nodes))
             Assert.Equal({"Patch Panel : Copper", "Patch Cord : Copper"}, Texts(bands(0).Nodes(1).Nodes))
             Assert.Equal({"CP-24-6A : 24 port Cat6A patch panel - Cat6A", "CP-48-6A : 48 port Cat6A patch panel - Cat6A"}, Texts(bands(0).Nodes(1).Nodes(0).Nodes))
-            Assert.Equal({"Cat6A", "NetRack", "OptiLink"}, Texts(bands(1).Nodes))
+            Assert.Equal({"Cat6A", "NetRack", "OptiLink", "VoiceLink"}, Texts(bands(1).Nodes))
             Assert.Equal({"Nortavel Cabling"}, Texts(bands(2).Nodes))
-            Assert.Equal({"Cabinet", "Fibre Enclosure", "Patch Cord", "Patch Panel"}, Texts(bands(2).Nodes(0).Nodes))
-            Assert.Equal({"CP-24-6A", "CP-48-6A", "FO-1U-12", "FO-2U-24", "NR-42-68", "NR-42-88", "PC-6A-1", "PC-6A-2"}, Texts(bands(3).Nodes))
-            Assert.Equal(4, DirectCast(bands(2).Nodes(0).Tag, nicGroup).Items)
-            Assert.Equal(8, bar.Drawing.Products.Count)
+            Assert.Equal({"Cabinet", "Fibre Enclosure", "Patch Cord", "Patch Panel", "Voice Frame", "Voice Module"}, Texts(bands(2).Nodes(0).Nodes))
+            Assert.Equal({"CP-24-6A", "CP-48-6A", "FO-1U-12", "FO-2U-24", "NR-42-68", "NR-42-88", "PC-6A-1", "PC-6A-2", "VF-4", "VM-8"}, Texts(bands(3).Nodes))
+            Assert.Equal(6, DirectCast(bands(2).Nodes(0).Tag, nicGroup).Items)
+            Assert.Equal(10, bar.Drawing.Products.Count)
         End Using
     End Sub
 
@@ -111,7 +111,7 @@ Public Class SelectorTests
             bar.tbcMain.SelectedTab = bar.tpgSelector
             TestHost.Quietly(Sub() bar.RefreshToolStripMenuItem.PerformClick())
             PumpUntil(Function() bar.tvwSelector.Nodes.Count = 4)
-            Assert.Equal(3, bar.tvwSelector.Nodes(0).Nodes.Count)
+            Assert.Equal(4, bar.tvwSelector.Nodes(0).Nodes.Count)
         End Using
     End Sub
 
@@ -170,7 +170,7 @@ Public Class SelectorTests
                 Assert.Equal({"MineRo: Product : NR-42-68 : 42U Cabinet 600x800" & vbCrLf & "Page : Page-1" & vbCrLf & "Count of Shapes : 2" & vbCrLf & "Sum of Quantity : 2",
                               "MineRo: Product : NR-42-68 : 42U Cabinet 600x800" & vbCrLf & "Document : " & doc.Name & vbCrLf & "Count of Shapes : 3" & vbCrLf & "Sum of Quantity : 3",
                               "MineRo: Master : Cabinet : Cabinets" & vbCrLf & "Document : " & doc.Name & vbCrLf & "Count of Shapes : 3" & vbCrLf & "Sum of Quantity : 3",
-                              "Products: 8", "MineRo: Please select a product first"}, answers.Shown)
+                              "Products: 10", "MineRo: Please select a product first"}, answers.Shown)
             End Using
             Assert.Equal(2, host.App.ActiveWindow.Selection.Count)
         End Using
