@@ -575,7 +575,12 @@ Namespace Microsoft.Office.Interop.Visio
             For Each e In List.Where(Function(x) x.EventCode = code AndAlso x.Enabled <> 0).ToList()
                 If Not List.Contains(e) Then Continue For
                 If e.Sink IsNot Nothing Then
-                    e.Sink.VisEventProc(code, source, e.ID, seq, subject, moreInfo)
+                    ' Visio goes on with the next sink when one fails: the failure is only traced.
+                    Try
+                        e.Sink.VisEventProc(code, source, e.ID, seq, subject, moreInfo)
+                    Catch ex As Exception
+                        Trace.WriteLine("VisEventProc of event " & code & " failed: " & ex.ToString())
+                    End Try
                 ElseIf e.Action = 1 Then
                     RunAction(e)
                 End If
