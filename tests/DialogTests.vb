@@ -14,7 +14,7 @@ Public Class DialogTests
         Dim others As New List(Of String)
         ' Boxes from work that earlier tests' panels left queued (their workers' completions) are not this dialog's.
         Using New DialogAnswerer()
-            Pump()
+            TestHost.Pump()
         End Using
         Using timer As New Timer() With {.Interval = 20}
             AddHandler timer.Tick, Sub()
@@ -39,15 +39,6 @@ Public Class DialogTests
         If failure IsNot Nothing Then Throw New Exception("The dialog's play failed", failure)
         Assert.True(played)
         Assert.Empty(others)
-    End Sub
-
-    ''' <summary>Runs the messages queued for this thread for a moment: background workers' completions.</summary>
-    Friend Shared Sub Pump()
-        Dim until = DateTime.Now.AddMilliseconds(300)
-        Do
-            Application.DoEvents()
-            Threading.Thread.Sleep(10)
-        Loop While DateTime.Now < until
     End Sub
 
     <Fact>

@@ -7,16 +7,6 @@ Public Class SelectorTests
     Private Shared ReadOnly Settings As Global.MineRo.MySettings = Global.MineRo.MySettings.Default
     Private Const Docked As Short = Visio.VisOpenSaveArgs.visOpenRO + Visio.VisOpenSaveArgs.visOpenDocked
 
-    ''' <summary>Runs the message loop, through which the panel's workers report, until the condition holds.</summary>
-    Private Shared Sub PumpUntil(ByVal condition As Func(Of Boolean))
-        Dim limit = DateTime.UtcNow.AddSeconds(30)
-        While Not condition()
-            Assert.True(DateTime.UtcNow < limit, "The panel's worker did not finish.")
-            Application.DoEvents()
-            Threading.Thread.Sleep(5)
-        End While
-    End Sub
-
     ''' <summary>
     ''' A Nortavel drawing with its panel showing the selector tab; the stencils are docked one by
     ''' one, each once the products are read.
@@ -26,10 +16,10 @@ Public Class SelectorTests
         Dim bar = host.AddIn.AppEventSink.GetDrawing(host.App.ActiveDocument).AnchorBar()
         bar.tbcMain.SelectedTab = bar.tpgSelector
         TestHost.Quietly(Sub()
-                             PumpUntil(Function() bar.tvwSelector.Nodes.Count = 4)
+                             TestHost.Pump(Function() bar.tvwSelector.Nodes.Count = 4)
                              For Each file In stencils
                                  host.App.Documents.OpenEx(file, Docked)
-                                 PumpUntil(Function() bar.tvwSelector.Nodes.Count = 4)
+                                 TestHost.Pump(Function() bar.tvwSelector.Nodes.Count = 4)
                              Next
                          End Sub)
         Return bar
@@ -106,11 +96,11 @@ Public Class SelectorTests
             StartTests.NewDrawing(host, True)
             Dim bar = host.AddIn.AppEventSink.GetDrawing(host.App.ActiveDocument).AnchorBar()
             host.App.Documents.OpenEx(TestHost.DataFile("Nortavel.vss"), Docked)
-            PumpUntil(Function() bar.tvwSelector.Nodes.Count = 4)
+            TestHost.Pump(Function() bar.tvwSelector.Nodes.Count = 4)
             Assert.Empty(bar.tvwSelector.Nodes(0).Nodes)
             bar.tbcMain.SelectedTab = bar.tpgSelector
             TestHost.Quietly(Sub() bar.RefreshToolStripMenuItem.PerformClick())
-            PumpUntil(Function() bar.tvwSelector.Nodes.Count = 4)
+            TestHost.Pump(Function() bar.tvwSelector.Nodes.Count = 4)
             Assert.Equal(4, bar.tvwSelector.Nodes(0).Nodes.Count)
         End Using
     End Sub
@@ -192,7 +182,7 @@ Public Class SelectorTests
                 Assert.Equal({"MineRo: Please select a product first"}, answers.Shown)
             End Using
             Environment.SetEnvironmentVariable("MONO_HELP_VIEWER", Nothing)
-            PumpUntil(Function() File.Exists(record))
+            TestHost.Pump(Function() File.Exists(record))
             Assert.Equal("MineRo.htm", Path.GetFileName(File.ReadAllText(record).Trim()))
         End Using
     End Sub

@@ -24,19 +24,11 @@ Friend NotInheritable Class Bench
         Drawing = Host.AddIn.AppEventSink.GetDrawing(Doc)
         Bar = Drawing.AnchorBar()
         ' The panel's first product sync runs on opening; the docked stencil's one follows it.
-        Pump(Function() Bar.tvwSelector.Nodes.Count > 0)
+        TestHost.Pump(Function() Bar.tvwSelector.Nodes.Count > 0)
         Stencil = Host.App.Documents.OpenEx(TestHost.DataFile("Nortavel.vss"), CShort(Visio.VisOpenSaveArgs.visOpenRO + Visio.VisOpenSaveArgs.visOpenDocked))
-        Pump(Function() Bar.tvwSelector.Nodes.Count > 0 AndAlso Bar.tvwSelector.Nodes(0).Nodes.Count > 0)
+        TestHost.Pump(Function() Bar.tvwSelector.Nodes.Count > 0 AndAlso Bar.tvwSelector.Nodes(0).Nodes.Count > 0)
         Page = Doc.Pages.Add()
         Window.Page = Page
-    End Sub
-
-    Public Shared Sub Pump(ByVal until As Func(Of Boolean))
-        Dim clock = Diagnostics.Stopwatch.StartNew()
-        While Not until() AndAlso clock.ElapsedMilliseconds < 10000
-            Application.DoEvents()
-            Threading.Thread.Sleep(10)
-        End While
     End Sub
 
     Public ReadOnly Property Window() As Visio.Window

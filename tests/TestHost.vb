@@ -52,7 +52,24 @@ Friend NotInheritable Class TestHost
                 End Function)
     End Sub
 
+    ''' <summary>
+    ''' Runs the message loop, through which the panel's background workers report: until the
+    ''' condition holds (failing after 30 s), or for a moment without one.
+    ''' </summary>
+    Public Shared Sub Pump(Optional ByVal until As Func(Of Boolean) = Nothing)
+        Dim limit = DateTime.UtcNow.AddMilliseconds(If(until Is Nothing, 300, 30000))
+        While If(until Is Nothing, DateTime.UtcNow < limit, Not until())
+            Assert.True(DateTime.UtcNow < limit, "The panel's worker did not finish.")
+            Application.DoEvents()
+            Threading.Thread.Sleep(5)
+        End While
+    End Sub
+
+    ''' <summary>Lets the workers of this test finish (answering what they show), then shuts the add-in down.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        Using New DialogAnswerer()
+            Pump()
+        End Using
         Loader.Unload()
     End Sub
 End Class

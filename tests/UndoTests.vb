@@ -53,7 +53,7 @@ Public Class UndoTests
             TestHost.Quietly(Sub() host.App.Redo())
             Assert.Null(Node(tree, pageKey))
             Assert.Equal(1, doc.Pages.Count)
-            TestHost.Quietly(AddressOf DialogTests.Pump)
+            TestHost.Quietly(Sub() TestHost.Pump())
         End Using
     End Sub
 
@@ -96,7 +96,7 @@ Public Class UndoTests
             Assert.Equal(oldText, panelNode.Text)
             TestHost.Quietly(Sub() host.App.Redo())
             Assert.Equal(newText, panelNode.Text)
-            TestHost.Quietly(AddressOf DialogTests.Pump)
+            TestHost.Quietly(Sub() TestHost.Pump())
         End Using
     End Sub
 
