@@ -16,6 +16,15 @@ Module Program
 
     <STAThread>
     Sub Main(ByVal args As String())
+        ' VSTO runs an add-in in an application domain of its own, where no program is the entry
+        ' assembly (Visio isn't managed): the host runs there too.
+        Dim domain = AppDomain.CreateDomain("MineRo", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        domain.SetData("args", args)
+        domain.DoCallBack(AddressOf Run)
+    End Sub
+
+    Private Sub Run()
+        Dim args = DirectCast(AppDomain.CurrentDomain.GetData("args"), String())
         Dim version = ArgumentAfter(args, "--version", "16.0")
         Dim language = CInt(ArgumentAfter(args, "--language", "1033"))
         Dim folder = AppDomain.CurrentDomain.BaseDirectory

@@ -10,22 +10,20 @@ Imports System.Reflection
 Public NotInheritable Class AboutBox
 
     Private Sub AboutBox_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        ' The add-in's own assembly: My.Application.Info reads a managed host program's instead.
-        Dim info As New ApplicationServices.AssemblyInfo(Assembly.GetExecutingAssembly())
         ' Set the title of the form.
         Dim ApplicationTitle As String
-        If info.Title <> "" Then
-            ApplicationTitle = info.Title
+        If My.Application.Info.Title <> "" Then
+            ApplicationTitle = My.Application.Info.Title
         Else
-            ApplicationTitle = System.IO.Path.GetFileNameWithoutExtension(info.AssemblyName)
+            ApplicationTitle = System.IO.Path.GetFileNameWithoutExtension(My.Application.Info.AssemblyName)
         End If
         Me.Text = String.Format("About {0}", ApplicationTitle)
         ' Initialize all of the text displayed on the About Box.
-        Me.LabelProductName.Text = info.ProductName
-        Me.LabelVersion.Text = String.Format("Version {0}", info.Version.ToString)
-        Me.LabelCopyright.Text = info.Copyright
-        Me.LabelCompanyName.Text = info.CompanyName
-        Me.TextBoxDescription.Text = info.Description
+        Me.LabelProductName.Text = My.Application.Info.ProductName
+        Me.LabelVersion.Text = String.Format("Version {0}", My.Application.Info.Version.ToString)
+        Me.LabelCopyright.Text = My.Application.Info.Copyright
+        Me.LabelCompanyName.Text = My.Application.Info.CompanyName
+        Me.TextBoxDescription.Text = My.Application.Info.Description
 
         Dim HelpFileName As String = My.Resources.Resources.HelpFileName
         ' Starts as the bare file name, so if no search finds the file, the final check and
