@@ -619,7 +619,7 @@ Partial Public Class nicAnchorBar
         End Select
     End Sub
 
-    Private Sub ListViewSelection_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ListViewSelection_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListViewSelection.SelectedIndexChanged
         Try
             If Me.ListViewSelection.SelectedItems.Count = 0 Then Exit Sub
             ' Only the first selected item is used. Its Tag must not be Nothing, or ToString

@@ -127,9 +127,9 @@ Partial Public Class nicAnchorBar
             Dim vPN As String
             If Not TypeOf (nodIn.Tag) Is String Then Exit Sub
             vPN = nodIn.Tag.ToString
-            ' Several items may share a NameID. Only the first match is used.
-            If theDrawing.Items.Any(Function(x) x.Shape.NameID = vPN) Then
-                Dim anItem = theDrawing.Items.First(Function(x) x.Shape.NameID = vPN)
+            ' Item nodes are tagged with the item's UniqueID. Only the first match is used.
+            If theDrawing.Items.Any(Function(x) x.UniqueID = vPN) Then
+                Dim anItem = theDrawing.Items.First(Function(x) x.UniqueID = vPN)
                 If theDrawing.IsNicShape(anItem.Shape) And anItem.Quantity > 0 Then
                     If bom.ContainsKey(anItem.NICProduct.PartNumber) Then
                         ' Repeated part numbers are summed. Two items of one part with quantities

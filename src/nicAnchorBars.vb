@@ -458,6 +458,118 @@ Partial Public Class nicAnchorBar
         End Try
     End Sub
 
+    Private Delegate Sub ReorderDelegate(ByVal parentNode As TreeNode, ByVal recurse As Boolean)
+
+    Private Sub BOMWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BOMWorker.DoWork
+        'load drawing explorer structure in background
+        Try
+            ' The argument array is laid out as 1 drawing, 2 tree view, 3 root node, 4 selected
+            ' node, 5 all, 6 active page, 7 copy flag and 8 bill of materials list.
+            Dim args As Object() = CType(e.Argument, Object())
+            e.Cancel = False
+            Dim workerDrawing As nicDrawing = CType(args(1), nicDrawing)
+            Dim trvExplorer As TreeView = CType(args(2), TreeView)
+            Dim rootNode As TreeNode = CType(args(3), TreeNode)
+            Dim selectedNode As TreeNode = CType(args(4), TreeNode)
+            Dim activePage As Page = CType(args(6), Page)
+            ' Until the tree has a window handle of its own (and while the panel is still making
+            ' its own), Mono runs Invoke on the calling thread, so the tree's handle is first made
+            ' on the panel's thread, where BeginInvoke always posts. A panel closed meanwhile
+            ' stops the run.
+            If Not trvExplorer.IsHandleCreated Then
+                Me.EndInvoke(Me.BeginInvoke(New MethodInvoker(Sub()
+                                                                  If trvExplorer.IsDisposed Then Exit Sub
+                                                                  Dim treeHandle As IntPtr = trvExplorer.Handle
+                                                              End Sub)))
+            End If
+            If trvExplorer.IsDisposed Then
+                e.Cancel = True
+                Exit Sub
+            End If
+
+            For Each workerPage As Page In workerDrawing.Document.Pages
+                If workerDrawing.IsClosing Or Globals.ThisAddIn.AppEventSink.IsQuiting Then
+                    e.Cancel = True
+                    Exit Sub
+                End If
+                ' A page node is keyed by its page sheet's unique ID, as HandlePageAdded adds it.
+                ' A page that already has its node keeps it and its item nodes, and only items
+                ' without a node are added to it.
+                Dim pageNode As TreeNode = findPageNode(workerPage, trvExplorer)
+                workerDrawing.CollectItems(workerPage)
+                If pageNode Is Nothing Then
+                    pageNode = trvExplorer.Invoke(New AddDelegate(AddressOf rootNode.Nodes.Add), New Object() {workerPage.PageSheet.UniqueID(1), workerPage.Name, 1, 1})
+                    pageNode.Tag = workerPage
+                    addShapeNodesForPage(workerDrawing, workerPage, pageNode)
+                Else
+                    For Each pageItem As nicItem In workerDrawing.Items.Where(Function(x) x.Page Is workerPage).ToList
+                        If findShapeNode(pageItem.UniqueID, trvExplorer) Is Nothing Then
+                            Dim itemNode As TreeNode = Nothing
+                            addItemNode(pageItem, pageNode, itemNode)
+                        End If
+                    Next
+                End If
+
+                ' An item added before its parent shape's node stands under the page; it is moved,
+                ' with its own children, under the parent's node.
+                For Each itemNode As TreeNode In pageNode.Nodes.Cast(Of TreeNode).ToList
+                    Dim nodeItem As nicItem = workerDrawing.Items.FirstOrDefault(Function(x) x.UniqueID = CStr(itemNode.Tag))
+                    If nodeItem Is Nothing OrElse String.IsNullOrEmpty(nodeItem.ParentUniqueID) Then Continue For
+                    Dim parentNode As TreeNode = findShapeNode(nodeItem.ParentUniqueID, trvExplorer)
+                    If parentNode Is Nothing OrElse parentNode Is pageNode Then Continue For
+                    trvExplorer.Invoke(New RemoveDelegate(AddressOf itemNode.Remove))
+                    trvExplorer.Invoke(New AddNodeDelegate(AddressOf parentNode.Nodes.Add), New Object() {itemNode})
+                Next
+
+                ' Every item node that holds children has them put in order.
+                Dim parentNodes As New List(Of TreeNode)
+                Dim pendingNodes As New Queue(Of TreeNode)(pageNode.Nodes.Cast(Of TreeNode))
+                While pendingNodes.Count > 0
+                    Dim itemNode As TreeNode = pendingNodes.Dequeue
+                    If itemNode.Nodes.Count > 0 Then parentNodes.Add(itemNode)
+                    For Each childNode As TreeNode In itemNode.Nodes
+                        pendingNodes.Enqueue(childNode)
+                    Next
+                End While
+                For Each itemNode As TreeNode In parentNodes
+                    trvExplorer.Invoke(New ReorderDelegate(AddressOf reorderChildren), New Object() {itemNode, False})
+                Next
+                If workerPage Is activePage Then trvExplorer.Invoke(New ExpandDelegate(AddressOf pageNode.Expand))
+            Next
+
+            If workerDrawing.IsClosing Or Globals.ThisAddIn.AppEventSink.IsQuiting Then
+                e.Cancel = True
+                Exit Sub
+            End If
+            trvExplorer.Invoke(New ExpandDelegate(AddressOf rootNode.Expand))
+
+            ' The bill of materials is filled again for the node selected when the run started, or
+            ' for the node now under its key when a full run replaced it, else for the root.
+            Dim bomNode As TreeNode = rootNode
+            If selectedNode IsNot Nothing Then
+                If selectedNode.TreeView Is trvExplorer Then
+                    bomNode = selectedNode
+                ElseIf findShapeNode(selectedNode.Name, trvExplorer) IsNot Nothing Then
+                    bomNode = findShapeNode(selectedNode.Name, trvExplorer)
+                End If
+            End If
+            trvExplorer.Invoke(New MethodInvoker(Sub()
+                                                     If trvExplorer.SelectedNode Is bomNode Then
+                                                         tvwExplorer_AfterSelect(trvExplorer, New TreeViewEventArgs(bomNode))
+                                                     Else
+                                                         trvExplorer.SelectedNode = bomNode
+                                                     End If
+                                                 End Sub))
+
+            ' RunWorkerCompleted reads 1 drawing, 2 tree view, 7 copy flag and 8 list from the
+            ' arguments handed back.
+            e.Result = args
+        Catch ex As Exception
+            Common.LogException(ex)
+            Common.DisplayException(Globals.ThisAddIn.Application, ex)
+        End Try
+    End Sub
+
     Private Sub ProductsWorker_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles ProductsWorker.ProgressChanged
         Dim args As Object() = CType(e.UserState, Object())
         Try

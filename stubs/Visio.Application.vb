@@ -409,8 +409,12 @@ Namespace Microsoft.Office.Interop.Visio
             Return scope.ID
         End Function
 
-        ''' <summary>Ends a scope: committed it is one undo step; not committed its changes are undone.</summary>
+        ''' <summary>
+        ''' Ends a scope: committed it is one undo step; not committed its changes are undone. Scope
+        ''' IDs start at 1: an ID of 0, kept by a caller that began no scope, ends none.
+        ''' </summary>
         Public Sub EndUndoScope(ByVal nScopeID As Integer, ByVal bCommit As Boolean)
+            If nScopeID = 0 Then Return
             Dim scope = _scopes.FirstOrDefault(Function(s) s.ID = nScopeID)
             If scope Is Nothing Then Throw New COMException("No undo scope has that ID.", &H86DB0898)
             _scopes.Remove(scope)
