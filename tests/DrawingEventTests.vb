@@ -26,12 +26,12 @@ Public Class DrawingEventTests
         Using b As New Bench()
             Dim pageNodes = Function() b.Bar.tvwExplorer.Nodes(0).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToList()
             Assert.Equal("Nortavel Border", b.Page.Shapes(1).Master.Name)
-            Assert.Equal({"Page-2"}, pageNodes())
+            Assert.Equal({"Page-1", "Page-2"}, pageNodes())
 
             b.Page.Name = "Rack room"
-            Assert.Equal({"Rack room"}, pageNodes())
+            Assert.Equal({"Page-1", "Rack room"}, pageNodes())
             b.Page.Delete(0)
-            Assert.Empty(pageNodes())
+            Assert.Equal({"Page-1"}, pageNodes())
 
             Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "MineRoSavedAs.vsd")
             b.Doc.SaveAs(file)

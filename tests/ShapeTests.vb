@@ -2,7 +2,7 @@ Imports Visio = Microsoft.Office.Interop.Visio
 
 ''' <summary>
 ''' A Nortavel drawing with its explorer open, the example stencil docked (its products synced) and
-''' a new page of its own shown. Message boxes shown outside Marker are answered and fail the test.
+''' a new page of its own shown (the first page's tree built). Message boxes shown outside Marker are answered and fail the test.
 ''' </summary>
 Friend NotInheritable Class Bench
     Implements IDisposable
@@ -27,6 +27,8 @@ Friend NotInheritable Class Bench
         TestHost.Pump(Function() Bar.tvwSelector.Nodes.Count > 0)
         Stencil = Host.App.Documents.OpenEx(TestHost.DataFile("Nortavel.vss"), CShort(Visio.VisOpenSaveArgs.visOpenRO + Visio.VisOpenSaveArgs.visOpenDocked))
         TestHost.Pump(Function() Bar.tvwSelector.Nodes.Count > 0 AndAlso Bar.tvwSelector.Nodes(0).Nodes.Count > 0)
+        ' And the explorer's first tree, with the first page's node.
+        TestHost.Pump(Function() Bar.tvwExplorer.Nodes.Count > 0 AndAlso Bar.tvwExplorer.Nodes(0).Nodes.Count > 0)
         Page = Doc.Pages.Add()
         Window.Page = Page
     End Sub
