@@ -53,6 +53,15 @@ Public Module Common
         MessageBox.Show(ex.Message, caption, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Sub
 
+    ''' <summary>Runs a change of the explorer tree on the tree's own thread (the undo units).</summary>
+    Friend Sub RunOnTree(ByVal tree As TreeView, ByVal change As Action)
+        If tree IsNot Nothing AndAlso tree.InvokeRequired Then
+            tree.Invoke(change)
+        Else
+            change()
+        End If
+    End Sub
+
     Public NotInheritable Class StringUtils
 
         Private Sub New()

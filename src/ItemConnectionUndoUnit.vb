@@ -91,13 +91,4 @@ Public Class ItemConnectionUndoUnit
         End Get
     End Property
 
-    ''' <summary>Runs the change on the tree's thread.</summary>
-    Private Shared Sub RunOnTree(tree As TreeView, change As Action)
-        If tree IsNot Nothing AndAlso tree.InvokeRequired Then
-            tree.Invoke(change)
-        Else
-            change()
-        End If
-    End Sub
-
 End Class

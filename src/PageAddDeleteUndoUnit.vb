@@ -29,7 +29,7 @@ Public Class PageAddDeleteUndoUnit
         _nodeInTree = added
     End Sub
 
-    Public ReadOnly Property Description As String Implements Visio.IVBUndoUnit.Description
+    Public Overridable ReadOnly Property Description As String Implements Visio.IVBUndoUnit.Description
         Get
             Return If(_added, "Add page", "Delete page")
         End Get
@@ -62,7 +62,7 @@ Public Class PageAddDeleteUndoUnit
         End Get
     End Property
 
-    Public ReadOnly Property UnitTypeCLSID As String Implements Visio.IVBUndoUnit.UnitTypeCLSID
+    Public Overridable ReadOnly Property UnitTypeCLSID As String Implements Visio.IVBUndoUnit.UnitTypeCLSID
         Get
             Return "{DF825354-EC9F-4F8A-A6D2-0DAF85F5CF21}"
         End Get
@@ -73,14 +73,5 @@ Public Class PageAddDeleteUndoUnit
             Return 0
         End Get
     End Property
-
-    ''' <summary>Runs the change on the tree's thread.</summary>
-    Private Shared Sub RunOnTree(tree As TreeView, change As Action)
-        If tree IsNot Nothing AndAlso tree.InvokeRequired Then
-            tree.Invoke(change)
-        Else
-            change()
-        End If
-    End Sub
 
 End Class

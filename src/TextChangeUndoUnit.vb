@@ -60,14 +60,4 @@ Public Class TextChangeUndoUnit
         End Get
     End Property
 
-    ''' <summary>Runs the change on the tree's thread; a node out of any tree is changed
-    ''' directly.</summary>
-    Private Shared Sub RunOnTree(tree As TreeView, change As Action)
-        If tree IsNot Nothing AndAlso tree.InvokeRequired Then
-            tree.Invoke(change)
-        Else
-            change()
-        End If
-    End Sub
-
 End Class

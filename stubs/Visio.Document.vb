@@ -427,16 +427,7 @@ Namespace Microsoft.Office.Interop.Visio
 
         ''' <summary>Every shape of the page, sub-shapes included.</summary>
         Friend Function AllShapes() As List(Of Shape)
-            Dim all As New List(Of Shape)
-            Dim walk As Action(Of IEnumerable(Of Shape)) = Nothing
-            walk = Sub(list)
-                       For Each s In list
-                           all.Add(s)
-                           walk(s._subShapes)
-                       Next
-                   End Sub
-            walk(_shapes)
-            Return all
+            Return IVShape.WithSubShapes(_shapes)
         End Function
 
         Friend Function NextShapeId() As Integer
@@ -739,16 +730,7 @@ Namespace Microsoft.Office.Interop.Visio
         End Property
 
         Friend Function AllShapes() As List(Of Shape)
-            Dim all As New List(Of Shape)
-            Dim walk As Action(Of IEnumerable(Of Shape)) = Nothing
-            walk = Sub(list)
-                       For Each s In list
-                           all.Add(s)
-                           walk(s._subShapes)
-                       Next
-                   End Sub
-            walk(_shapes)
-            Return all
+            Return IVShape.WithSubShapes(_shapes)
         End Function
 
         ''' <summary>A new shape of this master (loading a file, or copying another master).</summary>

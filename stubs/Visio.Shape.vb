@@ -378,6 +378,16 @@ Namespace Microsoft.Office.Interop.Visio
             Return If(byIndex Is Nothing, Nothing, CellOf(a.Section, byIndex, a.Column))
         End Function
 
+        ''' <summary>The shapes with all their sub-shapes, each after its group.</summary>
+        Friend Shared Function WithSubShapes(ByVal shapes As IEnumerable(Of Shape)) As List(Of Shape)
+            Dim all As New List(Of Shape)
+            For Each s In shapes
+                all.Add(s)
+                all.AddRange(WithSubShapes(s._subShapes))
+            Next
+            Return all
+        End Function
+
         Friend Function MiscCells() As IEnumerable(Of Cell)
             Return _misc.Values.SelectMany(Function(r) r.Cells.Values)
         End Function
