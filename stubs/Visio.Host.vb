@@ -121,12 +121,12 @@ Namespace Microsoft.Office.Interop.Visio
             AllowDrop = True
         End Sub
 
-        Private Function Scale() As Double
+        Private Function PixelsPerInch() As Double
             Return 72
         End Function
 
         Private Function ToScreen(ByVal x As Double, ByVal y As Double) As PointF
-            Return New PointF(CSng(20 + x * Scale()), CSng(ClientSize.Height - 20 - y * Scale()))
+            Return New PointF(CSng(20 + x * PixelsPerInch()), CSng(ClientSize.Height - 20 - y * PixelsPerInch()))
         End Function
 
         Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
@@ -153,7 +153,7 @@ Namespace Microsoft.Office.Interop.Visio
             MyBase.OnMouseDown(e)
             Dim window = App?.ActiveWindow
             If window Is Nothing OrElse window.Page Is Nothing Then Return
-            Dim x = (e.X - 20) / Scale(), y = (ClientSize.Height - 20 - e.Y) / Scale()
+            Dim x = (e.X - 20) / PixelsPerInch(), y = (ClientSize.Height - 20 - e.Y) / PixelsPerInch()
             Dim hit = DirectCast(window.Page, Page)._shapes.LastOrDefault(Function(s)
                                                                                Dim l, b, r, t As Double
                                                                                s.BoundingBox(0, l, b, r, t)
@@ -185,7 +185,7 @@ Namespace Microsoft.Office.Interop.Visio
             If master Is Nothing Then Return
             Dim at = PointToClient(New Point(e.X, e.Y))
             Dim window = App.ActiveWindow
-            Dim shape = DirectCast(window.Page, Page).Drop(master, (at.X - 20) / Scale(), (ClientSize.Height - 20 - at.Y) / Scale())
+            Dim shape = DirectCast(window.Page, Page).Drop(master, (at.X - 20) / PixelsPerInch(), (ClientSize.Height - 20 - at.Y) / PixelsPerInch())
             window.Select(shape, CShort(VisSelectArgs.visDeselectAll + VisSelectArgs.visSelect))
             Invalidate()
         End Sub
