@@ -293,7 +293,7 @@ Public Class ApplicationEventSink
 
         Try
 
-            visioDocument = visioApplication.Documents.ItemFromID(documentID)
+            visioDocument = visioApplication.Documents.Item(documentID)
             visioPage = visioApplication.ActivePage
             ' Undo is switched off before the single shape may be deleted below, so that deletion
             ' runs with undo disabled.
@@ -401,7 +401,7 @@ Public Class ApplicationEventSink
 
         Try
 
-            Dim visioDocument As Visio.Document = visioApplication.Documents.ItemFromID(documentID)
+            Dim visioDocument As Visio.Document = visioApplication.Documents.Item(documentID)
 
 
             Dim aDrawing As nicDrawing = GetDrawing(visioDocument)
@@ -513,7 +513,7 @@ Public Class ApplicationEventSink
                             If (drawing Is Nothing) Then
 
                                 docId = CInt(params("doc"))
-                                theDocument = visioApplication.Documents.ItemFromID(docId)
+                                theDocument = visioApplication.Documents.Item(docId)
 
                                 ' Attaches to the document's own EventList a QueueMarkerEvent. Its
                                 ' context uses the same "/key=value" form read by
@@ -771,7 +771,7 @@ Public Class ApplicationEventSink
                             If (drawing Is Nothing) Then
 
                                 docId = CInt(params("doc"))
-                                theDocument = visioApplication.Documents.ItemFromID(docId)
+                                theDocument = visioApplication.Documents.Item(docId)
 
                                 theDocument.EventList.Add(2, 1, "QueueMarkerEvent", "/solution=NortavelIC" + " /cmd=" + CStr(CInt(DOCUMENT_OPENED)))
 

@@ -475,13 +475,12 @@ Public Class nicProducts
                             rangeName = rangeEntry.Key
                             rangeProducts = rangeEntry.Value
                             If Not rangesList.ContainsKey(rangeName) Then
-                                ' The first master to bring a range name stores its own list
-                                ' object here, so products from later masters with the same range
-                                ' are appended into that same list.
-                                rangesList.Add(rangeName, rangeProducts)
+                                ' The first master to bring a range name stores a copy of its
+                                ' list here; later masters with the same range append to the copy.
+                                rangesList.Add(rangeName, New List(Of nicProduct)(rangeProducts))
                             Else
                                 existingRange = rangesList(rangeName)
-                                For Each rangeProduct As nicProduct In nicMst.Products
+                                For Each rangeProduct As nicProduct In rangeProducts
                                     existingRange.Add(rangeProduct)
                                 Next
                                 rangesList(rangeName) = existingRange
@@ -489,10 +488,10 @@ Public Class nicProducts
                         Next
                         If Not nicMst Is Nothing And Not productLinesList Is Nothing And nicMst.ProductLine.Length > 0 Then
                             If Not productLinesList.ContainsKey(nicMst.ProductLine) Then
-                                ' This stores the master's own Products list by reference, so
-                                ' later masters with the same product line append into it. No
-                                ' duplicate check is made.
-                                productLinesList.Add(nicMst.ProductLine, nicMst.Products)
+                                ' This stores a copy of the master's Products list, which later
+                                ' masters with the same product line append to. No duplicate
+                                ' check is made.
+                                productLinesList.Add(nicMst.ProductLine, New List(Of nicProduct)(nicMst.Products))
                             Else
                                 existingProductLine = productLinesList(nicMst.ProductLine)
                                 For Each lineProduct As nicProduct In nicMst.Products
@@ -504,16 +503,15 @@ Public Class nicProducts
                     Else
                         nicMst = mastersList(mst.NameU)
                     End If
-                    ' Stencils are keyed by document name and their masters by nicMaster.Name.
-                    ' SortedList.Add throws on a repeated master name, and the catch below then
-                    ' ends processing of the rest of this stencil.
+                    ' Stencils are keyed by document name and their masters by nicMaster.Name;
+                    ' a stencil read again sets its masters again.
                     If Not stencilsList.ContainsKey(stn.Name) Then
                         stencilMasters = New SortedList(Of String, nicMaster)
                         stencilMasters.Add(nicMst.Name, nicMst)
                         stencilsList.Add(stn.Name, stencilMasters)
                     Else
                         stencilMasters = stencilsList(stn.Name)
-                        stencilMasters.Add(nicMst.Name, nicMst)
+                        stencilMasters(nicMst.Name) = nicMst
                         stencilsList(stn.Name) = stencilMasters
                     End If
                 End If

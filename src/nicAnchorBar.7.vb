@@ -82,8 +82,10 @@ Partial Public Class nicAnchorBar
             col = column
         End Sub
         Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
-            ' Both items must have a subitem at this column.
-            Return [String].Compare(CType(x, ListViewItem).SubItems(col).Text, CType(y, ListViewItem).SubItems(col).Text)
+            ' Both items must have a subitem at this column. The result follows the list's Sorting.
+            Dim result As Integer = [String].Compare(CType(x, ListViewItem).SubItems(col).Text, CType(y, ListViewItem).SubItems(col).Text)
+            If CType(x, ListViewItem).ListView.Sorting = SortOrder.Descending Then Return -result
+            Return result
         End Function
     End Class
 

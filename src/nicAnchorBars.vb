@@ -47,7 +47,7 @@ Partial Public Class nicAnchorBar
                         If theDrawing.Items.Any(Function(x) x.UniqueID = CStr(childNode.Tag)) Then
                             treebeedItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(childNode.Tag))
                             If bContained Then treebeedItems.Add(treebeedItem)
-                            GetConnectedItems(node, bChildren, bContained, treebeedItems)
+                            GetConnectedItems(childNode, bChildren, bContained, treebeedItems)
 
                         End If
                     End If
@@ -68,7 +68,7 @@ Partial Public Class nicAnchorBar
                                 If theDrawing.Items.Any(Function(x) x.UniqueID = CStr(secondChildNode.Tag)) Then
                                     treebeedItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(secondChildNode.Tag))
                                     If bContained Then treebeedItems.Add(treebeedItem)
-                                    GetConnectedItems(node, bChildren, bContained, treebeedItems)
+                                    GetConnectedItems(secondChildNode, bChildren, bContained, treebeedItems)
 
                                 End If
                             End If

@@ -559,7 +559,7 @@ Namespace Microsoft.Office.Interop.Visio
 
         ''' <summary>
         ''' A persistent event with an action: visActCodeRunAddon (1) runs the add-on named by
-        ''' Target; "QueueMarkerEvent" queues TargetArgs with the document's ID.
+        ''' Target; "QueueMarkerEvent" queues TargetArgs with the document's index.
         ''' </summary>
         Public Function Add(ByVal EventCode As Short, ByVal Action As Short, ByVal Target As String, ByVal TargetArgs As String) As [Event]
             Return NewEvent(EventCode, Action, Target, TargetArgs, Nothing)
@@ -591,7 +591,7 @@ Namespace Microsoft.Office.Interop.Visio
 
         Private Sub RunAction(ByVal e As [Event])
             If e.Target = "QueueMarkerEvent" Then
-                Dim docPart = If(_doc IsNot Nothing, " /doc=" & _doc.ID.ToString(CultureInfo.InvariantCulture), "")
+                Dim docPart = If(_doc IsNot Nothing, " /doc=" & _doc.Index.ToString(CultureInfo.InvariantCulture), "")
                 _app.QueueMarkerEvent(e.TargetArgs & docPart)
             Else
                 _app.Addons.Item(e.Target).Run(e.TargetArgs)

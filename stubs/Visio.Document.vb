@@ -515,6 +515,7 @@ Namespace Microsoft.Office.Interop.Visio
             Application.Undo_Record(Sub()
                                         _shapes.Remove(shape)
                                         shape._deleted = True
+                                        Application.Selections_Remove(New List(Of Shape) From {shape})
                                     End Sub,
                                     Sub()
                                         shape._deleted = False

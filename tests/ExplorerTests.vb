@@ -105,10 +105,10 @@ Public Class ExplorerTests
         Dim row = bar.ListViewBOM.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(s) s.Text)
         Assert.Equal({"2", "CP-24-6A", "24 port Cat6A patch panel", "Copper", "Cat6A", "24 port Cat6A patch panel", "Nortavel"}, row.ToArray())
 
-        ' A click on a column sorts the rows by its text.
+        ' A click on a column sorts the rows by its text, each click in the other order.
         Dim columnClick = GetType(ListView).GetMethod("OnColumnClick", BindingFlags.Instance Or BindingFlags.NonPublic)
-        columnClick.Invoke(bar.ListViewBOM, {New ColumnClickEventArgs(0)})
-        Assert.Equal("1 PC-6A-1", Bill()(0))
+        columnClick.Invoke(bar.ListViewBOM, {New ColumnClickEventArgs(1)})
+        Assert.Equal({"1 PC-6A-1", "2 NR-42-68", "2 CP-24-6A"}, Bill())
         columnClick.Invoke(bar.ListViewBOM, {New ColumnClickEventArgs(1)})
         Assert.Equal({"2 CP-24-6A", "2 NR-42-68", "1 PC-6A-1"}, Bill())
 
@@ -181,6 +181,16 @@ Public Class ExplorerTests
         Assert.Equal({"TRUE", "TRUE"}, {Cell(cab, "User.HideAssetData"), Cell(pp2, "User.HideAssetData")})
         Assert.Equal({"TRUE", "FALSE"}, {Cell(cab, "User.DisplayAssetNumber"), Cell(pp2, "User.DisplayAssetNumber")})
         Assert.Equal({"FALSE", "TRUE"}, {Cell(cab, "User.DisplayPartNumber"), Cell(pp2, "User.DisplayPartNumber")})
+
+        ' On a page node the scope is the page's items, on the document node those of every page.
+        TestHost.Quietly(Sub()
+                             bar.tvwExplorer.SelectedNode = bar.tvwExplorer.Nodes(0).Nodes(0)
+                             bar.TXHideOnThisAndAllItemsWithinToolStripMenuItem.PerformClick()
+                             Assert.Equal({"TRUE", "TRUE", "TRUE", "FALSE", "FALSE"}, {Cell(cab, "User.HideText"), Cell(pp1, "User.HideText"), Cell(pp2, "User.HideText"), Cell(cord, "User.HideText"), Cell(cab2, "User.HideText")})
+                             bar.tvwExplorer.SelectedNode = bar.tvwExplorer.Nodes(0)
+                             bar.TXHideOnThisAndAllItemsWithinToolStripMenuItem.PerformClick()
+                         End Sub)
+        Assert.Equal("TRUE", Cell(cab2, "User.HideText"))
     End Sub
 
     <Fact>

@@ -76,6 +76,34 @@ Public Class ProductTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Each master keeps its own products; a range or product line lists those of all its masters,
+    ''' a frame's sub-shape product under its own range; a stencil of masters known already is read again.
+    ''' </summary>
+    <Fact>
+    Public Sub AddProductKeepsEachMastersProductsAndReadsAStencilAgain()
+        Using host As New TestHost()
+            Dim kit = IO.Path.Combine(IO.Path.GetTempPath(), "MineRoKit.vss")
+            Dim frame = "<Cell N=""Prop.PartNumber.Format"" F='""VF-4""'/>"
+            IO.File.WriteAllText(kit, IO.File.ReadAllText(TestHost.DataFile("Nortavel.vss")).Replace(frame, frame &
+                "<Shape><Cell N=""Prop.ProductLine"" F='""Voice Connectivity""'/><Cell N=""Prop.Range"" F='""Cat6A""'/><Cell N=""Prop.Quantity"" F=""1""/>" &
+                "<Cell N=""Prop.ProductDescription.Format"" F='""Cat6A insert""'/><Cell N=""Prop.PartNumber.Format"" F='""CI-6A""'/></Shape>"))
+            Dim products As New nicProducts()
+            TestHost.Quietly(Sub() products.AddProduct(host.App.Documents.OpenEx(kit, Visio.VisOpenSaveArgs.visOpenRO)))
+            Assert.Equal(2, products.ListOfMasters("Patch Panel").CountOfProducts)
+            Assert.Equal({"VF-4", "CI-6A"}, PartNumbers(products.ListOfMasters("Voice Frame").Products))
+            Assert.Equal({"CP-24-6A", "CP-48-6A", "PC-6A-1", "PC-6A-2", "CI-6A"}, PartNumbers(products.ListOfRanges("Cat6A")))
+            Assert.Equal({"VF-4", "VM-8"}, PartNumbers(products.ListOfRanges("VoiceLink")))
+            Assert.Equal({"VF-4", "CI-6A", "VM-8"}, PartNumbers(products.ListOfProductLines("Voice Connectivity")))
+
+            ' Its masters all came from the other stencil: it brings no product, so it is read each time.
+            Dim stencil = host.OpenStencil()
+            TestHost.Quietly(Sub() products.AddProduct(stencil))
+            TestHost.Quietly(Sub() products.AddProduct(stencil))
+            Assert.Equal(6, products.ListOfStencils("Nortavel.vss").Count)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub AddProductsReadsOnlyNortavelStencils()
         Using host As New TestHost()

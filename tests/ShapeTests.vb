@@ -119,6 +119,8 @@ Public Class ShapeTests
             b.Host.App.Undo()
             Assert.Equal(3, b.Page.Shapes.Count) ' the border, the cabinet and the panel
             Assert.Same(panel, Bench.GluedRows(cabinet).Values.Single())
+            ' The undone copies have left the window's selection too.
+            Assert.Equal(0, b.Window.Selection.Count)
         End Using
     End Sub
 
@@ -185,6 +187,24 @@ Public Class ShapeTests
         End Using
     End Sub
 
+    ''' <summary>The vendor's shapes (Prop.Manufacturer "Nortavel") compare a point with the next one; a frame stands upright.</summary>
+    <Fact>
+    Public Sub AddMoreFromARailsSecondLastPointAndMovingOnTheFrameReachTheNextPoint()
+        Using b As New Bench()
+            Dim cabinet = b.Drop("Cabinet", 3, 4)
+            Dim panel = b.Glued("Patch Panel", cabinet, 5)
+            b.Select(panel)
+            b.Marker(41, panel, "1")
+            Assert.Equal({4, 5}, Bench.GluedRows(cabinet).Keys.OrderBy(Function(r) r))
+
+            Dim frame = b.Drop("Voice Frame", 7, 4)
+            Dim voice = b.Glued("Voice Module", frame, 1)
+            b.Select(voice)
+            b.Marker(31, voice, "1")
+            Assert.Same(voice, Bench.GluedRows(frame)(1))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub AddProductsDropsTheChosenProductOnFreePoints()
         Using b As New Bench()
@@ -207,14 +227,14 @@ Public Class ShapeTests
             Assert.Equal("CP-48-6A", rows(3).Cells("Prop.PartNumber").ResultStr(""))
             Assert.Equal("CP-48-6A", rows(4).Cells("Prop.PartNumber").ResultStr(""))
 
-            ' Points nearer than 90% of the product's width (1.2 in) to the last one are passed over;
-            ' voice modules turn to their frame's orientation.
-            Dim frame = b.Drop("Voice Frame", 3, 7)
+            ' Points nearer in X than 90% of the product's width (1.2 in) to the last one are passed
+            ' over, so on the upright frame all but the first; voice modules turn to the frame.
+            Dim frame = b.Drop("Voice Frame", 7, 4)
             b.Marker(45, frame, args:="m:Voice Module")
             rows = Bench.GluedRows(frame)
-            Assert.Equal({0, 2}, rows.Keys.OrderBy(Function(r) r))
-            Assert.Equal("3", rows(2).Cells("Prop.Position").ResultStr(""))
-            Assert.Equal("-90 deg", rows(2).Cells("Angle").FormulaU)
+            Assert.Equal({0}, rows.Keys)
+            Assert.Equal("1", rows(0).Cells("Prop.Position").ResultStr(""))
+            Assert.Equal("-90 deg", rows(0).Cells("Angle").FormulaU)
         End Using
     End Sub
 

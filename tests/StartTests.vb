@@ -97,12 +97,41 @@ Public Class StartTests
         End Using
     End Sub
 
+    ''' <summary>Markers name the document by its index, which differs from its ID once a drawing has closed.</summary>
+    <Fact>
+    Public Sub MarkersReachTemplateDrawingsAfterAnotherClosedAndWhenReopened()
+        Using host As New TestHost()
+            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "MineRoReopened.vsd")
+            Dim doc = NewDrawing(host, False)
+            doc.SaveAs(file)
+            doc.Close()
+            Using answers As New DialogAnswerer(DialogResult.No)
+                doc = host.App.Documents.Add(TestHost.DataFile("Nortavel.vst"))
+                Assert.Contains(answers.Shown, Function(s) s.Contains("Do you want to open the MineRo Explorer window?"))
+            End Using
+            Dim stencil = host.OpenStencil()
+            Dim cabinet = doc.Pages(1).Drop(stencil.Masters("Cabinet"), 3, 4)
+            Dim panel = doc.Pages(1).Drop(stencil.Masters("Patch Panel"), 8, 1)
+            panel.Cells("Connections.X1").GlueTo(cabinet.Cells("Connections.X1"))
+            host.App.ActiveWindow.Select(panel, Visio.VisSelectArgs.visSelect)
+            Using New DialogAnswerer(prepare:=Sub(f) f.Controls.OfType(Of TextBox)().Single().Text = "1")
+                host.App.QueueMarkerEvent("/solution=NortavelIC /cmd=41 /doc=" & doc.Index & " /page=1 /shape=" & panel.NameID)
+            End Using
+            Assert.Equal(2, cabinet.FromConnects.Count)
+
+            Using New DialogAnswerer(DialogResult.No)
+                doc = host.App.Documents.OpenEx(file, 0)
+            End Using
+            Assert.NotNull(host.AddIn.AppEventSink.GetDrawing(doc))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ConfigureMarkerMakesTheDrawingReopenWithTheDocument()
         Using host As New TestHost()
             Dim doc = host.App.Documents.Add("")
             Using New DialogAnswerer(DialogResult.No)
-                host.App.QueueMarkerEvent("/solution=NortavelIC /cmd=101 /doc=" & doc.ID)
+                host.App.QueueMarkerEvent("/solution=NortavelIC /cmd=101 /doc=" & doc.Index)
             End Using
             Assert.NotNull(host.AddIn.AppEventSink.GetDrawing(doc))
             Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "MineRoConfigured.vsd")
