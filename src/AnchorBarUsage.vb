@@ -22,19 +22,29 @@ Friend Module AnchorBarUsage
 
     ''' <summary>
     ''' Shows the form frameless inside the window's client area and filling it, so that the
-    ''' window's Visible property shows and hides the panel.
+    ''' window's Visible property shows and hides the panel. A window of this process (the
+    ''' stand-in's) takes the form as a control; Visio's is a native window, which the form is
+    ''' parented to with user32 and sized to.
     ''' </summary>
     Sub AddFormToAnchorWindow(window As Visio.Window, form As Form)
-        ' The window's client area is the control behind its handle.
-        Dim clientArea As Control = Control.FromHandle(New IntPtr(window.WindowHandle32))
-        If clientArea Is Nothing Then
-            Throw New InvalidOperationException("The anchor window """ & window.Caption & """ has no client area to host the panel.")
-        End If
+        Dim handle As New IntPtr(window.WindowHandle32)
+        Dim clientArea As Control = Control.FromHandle(handle)
         form.TopLevel = False
         form.FormBorderStyle = FormBorderStyle.None
-        form.Dock = DockStyle.Fill
-        clientArea.Controls.Add(form)
+        If clientArea Is Nothing Then
+            ' A client rectangle starts at 0,0, so its right and bottom land in Width and Height.
+            Dim area As Rectangle
+            SetParent(form.Handle, handle)
+            GetClientRect(handle, area)
+            form.SetBounds(0, 0, area.Width, area.Height)
+        Else
+            form.Dock = DockStyle.Fill
+            clientArea.Controls.Add(form)
+        End If
         form.Show()
     End Sub
+
+    Private Declare Function SetParent Lib "user32" (ByVal hWndChild As IntPtr, ByVal hWndNewParent As IntPtr) As IntPtr
+    Private Declare Function GetClientRect Lib "user32" (ByVal hWnd As IntPtr, ByRef lpRect As Rectangle) As Boolean
 
 End Module

@@ -521,18 +521,9 @@ Partial Public Class nicAnchorBar
                     trvExplorer.Invoke(New AddNodeDelegate(AddressOf parentNode.Nodes.Add), New Object() {itemNode})
                 Next
 
-                ' Every item node that holds children has them put in order.
-                Dim parentNodes As New List(Of TreeNode)
-                Dim pendingNodes As New Queue(Of TreeNode)(pageNode.Nodes.Cast(Of TreeNode))
-                While pendingNodes.Count > 0
-                    Dim itemNode As TreeNode = pendingNodes.Dequeue
-                    If itemNode.Nodes.Count > 0 Then parentNodes.Add(itemNode)
-                    For Each childNode As TreeNode In itemNode.Nodes
-                        pendingNodes.Enqueue(childNode)
-                    Next
-                End While
-                For Each itemNode As TreeNode In parentNodes
-                    trvExplorer.Invoke(New ReorderDelegate(AddressOf reorderChildren), New Object() {itemNode, False})
+                ' Each item node has its children put in order, and theirs in turn.
+                For Each itemNode As TreeNode In pageNode.Nodes
+                    trvExplorer.Invoke(New ReorderDelegate(AddressOf reorderChildren), New Object() {itemNode, True})
                 Next
                 If workerPage Is activePage Then trvExplorer.Invoke(New ExpandDelegate(AddressOf pageNode.Expand))
             Next

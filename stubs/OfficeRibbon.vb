@@ -9,15 +9,11 @@ Namespace Microsoft.Office.Core
 
     ''' <summary>The loaded ribbon, handed to the onLoad callback.</summary>
     Public Interface IRibbonUI
-        Sub Invalidate()
-        Sub InvalidateControl(ByVal ControlID As String)
     End Interface
 
     ''' <summary>The control a callback is called for.</summary>
     Public Interface IRibbonControl
         ReadOnly Property Id() As String
-        ReadOnly Property Tag() As String
-        ReadOnly Property Context() As Object
     End Interface
 
 End Namespace
@@ -34,9 +30,6 @@ Namespace Microsoft.Office.Core
 
         Private ReadOnly _owner As IRibbonExtensibility
         Private ReadOnly _buttons As New List(Of RibbonButton)
-
-        ''' <summary>Raised when Invalidate asks the callbacks again.</summary>
-        Public Event Invalidated As EventHandler
 
         Public Sub New(ByVal owner As IRibbonExtensibility, Optional ByVal ribbonId As String = "Microsoft.Visio.Drawing")
             _owner = owner
@@ -65,14 +58,6 @@ Namespace Microsoft.Office.Core
             If method Is Nothing Then Throw New MissingMethodException(_owner.GetType().Name, name)
             Return method.Invoke(_owner, args)
         End Function
-
-        Public Sub Invalidate() Implements IRibbonUI.Invalidate
-            RaiseEvent Invalidated(Me, EventArgs.Empty)
-        End Sub
-
-        Public Sub InvalidateControl(ByVal ControlID As String) Implements IRibbonUI.InvalidateControl
-            RaiseEvent Invalidated(Me, EventArgs.Empty)
-        End Sub
     End Class
 
     ''' <summary>A button of the customUI: its id, its callbacks, and what they answer.</summary>
@@ -94,18 +79,6 @@ Namespace Microsoft.Office.Core
         Public ReadOnly Property Id() As String Implements IRibbonControl.Id
             Get
                 Return Attr("id")
-            End Get
-        End Property
-
-        Public ReadOnly Property Tag() As String Implements IRibbonControl.Tag
-            Get
-                Return If(Attr("tag"), "")
-            End Get
-        End Property
-
-        Public ReadOnly Property Context() As Object Implements IRibbonControl.Context
-            Get
-                Return _host
             End Get
         End Property
 

@@ -544,12 +544,6 @@ Namespace Microsoft.Office.Interop.Visio
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(ByVal lIndex As Integer) As [Event]
-            Get
-                Return List(lIndex - 1)
-            End Get
-        End Property
-
         ''' <summary>Advises a sink of an event code; VisEventProc is called for each such event.</summary>
         Public Function AddAdvise(ByVal EventCode As Short, ByVal SinkIUnkOrIDisp As Object, ByVal IIDSink As String, ByVal TargetArgs As String) As [Event]
             Dim sink = TryCast(SinkIUnkOrIDisp, IVisEventProc)
@@ -654,12 +648,6 @@ Namespace Microsoft.Office.Interop.Visio
             End Get
         End Property
 
-        Public ReadOnly Property Persistent() As Short
-            Get
-                Return If(Sink Is Nothing, CShort(-1), CShort(0))
-            End Get
-        End Property
-
         Public Property Enabled() As Short
             Get
                 Return If(_enabled, CShort(-1), CShort(0))
@@ -683,12 +671,6 @@ Namespace Microsoft.Office.Interop.Visio
         Friend Sub New(ByVal app As Application)
             _list.Add(New Addon("VisRpt"))
         End Sub
-
-        Public ReadOnly Property Count() As Short
-            Get
-                Return CShort(_list.Count)
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(ByVal NameOrIndex As Object) As Addon
             Get
@@ -719,12 +701,6 @@ Namespace Microsoft.Office.Interop.Visio
         End Sub
 
         Public ReadOnly Property NameU() As String
-            Get
-                Return _name
-            End Get
-        End Property
-
-        Public ReadOnly Property Name() As String
             Get
                 Return _name
             End Get

@@ -17,12 +17,6 @@ Namespace Microsoft.Office.Interop.Visio
             _app = app
         End Sub
 
-        Public ReadOnly Property Count() As Short
-            Get
-                Return CShort(List.Count)
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(ByVal NameOrIndex As Object) As Document
             Get
                 If TypeOf NameOrIndex Is String AndAlso Not IsNumeric(NameOrIndex) Then
@@ -34,12 +28,6 @@ Namespace Microsoft.Office.Interop.Visio
                 Dim i = CInt(NameOrIndex)
                 If i < 1 OrElse i > List.Count Then Throw New COMException("Invalid document identifier.", &H86DB0839)
                 Return List(i - 1)
-            End Get
-        End Property
-
-        Public ReadOnly Property ItemU(ByVal NameOrIndex As Object) As Document
-            Get
-                Return Item(NameOrIndex)
             End Get
         End Property
 
@@ -67,17 +55,12 @@ Namespace Microsoft.Office.Interop.Visio
             Return doc
         End Function
 
-        Public Function Open(ByVal FileName As String) As Document
-            Return OpenEx(FileName, 0)
-        End Function
-
         ''' <summary>Opens a file of the stand-in's format; visOpenDocked docks a stencil in the active window.</summary>
         Public Function OpenEx(ByVal FileName As String, ByVal Flags As Short) As Document
             Dim path = ResolvePath(FileName)
             Dim open = List.FirstOrDefault(Function(x) String.Equals(x.FullName, path, StringComparison.OrdinalIgnoreCase))
             If open IsNot Nothing Then Return open
             Dim doc = VisioFile.Load(_app, path)
-            doc._readOnly = (Flags And VisOpenSaveArgs.visOpenRO) <> 0
             Register(doc)
             _app.DocumentAdded(doc, VisEventCodes.visEvtCodeDocOpen)
             If doc._type = 2 AndAlso (Flags And VisOpenSaveArgs.visOpenDocked) <> 0 AndAlso _app.ActiveWindow IsNot Nothing Then
@@ -113,7 +96,6 @@ Namespace Microsoft.Office.Interop.Visio
         Private _name As String
         Private _path As String
         Friend _type As Short
-        Friend _readOnly As Boolean
         Friend _closed As Boolean
         Private _title As String = ""
         Private _company As String = ""
@@ -129,7 +111,7 @@ Namespace Microsoft.Office.Interop.Visio
             _type = type
             _pages = New Pages(Me)
             _masters = New Masters(Me)
-            _sheet = New Shape() With {._app = app, ._document = Me, ._type = 6}
+            _sheet = New Shape() With {._app = app, ._document = Me}
             _events = New EventList(app, Me)
         End Sub
 
@@ -162,12 +144,6 @@ Namespace Microsoft.Office.Interop.Visio
             End Get
         End Property
 
-        Public ReadOnly Property Path() As String
-            Get
-                Return If(_path.Length = 0, "", _path & System.IO.Path.DirectorySeparatorChar)
-            End Get
-        End Property
-
         Public ReadOnly Property FullName() As String
             Get
                 Return If(_path.Length = 0, _name, System.IO.Path.Combine(_path, _name))
@@ -195,12 +171,6 @@ Namespace Microsoft.Office.Interop.Visio
         Public ReadOnly Property Type() As Short
             Get
                 Return _type
-            End Get
-        End Property
-
-        Public ReadOnly Property [ReadOnly]() As Short
-            Get
-                Return If(_readOnly, CShort(-1), CShort(0))
             End Get
         End Property
 
@@ -256,12 +226,6 @@ Namespace Microsoft.Office.Interop.Visio
             _app.Fire(VisEventCodes.visEvtCodeDocSaveAs, Me, Me, Me)
             Return 0
         End Function
-
-        Public Sub Save()
-            If _path.Length = 0 Then Throw New COMException("The document has no file yet: use SaveAs.", &H86DB03E8)
-            VisioFile.Save(Me, FullName)
-            _app.Fire(VisEventCodes.visEvtCodeDocSave, Me, Me, Me)
-        End Sub
 
         Public Overrides Function ToString() As String
             Return _name
@@ -350,7 +314,7 @@ Namespace Microsoft.Office.Interop.Visio
             _doc = doc
             _id = id
             _name = name
-            _sheet = New Shape() With {._app = doc.Application, ._document = doc, ._page = Me, ._type = 1}
+            _sheet = New Shape() With {._app = doc.Application, ._document = doc, ._page = Me}
         End Sub
 
         Public ReadOnly Property Application() As Application
@@ -388,15 +352,6 @@ Namespace Microsoft.Office.Interop.Visio
                 _name = value
                 _doc.Application.Undo_Record(Sub() _name = old, Sub() _name = value)
                 _doc.Application.Fire(VisEventCodes.visEvtMod + VisEventCodes.visEvtPage, Me, Me, _doc)
-            End Set
-        End Property
-
-        Public Property NameU() As String
-            Get
-                Return Name
-            End Get
-            Set(ByVal value As String)
-                Name = value
             End Set
         End Property
 
@@ -600,12 +555,6 @@ Namespace Microsoft.Office.Interop.Visio
             _doc = doc
         End Sub
 
-        Public ReadOnly Property Count() As Short
-            Get
-                Return CShort(List.Count)
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(ByVal NameOrIndex As Object) As Master
             Get
                 Dim m As Master
@@ -623,12 +572,6 @@ Namespace Microsoft.Office.Interop.Visio
         Public ReadOnly Property ItemU(ByVal NameUOrIndex As Object) As Master
             Get
                 Return Item(NameUOrIndex)
-            End Get
-        End Property
-
-        Public ReadOnly Property ItemFromID(ByVal nID As Integer) As Master
-            Get
-                Return List.First(Function(x) x.ID = nID)
             End Get
         End Property
 
@@ -680,12 +623,6 @@ Namespace Microsoft.Office.Interop.Visio
         Public ReadOnly Property Document() As Document
             Get
                 Return _doc
-            End Get
-        End Property
-
-        Public ReadOnly Property ID() As Integer
-            Get
-                Return _id
             End Get
         End Property
 
@@ -793,12 +730,6 @@ Namespace Microsoft.Office.Interop.Visio
     Public Class Colors
         Private Shared ReadOnly Table As Integer() = {&H0, &HFFFFFF, &HFF0000, &HFF00, &HFF, &HFFFF00, &HFF00FF, &HFFFF}
 
-        Public ReadOnly Property Count() As Short
-            Get
-                Return CShort(Table.Length)
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(ByVal lIndex As Short) As Color
             Get
                 Return New Color(Table(lIndex))
@@ -880,15 +811,6 @@ Namespace Microsoft.Office.Interop.Visio
         Public ReadOnly Property ItemU(ByVal NameUOrIndex As Object) As Shape
             Get
                 Return Item(NameUOrIndex)
-            End Get
-        End Property
-
-        Public ReadOnly Property ItemFromID(ByVal nID As Integer) As Shape
-            Get
-                Dim scope As IEnumerable(Of Shape) = If(_page IsNot Nothing, _page.AllShapes(), _list)
-                Dim s = scope.FirstOrDefault(Function(x) x.ID = nID)
-                If s Is Nothing Then Throw New COMException("Invalid shape identifier.", &H86DB0839)
-                Return s
             End Get
         End Property
 

@@ -1,7 +1,7 @@
 ' Stand-in for Visio's formula engine (Microsoft.Office.Interop.Visio): a small evaluator for the
 ' formulas the add-in writes and reads: strings, numbers with units, booleans, cell references
 ' (local and Sheet.n!Cell), arithmetic, "&", comparisons and a few functions (INDEX, LOOKUP,
-' SHAPETEXT, IF, GUARD, STRSAME, NOT, AND, OR, LEN, INT, ABS).
+' SHAPETEXT, IF, STRSAME, NOT).
 Imports System.Globalization
 Imports System.Runtime.InteropServices
 
@@ -257,22 +257,10 @@ Namespace Microsoft.Office.Interop.Visio
                     Return ToText(args(0))
                 Case "IF"
                     Return If(ToBoolean(args(0)), args(1), If(args.Count > 2, args(2), False))
-                Case "GUARD"
-                    Return args(0)
                 Case "STRSAME"
                     Return String.Equals(ToText(args(0)), ToText(args(1)), If(args.Count > 2 AndAlso ToBoolean(args(2)), StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal))
                 Case "NOT"
                     Return Not ToBoolean(args(0))
-                Case "AND"
-                    Return args.All(Function(a) ToBoolean(a))
-                Case "OR"
-                    Return args.Any(Function(a) ToBoolean(a))
-                Case "LEN"
-                    Return CDbl(ToText(args(0)).Length)
-                Case "INT"
-                    Return Math.Floor(ToNumber(args(0)))
-                Case "ABS"
-                    Return Math.Abs(ToNumber(args(0)))
             End Select
             ' Functions with effects (QUEUEMARKEREVENT, RUNADDON, SETF, ...) act only when an action
             ' runs; read as a value they give 0, as Visio shows them.

@@ -35,24 +35,9 @@ Namespace Microsoft.Office.Interop.Visio
             Next
             If ribbon IsNot Nothing Then
                 _ribbon = New RibbonHost(ribbon)
-                AddHandler _ribbon.Invalidated, Sub() BuildRibbon()
                 BuildRibbon()
             End If
         End Sub
-
-        ''' <summary>The ribbon as the host plays it (Nothing without an add-in ribbon).</summary>
-        Public ReadOnly Property Ribbon() As RibbonHost
-            Get
-                Return _ribbon
-            End Get
-        End Property
-
-        ''' <summary>The ribbon's buttons as the window shows them.</summary>
-        Public ReadOnly Property RibbonBar() As ToolStrip
-            Get
-                Return _ribbonBar
-            End Get
-        End Property
 
         Private Sub BuildRibbon()
             _ribbonBar.Items.Clear()

@@ -17,7 +17,6 @@ Namespace Microsoft.Office.Interop.Visio
         Friend _text As String = ""
         Friend _guid As String = ""
         Friend _oneD As Boolean
-        Friend _type As Short = 3
         Friend _master As Master
         Friend _deleted As Boolean
         Private _gluing As Boolean
@@ -60,12 +59,6 @@ Namespace Microsoft.Office.Interop.Visio
         Public ReadOnly Property ContainingMaster() As Master
             Get
                 Return _ownerMaster
-            End Get
-        End Property
-
-        Public ReadOnly Property ContainingShape() As Shape
-            Get
-                Return _parentShape
             End Get
         End Property
 
@@ -141,12 +134,6 @@ Namespace Microsoft.Office.Interop.Visio
             Set(ByVal value As Integer)
                 _oneD = value <> 0
             End Set
-        End Property
-
-        Public ReadOnly Property Type() As Short
-            Get
-                Return _type
-            End Get
         End Property
 
         ''' <summary>visStatNormal (0), or visStatDeleted (8) once the shape is deleted.</summary>
@@ -412,7 +399,6 @@ Namespace Microsoft.Office.Interop.Visio
         Friend Sub CopySheetFrom(ByVal other As IVShape)
             _text = other._text
             _oneD = other._oneD
-            _type = other._type
             For Each pair In other._sections
                 Dim section As New SheetSection()
                 _sections(pair.Key) = section
@@ -463,17 +449,6 @@ Namespace Microsoft.Office.Interop.Visio
                 xPage = x
                 yPage = y
             End If
-        End Sub
-
-        ''' <summary>A point of the page in the shape's local coordinates.</summary>
-        Public Sub XYFromPage(ByVal xPage As Double, ByVal yPage As Double, ByRef xLocal As Double, ByRef yLocal As Double)
-            Dim x = xPage, y = yPage
-            If _parentShape IsNot Nothing Then _parentShape.XYFromPage(xPage, yPage, x, y)
-            Dim a = Num("Angle")
-            Dim dx = x - Num("PinX")
-            Dim dy = y - Num("PinY")
-            xLocal = Num("LocPinX") + dx * Math.Cos(-a) - dy * Math.Sin(-a)
-            yLocal = Num("LocPinY") + dx * Math.Sin(-a) + dy * Math.Cos(-a)
         End Sub
 
         ''' <summary>The extents of the shape on the page (visBBoxExtents).</summary>
@@ -699,17 +674,6 @@ Namespace Microsoft.Office.Interop.Visio
             End Get
         End Property
 
-        Public ReadOnly Property Document() As Document
-            Get
-                Return _from.Document
-            End Get
-        End Property
-
-        Public ReadOnly Property Application() As Application
-            Get
-                Return _from.Application
-            End Get
-        End Property
     End Class
 
     ''' <summary>A list of glue (1-based), as Shape.Connects and the connection events give it.</summary>
@@ -740,24 +704,6 @@ Namespace Microsoft.Office.Interop.Visio
         Public ReadOnly Property FromSheet() As Shape
             Get
                 Return If(_list.Count > 0, _list(0).FromSheet, _owner)
-            End Get
-        End Property
-
-        Public ReadOnly Property ToSheet() As Shape
-            Get
-                Return If(_list.Count > 0, _list(0).ToSheet, Nothing)
-            End Get
-        End Property
-
-        Public ReadOnly Property Document() As Document
-            Get
-                Return _owner.Document
-            End Get
-        End Property
-
-        Public ReadOnly Property Application() As Application
-            Get
-                Return _owner.Application
             End Get
         End Property
 
@@ -889,12 +835,6 @@ Namespace Microsoft.Office.Interop.Visio
         Friend Sub New(ByVal page As Page)
             _page = page
         End Sub
-
-        Public ReadOnly Property Count() As Short
-            Get
-                Return CShort(_page._layers.Count)
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(ByVal Index As Object) As Layer
             Get

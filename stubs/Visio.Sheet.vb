@@ -57,12 +57,6 @@ Namespace Microsoft.Office.Interop.Visio
             End Get
         End Property
 
-        Public ReadOnly Property Column() As Short
-            Get
-                Return ColumnIndex
-            End Get
-        End Property
-
         Public Property RowName() As String
             Get
                 Return SheetRow.Name
@@ -88,12 +82,6 @@ Namespace Microsoft.Office.Interop.Visio
             End Get
         End Property
 
-        Public ReadOnly Property LocalName() As String
-            Get
-                Return Name
-            End Get
-        End Property
-
         ''' <summary>The formula as written, with its leading "=" when it was given one.</summary>
         Public Property FormulaU() As String
             Get
@@ -114,15 +102,6 @@ Namespace Microsoft.Office.Interop.Visio
         End Property
 
         Public Property FormulaForceU() As String
-            Get
-                Return FormulaU
-            End Get
-            Set(ByVal value As String)
-                FormulaU = value
-            End Set
-        End Property
-
-        Public Property FormulaForce() As String
             Get
                 Return FormulaU
             End Get
@@ -167,31 +146,6 @@ Namespace Microsoft.Office.Interop.Visio
             End Set
         End Property
 
-        Public Property ResultIUForce() As Double
-            Get
-                Return ResultIU
-            End Get
-            Set(ByVal value As Double)
-                ResultIU = value
-            End Set
-        End Property
-
-        Public Property Result(ByVal UnitsNameOrCode As Object) As Double
-            Get
-                Return VisioFormula.FromInternal(ResultIU, UnitsNameOrCode)
-            End Get
-            Set(ByVal value As Double)
-                FormulaU = VisioFormula.FormatNumber(VisioFormula.ToInternal(value, UnitsNameOrCode))
-            End Set
-        End Property
-
-        Public ReadOnly Property ResultInt(ByVal UnitsNameOrCode As Object, ByVal fRound As Short) As Integer
-            Get
-                Dim d = Result(UnitsNameOrCode)
-                Return CInt(If(fRound <> 0, Math.Round(d), Math.Truncate(d)))
-            End Get
-        End Property
-
         ''' <summary>The result as text: a string as it is, a number in the given units.</summary>
         Public ReadOnly Property ResultStr(ByVal UnitsNameOrCode As Object) As String
             Get
@@ -212,11 +166,6 @@ Namespace Microsoft.Office.Interop.Visio
             _shape.Application.RunOperation(Sub() _shape.GlueCellTo(Me, CellObject))
         End Sub
 
-        Public ReadOnly Property ContainingPageID() As Integer
-            Get
-                Return _shape.ContainingPageID
-            End Get
-        End Property
     End Class
 
     ''' <summary>Maps universal cell names to sections, rows and columns, and back.</summary>

@@ -107,12 +107,6 @@ Namespace Microsoft.Office.Interop.Visio
             _id = id
         End Sub
 
-        Public ReadOnly Property Application() As Application
-            Get
-                Return _app
-            End Get
-        End Property
-
         Public ReadOnly Property ID() As Integer
             Get
                 Return _id
@@ -251,14 +245,6 @@ Namespace Microsoft.Office.Interop.Visio
             ScrollViewTo(w / 2, h / 2)
         End Sub
 
-        Public Sub Activate()
-            _app.ActivateWindow(Me)
-        End Sub
-
-        Public Sub Close()
-            _app.CloseWindow(Me)
-        End Sub
-
         Friend Sub Closed()
             If _client IsNot Nothing Then _client.Dispose()
             _client = Nothing
@@ -323,12 +309,6 @@ Namespace Microsoft.Office.Interop.Visio
             _app.Fire(VisEventCodes.visEvtCodeWinSelChange, _app, Me, _doc)
         End Sub
 
-        Public Sub SelectAll()
-            _selected.Clear()
-            If _page IsNot Nothing Then _selected.AddRange(_page._shapes)
-            _app.Fire(VisEventCodes.visEvtCodeWinSelChange, _app, Me, _doc)
-        End Sub
-
         Friend Sub Unselect(ByVal shapes As List(Of Shape))
             _selected.RemoveAll(Function(s) shapes.Contains(s))
         End Sub
@@ -354,21 +334,9 @@ Namespace Microsoft.Office.Interop.Visio
             _list = New List(Of Shape)(shapes)
         End Sub
 
-        Public ReadOnly Property Application() As Application
-            Get
-                Return _app
-            End Get
-        End Property
-
         Public ReadOnly Property Count() As Integer
             Get
                 Return _list.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal Index As Integer) As Shape
-            Get
-                Return _list(Index - 1)
             End Get
         End Property
 
@@ -413,15 +381,6 @@ Namespace Microsoft.Office.Interop.Visio
             If corners.Count = 0 Then Throw New COMException("The selection is empty.", &H86DB0898)
             lpr8Left = corners.Min(Function(p) p.Key) : lpr8Right = corners.Max(Function(p) p.Key)
             lpr8Bottom = corners.Min(Function(p) p.Value) : lpr8Top = corners.Max(Function(p) p.Value)
-        End Sub
-
-        Public Sub [Select](ByVal SheetObject As Shape, ByVal SelectAction As Short)
-            If (SelectAction And VisSelectArgs.visDeselectAll) <> 0 Then _list.Clear()
-            If (SelectAction And &HFF) = VisSelectArgs.visDeselect Then
-                _list.Remove(SheetObject)
-            ElseIf Not _list.Contains(SheetObject) Then
-                _list.Add(SheetObject)
-            End If
         End Sub
 
         ''' <summary>Deletes the selected shapes (BeforeSelectionDelete first).</summary>

@@ -3,7 +3,6 @@
 Namespace Microsoft.Office.Interop.Visio
 
     Public Enum VisBoundingBoxArgs
-        visBBoxUprightWH = &H1
         visBBoxExtents = &H4
     End Enum
 
@@ -68,11 +67,8 @@ Namespace Microsoft.Office.Interop.Visio
         ' Shape Transform section
         visXFormPinX = 0
         visXFormPinY = 1
-        visXFormWidth = 2
-        visXFormHeight = 3
         visXFormLocPinX = 4
         visXFormLocPinY = 5
-        visXFormAngle = 6
     End Enum
 
     Public Enum VisEventCodes
@@ -106,14 +102,11 @@ Namespace Microsoft.Office.Interop.Visio
 
     Public Enum VisExistsFlags
         visExistsAnywhere = 0
-        visExistsLocally = 1
     End Enum
 
     Public Enum VisOpenSaveArgs
-        visOpenCopy = 1
         visOpenRO = 2
         visOpenDocked = 4
-        visOpenHidden = 64
     End Enum
 
     Public Enum VisPageTypes
@@ -123,9 +116,7 @@ Namespace Microsoft.Office.Interop.Visio
     End Enum
 
     Public Enum VisRowIndices
-        visRowFirst = 0
         visRowXFormOut = 1
-        visRowLine = 2
         visRowXForm1D = 4
     End Enum
 
@@ -158,20 +149,10 @@ Namespace Microsoft.Office.Interop.Visio
     Public Enum VisUniqueIDArgs
         visGetGUID = 0
         visGetOrMakeGUID = 1
-        visDeleteGUID = 2
-    End Enum
-
-    Public Enum VisUnitCodes
-        visNumber = 32
-        visInches = 65
-        visDegrees = 81
-        visNoCast = 252
     End Enum
 
     Public Enum VisWindowStates
         visWSDockedRight = &H4
-        visWSFloating = &H10
-        visWSAnchorRight = &H80
         visWSVisible = &H8000000
     End Enum
 
@@ -181,7 +162,6 @@ Namespace Microsoft.Office.Interop.Visio
 
     Public Enum VisWinTypes
         visDrawing = 1
-        visStencil = 2
         visDockedStencilBuiltIn = 7
         visAnchorBarAddon = 10
     End Enum

@@ -9,17 +9,8 @@ Namespace Microsoft.VisualStudio.Tools.Applications.Runtime
     Public NotInheritable Class StartupObjectAttribute
         Inherits Attribute
 
-        Private ReadOnly _index As Integer
-
         Public Sub New(ByVal index As Integer)
-            _index = index
         End Sub
-
-        Public ReadOnly Property Index() As Integer
-            Get
-                Return _index
-            End Get
-        End Property
     End Class
 
     ''' <summary>The values an add-in keeps between sessions, by member name.</summary>
@@ -60,24 +51,14 @@ Namespace Microsoft.VisualStudio.Tools.Applications.Runtime
                 End If
             Next
         End Sub
-
-        ''' <summary>Sets the value kept for a cached member.</summary>
-        Public Sub SetCachedValue(ByVal memberName As String, ByVal value As Object)
-            _cached(memberName) = value
-        End Sub
     End Class
 
 End Namespace
 
 Namespace Microsoft.Office.Tools
 
-    ''' <summary>What VSTO hands the add-in's constructor; it makes the ribbon factory.</summary>
+    ''' <summary>What VSTO hands the add-in's constructor.</summary>
     Public Class Factory
-        Private ReadOnly _ribbonFactory As New Ribbon.RibbonFactory()
-
-        Public Function GetRibbonFactory() As Ribbon.RibbonFactory
-            Return _ribbonFactory
-        End Function
     End Class
 
     ''' <summary>
@@ -87,34 +68,15 @@ Namespace Microsoft.Office.Tools
     Public MustInherit Class AddInBase
         Implements IDisposable
 
-        Private ReadOnly _factory As Factory
         Private ReadOnly _serviceProvider As IServiceProvider
-        Private ReadOnly _primaryCookie As String
-        Private ReadOnly _identifier As String
         Private ReadOnly _dataHost As New Global.Microsoft.VisualStudio.Tools.Applications.Runtime.CachedDataHost()
-        Private _initializing As Integer
 
         Public Event Startup As EventHandler
         Public Event Shutdown As EventHandler
 
         Protected Sub New(ByVal factory As Factory, ByVal serviceProvider As IServiceProvider, ByVal primaryCookie As String, ByVal identifier As String)
-            _factory = factory
             _serviceProvider = serviceProvider
-            _primaryCookie = primaryCookie
-            _identifier = identifier
         End Sub
-
-        Public ReadOnly Property Identifier() As String
-            Get
-                Return _identifier
-            End Get
-        End Property
-
-        Public ReadOnly Property IsInitializing() As Boolean
-            Get
-                Return _initializing > 0
-            End Get
-        End Property
 
         Protected ReadOnly Property DataHost() As Global.Microsoft.VisualStudio.Tools.Applications.Runtime.CachedDataHost
             Get
@@ -136,11 +98,9 @@ Namespace Microsoft.Office.Tools
         End Function
 
         Protected Sub BeginInit()
-            _initializing += 1
         End Sub
 
         Protected Sub EndInit()
-            _initializing -= 1
         End Sub
 
         Protected Overridable Sub OnStartup()
@@ -199,17 +159,8 @@ Namespace Microsoft.Office.Tools.Ribbon
 
     ''' <summary>The add-in's designer ribbons; this add-in serves its ribbon as XML instead.</summary>
     Public Class RibbonCollectionBase
-        Private ReadOnly _factory As RibbonFactory
-
         Protected Sub New(ByVal factory As RibbonFactory)
-            _factory = factory
         End Sub
-
-        Public ReadOnly Property Factory() As RibbonFactory
-            Get
-                Return _factory
-            End Get
-        End Property
     End Class
 
 End Namespace

@@ -240,20 +240,26 @@ Public Class ShapeTests
 
     <Fact>
     Public Sub ShowConnectionsSelectsTheGluedShapesAndCountryFollowsTheDefault()
-        Using b As New Bench()
-            Dim cabinet = b.Drop("Cabinet", 3, 4)
-            Dim panel = b.Glued("Patch Panel", cabinet, 1)
-            Dim cord = b.Drop("Patch Cord")
-            cord.Cells("BeginX").GlueTo(cabinet.Cells("Connections.X2"))
-            b.Drop("Patch Panel")
-            b.Select(cabinet)
-            b.Marker(21, cabinet)
-            Assert.Equal({cord.Name, panel.Name}, b.Window.Selection.Cast(Of Visio.Shape)().Select(Function(s) s.Name).OrderBy(Function(n) n))
+        Dim saved = Global.MineRo.MySettings.Default.DefaultCountry
+        Try
+            Using b As New Bench()
+                Dim cabinet = b.Drop("Cabinet", 3, 4)
+                Dim panel = b.Glued("Patch Panel", cabinet, 1)
+                Dim cord = b.Drop("Patch Cord")
+                cord.Cells("BeginX").GlueTo(cabinet.Cells("Connections.X2"))
+                b.Drop("Patch Panel")
+                b.Select(cabinet)
+                b.Marker(21, cabinet)
+                Assert.Equal({cord.Name, panel.Name}, b.Window.Selection.Cast(Of Visio.Shape)().Select(Function(s) s.Name).OrderBy(Function(n) n))
 
-            Global.MineRo.MySettings.Default.DefaultCountry = "FR"
-            b.Marker(61, cabinet)
-            Assert.Equal("FR", b.Doc.DocumentSheet.Cells("User.Country").ResultStr(""))
-        End Using
+                Global.MineRo.MySettings.Default.DefaultCountry = "FR"
+                b.Marker(61, cabinet)
+                Assert.Equal("FR", b.Doc.DocumentSheet.Cells("User.Country").ResultStr(""))
+            End Using
+        Finally
+            Global.MineRo.MySettings.Default.DefaultCountry = saved
+            Global.MineRo.MySettings.Default.Save()
+        End Try
     End Sub
 
     ''' <summary>Ranges nest; an End without a Begin is ignored. A new page shows whether events are handled.</summary>

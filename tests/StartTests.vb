@@ -77,24 +77,30 @@ Public Class StartTests
 
     <Fact>
     Public Sub DocumentCreatedMarkerMakesTheDrawingAndClosingTheLastOneUnadvises()
-        Using host As New TestHost()
-            Global.MineRo.MySettings.Default.DefaultCountry = "DE"
-            Dim doc As Visio.Document
-            Using answers As New DialogAnswerer(DialogResult.No)
-                doc = host.App.Documents.Add(TestHost.DataFile("Nortavel.vst"))
-                Assert.Contains(answers.Shown, Function(s) s.Contains("Do you want to open the MineRo Explorer window?"))
-            End Using
-            Dim drawing = host.AddIn.AppEventSink.GetDrawing(doc)
-            Assert.NotNull(drawing)
-            Assert.Null(drawing.AnchorBar())
-            Assert.Equal("DE", doc.DocumentSheet.Cells("User.Country").ResultStr(""))
-            Assert.Contains(doc.EventList.Cast(Of Visio.Event)(), Function(e) e.EventCode = -32704)
-            Assert.True(host.App.EventList.Count > 1)
+        Dim saved = Global.MineRo.MySettings.Default.DefaultCountry
+        Try
+            Using host As New TestHost()
+                Global.MineRo.MySettings.Default.DefaultCountry = "DE"
+                Dim doc As Visio.Document
+                Using answers As New DialogAnswerer(DialogResult.No)
+                    doc = host.App.Documents.Add(TestHost.DataFile("Nortavel.vst"))
+                    Assert.Contains(answers.Shown, Function(s) s.Contains("Do you want to open the MineRo Explorer window?"))
+                End Using
+                Dim drawing = host.AddIn.AppEventSink.GetDrawing(doc)
+                Assert.NotNull(drawing)
+                Assert.Null(drawing.AnchorBar())
+                Assert.Equal("DE", doc.DocumentSheet.Cells("User.Country").ResultStr(""))
+                Assert.Contains(doc.EventList.Cast(Of Visio.Event)(), Function(e) e.EventCode = -32704)
+                Assert.True(host.App.EventList.Count > 1)
 
-            doc.Close()
-            Assert.Null(host.AddIn.AppEventSink.GetDrawing(doc))
-            Assert.Equal(MarkerCode, host.App.EventList.Cast(Of Visio.Event)().Single().EventCode)
-        End Using
+                doc.Close()
+                Assert.Null(host.AddIn.AppEventSink.GetDrawing(doc))
+                Assert.Equal(MarkerCode, host.App.EventList.Cast(Of Visio.Event)().Single().EventCode)
+            End Using
+        Finally
+            Global.MineRo.MySettings.Default.DefaultCountry = saved
+            Global.MineRo.MySettings.Default.Save()
+        End Try
     End Sub
 
     ''' <summary>Markers name the document by its index, which differs from its ID once a drawing has closed.</summary>
