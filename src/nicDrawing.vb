@@ -3006,8 +3006,8 @@ Public Class nicDrawing
 
     ''' <summary>
     ''' Returns the distance in rows from iStart to the next row in the direction of travel that has
-    ''' the same type and lies on the same line. The line is the same Y for a source that is not
-    ''' horizontal and the same X for a horizontal one. Columns 0, 1 and 4 are the X, Y and type
+    ''' the same type and lies on the same line. The line is the same Y for a horizontal target and
+    ''' the same X for one that is not. Columns 0, 1 and 4 are the X, Y and type
     ''' cells.
     ''' </summary>
     Private Function getSkippedPoint(ByVal shpTarget As Visio.Shape, ByVal iStart As Integer, ByVal bSourceIsHorizontal As Boolean, ByVal bTargetIsHorizontal As Boolean, ByVal bDownwards As Boolean) As Integer
@@ -3034,7 +3034,7 @@ Public Class nicDrawing
 
             End If
 
-            If Not bSourceIsHorizontal Then
+            If bTargetIsHorizontal Then
 
                 dMatch = shpTarget.CellsSRC(iSection, CType(iStart, Short), 1).ResultIU
 

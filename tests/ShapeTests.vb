@@ -178,16 +178,20 @@ Public Class ShapeTests
             b.Select(first, second)
             Dim shown = b.Marker(31, first)
             Assert.Equal("Patch Panel Mover: How many positions do you want to move (2 items) :2 * 24 port Cat6A patch panel ?", shown.Single())
-            ' One step is the distance to the next point at the same height: the other rail.
+            ' One step is the distance to the next point on the cabinet's line of points: up the same rail.
             Dim rows = Bench.GluedRows(cabinet)
-            Assert.Same(first, rows(6))
-            Assert.Same(second, rows(7))
-            Assert.Equal("7", first.Cells("Prop.Position").ResultStr(""))
+            Assert.Same(first, rows(1))
+            Assert.Same(second, rows(2))
+            Assert.Equal("2", first.Cells("Prop.Position").ResultStr(""))
+            Assert.Equal("3", second.Cells("Prop.Position").ResultStr(""))
+            ' Inside the cabinet, not hanging off its other rail.
+            Dim right = cabinet.Cells("PinX").ResultIU + cabinet.Cells("Width").ResultIU / 2
+            Assert.All({first, second}, Sub(s) Assert.True(s.Cells("PinX").ResultIU + s.Cells("Width").ResultIU / 2 <= right))
             Assert.Equal(2, b.Window.Selection.Count)
         End Using
     End Sub
 
-    ''' <summary>The vendor's shapes (Prop.Manufacturer "Nortavel") compare a point with the next one; a frame stands upright.</summary>
+    ''' <summary>The vendor's shapes (Prop.Manufacturer "Nortavel") compare a point with the next one; a frame lies flat.</summary>
     <Fact>
     Public Sub AddMoreFromARailsSecondLastPointAndMovingOnTheFrameReachTheNextPoint()
         Using b As New Bench()
@@ -228,13 +232,13 @@ Public Class ShapeTests
             Assert.Equal("CP-48-6A", rows(4).Cells("Prop.PartNumber").ResultStr(""))
 
             ' Points nearer in X than 90% of the product's width (1.2 in) to the last one are passed
-            ' over, so on the upright frame all but the first; voice modules turn to the frame.
+            ' over; voice modules turn to the frame.
             Dim frame = b.Drop("Voice Frame", 7, 4)
             b.Marker(45, frame, args:="m:Voice Module")
             rows = Bench.GluedRows(frame)
-            Assert.Equal({0}, rows.Keys)
-            Assert.Equal("1", rows(0).Cells("Prop.Position").ResultStr(""))
-            Assert.Equal("-90 deg", rows(0).Cells("Angle").FormulaU)
+            Assert.Equal({0, 2}, rows.Keys.OrderBy(Function(r) r))
+            Assert.Equal("3", rows(2).Cells("Prop.Position").ResultStr(""))
+            Assert.Equal("-90 deg", rows(2).Cells("Angle").FormulaU)
         End Using
     End Sub
 
