@@ -298,7 +298,7 @@ Public Class nicProduct
                 If String.Compare(resourceName, resourceNames(i), StringComparison.OrdinalIgnoreCase) = 0 Then
                     Using imageStream = currentAssembly.GetManifestResourceStream(resourceNames(i))
                         If imageStream IsNot Nothing Then
-                            _image = New Bitmap(imageStream)
+                            _image = New Bitmap(New Bitmap(imageStream))
                             imageStream.Close()
                             Exit Sub
                         End If

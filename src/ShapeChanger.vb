@@ -359,12 +359,12 @@ Public Class ShapeChanger
     ''' Returns Nothing when the Prop section or the named row is missing. Below Version 11 the
     ''' array holds 8 entries, otherwise 10.
     ''' </summary>
-    Friend Function GetPropCell(ByVal sourceShape As Visio.IVShape, ByVal cellName As String) As VariantType
+    Friend Function GetPropCell(ByVal sourceShape As Visio.IVShape, ByVal cellName As String) As Object()
 
         Dim vsoRow As Short
         Dim vsoSection As Short
         Dim iCellNumber As Integer
-        Dim results() As VariantType
+        Dim results() As Object
         iCellNumber = 0
         Try
             ReDim results(iCellNumber)
@@ -377,19 +377,19 @@ Public Class ShapeChanger
             Else
                 Return (Nothing)
             End If
-            results(0) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsValue).FormulaU, VariantType)
-            results(1) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsPrompt).FormulaU, VariantType)
-            results(2) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsLabel).FormulaU, VariantType)
-            results(3) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsType).FormulaU, VariantType)
-            results(4) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsFormat).FormulaU, VariantType)
-            results(5) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsSortKey).FormulaU, VariantType)
-            results(6) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsInvis).FormulaU, VariantType)
-            results(7) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsAsk).FormulaU, VariantType)
+            results(0) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsValue).FormulaU, Object)
+            results(1) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsPrompt).FormulaU, Object)
+            results(2) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsLabel).FormulaU, Object)
+            results(3) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsType).FormulaU, Object)
+            results(4) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsFormat).FormulaU, Object)
+            results(5) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsSortKey).FormulaU, Object)
+            results(6) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsInvis).FormulaU, Object)
+            results(7) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsAsk).FormulaU, Object)
             ' Reads the version through the Application property, so that property must be set
             ' before this is called.
             If mvsoApplication.Version > 10 Then
-                results(8) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsLangID).FormulaU, VariantType)
-                results(9) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsCalendar).FormulaU, VariantType)
+                results(8) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsLangID).FormulaU, Object)
+                results(9) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsCalendar).FormulaU, Object)
             End If
 
         Catch ex As COMException
@@ -400,22 +400,22 @@ Public Class ShapeChanger
             DisplayException(sourceShape.Application, ex)
         End Try
 
-        Return results(iCellNumber)
+        Return results
 
     End Function
 
-    Friend Function GetUserCell(ByVal sourceShape As Visio.IVShape, ByVal cellName As String) As VariantType
+    Friend Function GetUserCell(ByVal sourceShape As Visio.IVShape, ByVal cellName As String) As Object()
 
         Dim vsoRow As Short
         Dim vsoSection As Short
         Dim iCellNumber As Integer
-        Dim results() As VariantType
+        Dim results() As Object
         iCellNumber = 0
         Try
             ReDim results(iCellNumber)
             vsoSection = Visio.VisSectionIndices.visSectionUser
-            ' If the section or row is missing, returns element 0 of the one-slot array, which
-            ' holds the default VariantType.
+            ' If the section or row is missing, returns the one-slot array, which holds
+            ' Nothing.
             If sourceShape.SectionExists(vsoSection, Visio.VisExistsFlags.visExistsAnywhere) = 0 Then GoTo cleanup
             If sourceShape.CellExistsU("User." & cellName, Visio.VisExistsFlags.visExistsAnywhere) <> 0 Then
                 vsoRow = sourceShape.Cells("User." & cellName).Row
@@ -424,8 +424,8 @@ Public Class ShapeChanger
                 GoTo cleanup
             End If
             ReDim results(iCellNumber)
-            results(0) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visUserPrompt).FormulaU, VariantType)
-            results(1) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visUserValue).FormulaU, VariantType)
+            results(0) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visUserPrompt).FormulaU, Object)
+            results(1) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visUserValue).FormulaU, Object)
         Catch ex As COMException
             LogException(ex)
             DisplayException(sourceShape.Application, ex)
@@ -434,15 +434,15 @@ Public Class ShapeChanger
             DisplayException(sourceShape.Application, ex)
         End Try
 cleanup:
-        Return results(iCellNumber)
+        Return results
 
     End Function
 
     Friend Function GetActionCell(ByVal sourceShape As Visio.IVShape, ByVal sourceRow As Short _
-                                  , ByVal cellName As String) As VariantType
+                                  , ByVal cellName As String) As Object()
 
         Dim iCellNumber As Integer
-        Dim results() As VariantType
+        Dim results() As Object
         Dim vsoSection As Short
 
         Try
@@ -470,19 +470,19 @@ cleanup:
                 GoTo cleanup
             End If
             ReDim results(iCellNumber)
-            results(0) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 3).FormulaU, VariantType)
-            results(1) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 0).FormulaU, VariantType)
-            results(2) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 1).FormulaU, VariantType)
-            results(3) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 4).FormulaU, VariantType)
-            results(4) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 5).FormulaU, VariantType)
+            results(0) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 3).FormulaU, Object)
+            results(1) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 0).FormulaU, Object)
+            results(2) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 1).FormulaU, Object)
+            results(3) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 4).FormulaU, Object)
+            results(4) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 5).FormulaU, Object)
             ' Like GetPropCell, this depends on the Application property having been set.
             If mvsoApplication.Version > 10 Then
-                results(5) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 14).FormulaU, VariantType)
-                results(6) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 15).FormulaU, VariantType)
-                results(7) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 16).FormulaU, VariantType)
-                results(8) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 6).FormulaU, VariantType)
-                results(9) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 7).FormulaU, VariantType)
-                results(10) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 8).FormulaU, VariantType)
+                results(5) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 14).FormulaU, Object)
+                results(6) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 15).FormulaU, Object)
+                results(7) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 16).FormulaU, Object)
+                results(8) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 6).FormulaU, Object)
+                results(9) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 7).FormulaU, Object)
+                results(10) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 8).FormulaU, Object)
             End If
         Catch ex As COMException
             LogException(ex)
@@ -492,15 +492,15 @@ cleanup:
             DisplayException(sourceShape.Application, ex)
         End Try
 cleanup:
-        Return results(iCellNumber)
+        Return results
 
     End Function
 
     Friend Function GetSmartTagCell(ByVal sourceShape As Visio.IVShape, ByVal rowNumber As Short _
-                                    , ByVal cellName As String) As VariantType
+                                    , ByVal cellName As String) As Object()
 
         Dim iCellNumber As Integer
-        Dim results() As VariantType
+        Dim results() As Object
         Dim vsoSection As Short
         iCellNumber = 0
         Try
@@ -517,22 +517,22 @@ cleanup:
                     End If
                 End If
 
-                ' The array grows to 10 entries only when column 0 of the row exists.
+                ' The array grows to 9 entries only when column 0 of the row exists.
                 If sourceShape.CellsSRCExists(vsoSection, rowNumber, 0, Visio.VisExistsFlags.visExistsAnywhere) Then
-                    iCellNumber = 9
+                    iCellNumber = 8
                 Else
                     GoTo cleanup
                 End If
                 ReDim results(iCellNumber)
-                results(0) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 0).FormulaU, VariantType)
-                results(1) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 1).FormulaU, VariantType)
-                results(2) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 2).FormulaU, VariantType)
-                results(3) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 3).FormulaU, VariantType)
-                results(4) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 4).FormulaU, VariantType)
-                results(5) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 5).FormulaU, VariantType)
-                results(6) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 6).FormulaU, VariantType)
-                results(7) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 15).FormulaU, VariantType)
-                results(8) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 7).FormulaU, VariantType)
+                results(0) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 0).FormulaU, Object)
+                results(1) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 1).FormulaU, Object)
+                results(2) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 2).FormulaU, Object)
+                results(3) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 3).FormulaU, Object)
+                results(4) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 4).FormulaU, Object)
+                results(5) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 5).FormulaU, Object)
+                results(6) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 6).FormulaU, Object)
+                results(7) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 15).FormulaU, Object)
+                results(8) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 7).FormulaU, Object)
             End If
 
         Catch ex As COMException
@@ -543,15 +543,15 @@ cleanup:
             DisplayException(sourceShape.Application, ex)
         End Try
 cleanup:
-        Return results(iCellNumber)
+        Return results
 
     End Function
 
     Friend Function GetConnectionCell(ByVal sourceShape As Visio.IVShape _
-                                      , ByVal cellName As String) As VariantType
+                                      , ByVal cellName As String) As Object()
 
         Dim iCellNumber As Integer = 0
-        Dim results() As VariantType
+        Dim results() As Object
         Try
             ReDim results(iCellNumber)
             Dim vsoRow As Short
@@ -574,12 +574,12 @@ cleanup:
                 End If
             End If
             ReDim results(iCellNumber)
-            results(0) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctX).FormulaU, VariantType)
-            results(1) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctY).FormulaU, VariantType)
-            results(2) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctDirX).FormulaU, VariantType)
-            results(3) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctDirY).FormulaU, VariantType)
-            results(4) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctType).FormulaU, VariantType)
-            results(5) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctD).FormulaU, VariantType)
+            results(0) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctX).FormulaU, Object)
+            results(1) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctY).FormulaU, Object)
+            results(2) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctDirX).FormulaU, Object)
+            results(3) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctDirY).FormulaU, Object)
+            results(4) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctType).FormulaU, Object)
+            results(5) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctD).FormulaU, Object)
 
         Catch ex As COMException
             LogException(ex)
@@ -589,7 +589,7 @@ cleanup:
             DisplayException(sourceShape.Application, ex)
         End Try
 cleanup:
-        Return results(iCellNumber)
+        Return results
 
     End Function
 
@@ -703,12 +703,14 @@ cleanup:
                 opcShape = vsoMaster.Shapes.Item(1)
                 If opcShape.SectionExists(Visio.VisSectionIndices.visSectionHyperlink, Visio.VisExistsFlags.visExistsAnywhere) Then
                     If opcShape.CellExistsU("Hyperlinks.OffPageConnector", Visio.VisExistsFlags.visExistsAnywhere) Then
-                        'We need to close this master to stop hyperlinks being added to a previous version of the OPC
+                        'We need to close this master to stop hyperlinks being added to a previous version of the OPC, then open it afresh
                         Try
                             vsoMaster.Close()
                         Catch ex As Exception
                             Throw ex
                         End Try
+                        vsoMaster = sourceShape.Application.ActiveWindow.Selection.PrimaryItem.Master.Open
+                        opcShape = vsoMaster.Shapes.Item(1)
                     End If
                 End If
             Else
@@ -725,12 +727,12 @@ cleanup:
             formula = "RUNADDONWARGS(""OPC"",""/CMD=1"")"
             ' Create is disabled once User.OPCShapeID holds text, and Reset (next) is disabled
             ' while it is empty. So exactly one of the two menu items is enabled at any time.
-            bResult = AddActionCell(opcShape, formula, """Create off-page reference""", """Create off-page reference""", "", "NOT(STRSAME(User.OPCShapeID,""""))", "CreateOPC", "", "", "", "", "", "")
+            bResult = AddActionCell(opcShape, "CreateOPC", formula, """Create off-page reference""", """Create off-page reference""", "", "NOT(STRSAME(User.OPCShapeID,""""))", "", "", "", "", "", "")
             ' Reset clears the three OPC user cells and the sub-address of the hyperlink row
             ' named OffPageConnector. The formula refers to those rows by name, so renaming
             ' them breaks it.
             formula = "SETF(GetRef(User.OPCShapeID),"""")+SETF(GetRef(User.OPCDPageID),"""")+SETF(GetRef(User.OPCDShapeID),"""")+SETF(GetRef(Hyperlink.OffPageConnector.SubAddress),"""")"
-            bResult = AddActionCell(opcShape, formula, """Reset off-page reference""", """Reset off-page reference""", "", "(STRSAME(User.OPCShapeID,""""))", "ResetOPC", "", "", "", "", "", "")
+            bResult = AddActionCell(opcShape, "ResetOPC", formula, """Reset off-page reference""", """Reset off-page reference""", "", "(STRSAME(User.OPCShapeID,""""))", "", "", "", "", "", "")
             ' On double-click, the text window opens while no reference is set; otherwise the
             ' add-on runs with /CMD=2.
             formula = "IF(STRSAME(User.OPCShapeID,""""),OPENTEXTWIN(),RUNADDONWARGS(""OPC"",""/CMD=2""))"
@@ -931,7 +933,7 @@ cleanup:
             bExists = False
             ' Layer(i) is 1-based. With removeExisting, the shape leaves every layer other
             ' than the target.
-            For i = 1 To sourceShape.LayerCount
+            For i = sourceShape.LayerCount To 1 Step -1
                 If Equals(sourceShape.Layer(i), vsoLayer) Then
                     bExists = True
                 Else

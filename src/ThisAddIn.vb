@@ -270,9 +270,8 @@ Public Class ThisAddIn
                 ' document order.
                 Dim node1 As System.Xml.XmlNode = root.SelectSingleNode("descendant::nm:Name", nsmgr)
 
-                Console.WriteLine(node1.InnerXml)
-
                 If node1 IsNot Nothing Then
+                    Console.WriteLine(node1.InnerXml)
                     ' Report names must match exactly. Visual Basic's = compares strings under the
                     ' project's Option Compare setting.
                     If rptName = node1.InnerText Then

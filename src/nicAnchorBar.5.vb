@@ -101,8 +101,9 @@ Partial Public Class nicAnchorBar
                     If TypeOf Me._selItem.Tag Is nicProduct Then
                         Dim selMaster As Visio.Master
                         selProd = CType(Me._selItem.Tag, nicProduct)
-                        ' Unlike nodeDrag, this path does not open the stencil. It must already be
-                        ' open or the Documents lookup fails with a COMException.
+                        If Not visioApplication.Documents.Cast(Of Visio.Document).Any(Function(d As Visio.Document) d.Name.ToUpper = selProd.StencilName.ToUpper) Then
+                            visioApplication.Documents.OpenEx(selProd.StencilFullName, Visio.VisOpenSaveArgs.visOpenRO + Visio.VisOpenSaveArgs.visOpenDocked)
+                        End If
                         selMaster = visioApplication.Documents(selProd.StencilName).Masters.ItemU(selProd.MasterName)
                         theDrawing.DragSource = selMaster
                         theDrawing.DragProduct = selProd
@@ -308,7 +309,7 @@ Partial Public Class nicAnchorBar
                 '
                 wdw.Select(shp, selectParam)
                 ' The undo scope is ended as committed before leaving.
-                visioApplication.EndUndoScope(eventID, True)
+                If eventID Then visioApplication.EndUndoScope(eventID, True)
                 Exit Sub
                 '
             ElseIf TypeOf nod.Tag Is Visio.Page Then

@@ -417,11 +417,10 @@ Namespace Microsoft.Office.Interop.Visio
 
         ''' <summary>
         ''' Ends a scope: committed, its changes join the enclosing scope or the operation under way,
-        ''' else they are an undo step of their own; not committed, its changes are undone. Scope IDs
-        ''' start at 1: an ID of 0, kept by a caller that began no scope, ends none.
+        ''' else they are an undo step of their own; not committed, its changes are undone. An ID
+        ''' that names no open scope (IDs start at 1) is an error.
         ''' </summary>
         Public Sub EndUndoScope(ByVal nScopeID As Integer, ByVal bCommit As Boolean)
-            If nScopeID = 0 Then Return
             Dim scope = _scopes.FirstOrDefault(Function(s) s.ID = nScopeID)
             If scope Is Nothing Then Throw New COMException("No undo scope has that ID.", &H86DB0898)
             _scopes.Remove(scope)

@@ -344,7 +344,7 @@ Namespace Microsoft.Office.Interop.Visio
             If a.MiscName IsNot Nothing Then
                 Dim row As SheetRow = Nothing
                 If Not _misc.TryGetValue(a.MiscName, row) Then
-                    If Not create Then Return Nothing
+                    If Not create AndAlso Not CellNames.EventCells.Contains(a.MiscName) Then Return Nothing
                     row = New SheetRow With {.Name = a.MiscName}
                     _misc(a.MiscName) = row
                 End If

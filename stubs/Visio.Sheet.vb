@@ -196,6 +196,8 @@ Namespace Microsoft.Office.Interop.Visio
 
         ''' <summary>Object-section row of the other single cells, kept by name.</summary>
         Friend Const MiscRow As Short = 200
+        ''' <summary>The Events section's cells, which every shape has.</summary>
+        Friend Shared ReadOnly EventCells As String() = {"TheData", "TheText", "EventDblClick", "EventXFMod", "EventDrop"}
 
         Friend Shared Function SectionOf(ByVal prefix As String) As Short
             Select Case prefix

@@ -146,7 +146,13 @@ Public Class DialogTests
                 Assert.All(answers.Shown, Sub(s) Assert.Equal("MineRo Explorer: This report is for use with Nortavel Visio Template based drawings only", s))
             End Using
 
-            Dim doc = StartTests.NewDrawing(host, False)
+            ' A definition without a Name, ahead of the others, is passed over.
+            Dim template = Path.Combine(Path.GetTempPath(), "Nortavel.vst")
+            File.WriteAllText(template, File.ReadAllText(TestHost.DataFile("Nortavel.vst")).Replace("<Cell N=""Prop.visPropRptBoMSummary"" ", "<Cell N=""Prop.visPropRptOld"" F='&lt;ReportDefinition/&gt;'/><Cell N=""Prop.visPropRptBoMSummary"" "))
+            Dim doc As Visio.Document
+            Using New DialogAnswerer(DialogResult.No)
+                doc = host.App.Documents.Add(template)
+            End Using
             TestHost.Quietly(Sub()
                                  report1.Click()
                                  report2.Click()

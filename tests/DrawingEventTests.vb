@@ -21,6 +21,46 @@ Public Class DrawingEventTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The shape changer that job's master-added step uses: rows are read whole, text formulas
+    ''' included; the off-page actions go to their own named rows, on a master that has them too;
+    ''' a shape moved onto one layer leaves all the others.
+    ''' </summary>
+    <Fact>
+    Public Sub ShapeChangerReadsWholeRowsNamesTheOffPageActionsAndMovesAShapeOntoOneLayer()
+        Using b As New Bench()
+            Dim changer As New ShapeChanger() With {.Application = b.Host.App}
+            Dim panel = b.Drop("Patch Panel")
+            Dim prop = changer.GetPropCell(panel, "PartNumber")
+            Assert.Equal(10, prop.Length)
+            Assert.Equal({panel.CellsU("Prop.PartNumber").FormulaU, panel.CellsU("Prop.PartNumber.Label").FormulaU}, {prop(0), prop(2)})
+            changer.AddUserCell(panel, "Note", """Say""", """Hello""")
+            Assert.Equal({"""Say""", """Hello"""}, changer.GetUserCell(panel, "Note").Cast(Of String)().Select(Function(f) f.TrimStart("="c)))
+            changer.AddSmartTagCell(panel, "Tag1", "1", "2", """T""", "0", "0", "0", "1", """Tip""", "FALSE")
+            Dim tag = changer.GetSmartTagCell(panel, 0, "Tag1")
+            Assert.Equal(9, tag.Length)
+            Assert.EndsWith("""Tip""", CStr(tag(7)))
+
+            Dim cabinet = b.Drop("Cabinet", 3, 4)
+            b.Select(cabinet)
+            For Each useMaster In {False, True, True}
+                changer.AddOPC(cabinet, useMaster, False)
+                Dim shape = If(useMaster, b.Doc.Masters("Cabinet").Shapes(1), cabinet)
+                Assert.Equal("RUNADDONWARGS(""OPC"",""/CMD=1"")", shape.CellsU("Actions.CreateOPC.Action").FormulaU.TrimStart("="c))
+                Assert.Equal("""Reset off-page reference""", shape.CellsU("Actions.ResetOPC.Menu").FormulaU.TrimStart("="c))
+                Assert.Equal("(STRSAME(User.OPCShapeID,""""))", shape.CellsU("Actions.ResetOPC.Disabled").FormulaU.TrimStart("="c))
+                If useMaster AndAlso shape.CellExistsU("Hyperlinks.OffPageConnector", 0) = 0 Then shape.Hyperlinks.Add().Name = "OffPageConnector"
+            Next
+
+            For Each name In {"A", "B", "C"}
+                changer.AddShapeToLayer(panel, name, False, "")
+            Next
+            changer.AddShapeToLayer(panel, "D", True, "")
+            Assert.Equal("D", panel.Layer(1).Name)
+            Assert.Equal(1, panel.LayerCount)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PagesGetTheBorderAndANodeThatFollowsRenameDeleteAndSaveAs()
         Using b As New Bench()
