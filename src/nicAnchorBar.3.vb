@@ -303,7 +303,7 @@ Partial Public Class nicAnchorBar
                         ' newTreeNode is passed ByRef and stays Nothing if addItemNode fails.
                         addItemNode(nic, pageNode, newTreeNode)
                         pageNode.Expand()
-                        newTreeNode.Parent.Expand()
+                        If Not newTreeNode Is Nothing Then newTreeNode.Parent.Expand()
                         If Not newTreeNode Is Nothing Then
                             If visioApplication.UndoEnabled Then
                                 Dim ushi As New ShapeAddDeleteUndoUnit(newTreeNode)
@@ -611,9 +611,11 @@ Partial Public Class nicAnchorBar
             End If
             tvwExplorer.ResumeLayout()
         Catch ex As ApplicationException
+            tvwExplorer.ResumeLayout()
             Common.LogException(ex)
             Common.DisplayException(Globals.ThisAddIn.Application, ex)
         Catch ex As Exception
+            tvwExplorer.ResumeLayout()
             Common.LogException(ex)
             Common.DisplayException(Globals.ThisAddIn.Application, ex)
         End Try

@@ -519,10 +519,11 @@ Partial Public Class nicAnchorBar
                 End If
             End If
 
-            parentNode.TreeView.ResumeLayout()
         Catch ex As ApplicationException
             LogException(ex)
             DisplayException(Globals.ThisAddIn.Application, ex)
+        Finally
+            parentNode.TreeView.ResumeLayout()
         End Try
 
     End Sub

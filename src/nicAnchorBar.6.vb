@@ -298,12 +298,12 @@ Partial Public Class nicAnchorBar
     Private Sub ExportToExcel()
         Dim ExcelApp As Object = GetExcelApp()
         If ExcelApp Is Nothing Then Exit Sub
+        Dim currentCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
         Try
             CopyTheListToClipboard(ListViewBOM)
             ' Stops before touching Excel when the copy put no text on the clipboard.
             If Not Clipboard.ContainsText Then Exit Sub
 
-            Dim currentCulture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
             ' The thread culture is set to en-US for the Excel calls and put back after them.
             System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US")
 
@@ -334,6 +334,7 @@ Partial Public Class nicAnchorBar
             End Try
             System.Threading.Thread.CurrentThread.CurrentCulture = currentCulture
         Catch ex As Exception
+            System.Threading.Thread.CurrentThread.CurrentCulture = currentCulture
             LogException(ex)
             DisplayException(Globals.ThisAddIn.Application, ex)
             MsgBox("You should still be able to use Copy to Clipboard then Paste in Excel (or any other application)")

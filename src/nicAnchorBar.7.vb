@@ -34,7 +34,7 @@ Partial Public Class nicAnchorBar
                 End If
                 prgSearch.SelectedObject = prdct
                 ' Uses the master's picture when the product has none of its own.
-                If prdct.Image Is Nothing Then
+                If prdct.Image Is Nothing AndAlso prdct.Master IsNot Nothing Then
                     pcbResult.Image = prdct.Master.Image
                 Else
                     pcbResult.Image = prdct.Image

@@ -650,6 +650,11 @@ Public Class nicDrawing
             DisplayException(Globals.ThisAddIn.Application, ex)
 
         Catch ex As System.Runtime.InteropServices.COMException
+            ' A copy that failed leaves its display flag free for the next change.
+            isChangingDisplayAssetNumber = False
+            isChangingDisplayPartNumber = False
+            isChangingHideAssetData = False
+            isChangingHideText = False
             LogException(ex)
             DisplayException(Globals.ThisAddIn.Application, ex)
 
@@ -1729,6 +1734,7 @@ Public Class nicDrawing
                 Dim theMaster As Visio.Master = theProduct.Master.Master
 
                 iTotal = CInt(frmSelect.NumericUpDown1.Value)
+                frmSelect.Dispose()
 
                 iCount = iStart
                 iIndex = 0
@@ -1783,12 +1789,13 @@ Public Class nicDrawing
                 Me.Document.Application.EndUndoScope(iUndoScope, True)
 
             Else
+                frmSelect.Dispose()
                 Exit Sub
             End If
 
         Catch ex As Exception
             ' Ending with commit False leaves none of the batch applied.
-            Me.Document.Application.EndUndoScope(iUndoScope, False)
+            If iUndoScope Then Me.Document.Application.EndUndoScope(iUndoScope, False)
             LogException(ex)
             DisplayException(Globals.ThisAddIn.Application, ex)
         End Try
@@ -1922,7 +1929,7 @@ Public Class nicDrawing
             Exit Sub
 
         Catch ex As Exception
-            Document.Application.EndUndoScope(iUndoScope, False)
+            If iUndoScope Then Document.Application.EndUndoScope(iUndoScope, False)
             LogException(ex)
             DisplayException(Globals.ThisAddIn.Application, ex)
             Exit Sub
@@ -2923,7 +2930,7 @@ Public Class nicDrawing
             ' decimal. Example: moving from row 4 to row 7 is a distance of 3.
             If shpSource.RowCount(Visio.VisSectionIndices.visSectionConnectionPts) > 1 Then
                 Dim iPointType As Integer = CInt(shpSource.CellsSRC(Visio.VisSectionIndices.visSectionConnectionPts, 0, Visio.VisCellIndices.visCnnctType).ResultIU)
-                If iPointType = CInt(shpTarget.CellsSRC(Visio.VisSectionIndices.visSectionConnectionPts, 1, Visio.VisCellIndices.visCnnctType).ResultIU) And (iTargetPoint - iOrigPoint) Mod 2 = 1 Then
+                If iPointType = CInt(shpTarget.CellsSRC(Visio.VisSectionIndices.visSectionConnectionPts, 1, Visio.VisCellIndices.visCnnctType).ResultIU) And (iTargetPoint - iOrigPoint) Mod 2 <> 0 Then
                     Dim s1 As Double
                     s1 = CDbl(Format(shpSource.CellsSRC(Visio.VisSectionIndices.visSectionConnectionPts, 0, Visio.VisCellIndices.visCnnctX).ResultIU, _places))
                     If CInt(s1 * 10000) = CInt(CDbl(Format(shpSource.CellsSRC(Visio.VisSectionIndices.visSectionConnectionPts, 1, Visio.VisCellIndices.visCnnctX).ResultIU, _places)) * 10000) Then
@@ -3294,6 +3301,7 @@ Public Class nicDrawing
             If op Then
                 Me.theAnchorWindow.Visible = Not (Me.theAnchorWindow.Visible)
             Else
+                Me.theAnchorBar.Dispose()
                 Me.OpenAnchorBar()
             End If
 

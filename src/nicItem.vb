@@ -236,6 +236,7 @@ Public Class nicItem
                 ' If the first connection does not end on a connection point, the second one is
                 ' used when there is one.
                 If Not _parentCell.Section = Visio.VisSectionIndices.visSectionConnectionPts And _shape.Connects.Count > 1 Then
+                    If Me.ParentShape IsNot _shape.Connects(2).ToSheet Then Me.ParentShape = _shape.Connects(2).ToSheet
                     _parentCell = _shape.Connects(2).ToCell
                 End If
                 ' A shape with Prop.UPosition takes that value, and Prop.Position is then ignored.

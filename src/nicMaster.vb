@@ -57,7 +57,7 @@ Public Class nicMaster
                     ' Sub-shapes with a positive quantity go into the same product and range lists
                     ' as the main shape.
                     For Each s As Visio.Shape In shp.Shapes
-                        If IsNicShape(shp) AndAlso Not s.CellExistsU("Prop.Quantity", 0) = 0 AndAlso s.Cells("Prop.Quantity").ResultIU > 0 Then
+                        If IsNicShape(s) AndAlso Not s.CellExistsU("Prop.Quantity", 0) = 0 AndAlso s.Cells("Prop.Quantity").ResultIU > 0 Then
                             addPart(s)
                         End If
                     Next
@@ -133,7 +133,7 @@ Public Class nicMaster
                 End If
             Next
         Catch ex As Exception
-
+            LogException(ex)
         End Try
     End Sub
 
