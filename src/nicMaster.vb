@@ -54,8 +54,8 @@ Public Class nicMaster
                 ' just their name.
                 If Not shp.CellExistsU("Prop.Range", 0) = 0 Then
                     addPart(shp)
-                    ' Sub-shapes with a positive quantity go into the same product and range lists
-                    ' as the main shape.
+                    ' Sub-shapes with a product line and a positive quantity go into the same
+                    ' product and range lists as the main shape.
                     For Each s As Visio.Shape In shp.Shapes
                         If IsNicShape(s) AndAlso Not s.CellExistsU("Prop.Quantity", 0) = 0 AndAlso s.Cells("Prop.Quantity").ResultIU > 0 Then
                             addPart(s)
