@@ -493,7 +493,7 @@ Public Class ApplicationEventSink
             ' This event handler gets all marker events, but we only care about the ones
             ' sent by the NortavelIC solution.
 
-            eventContext = currentVisioApplication(0)
+            eventContext = currentVisioApplication.EventInfo(0)
 
             params = parseMarkerEventContext(eventContext)
 

@@ -152,10 +152,9 @@ Namespace Microsoft.Office.Interop.Visio
         End Property
 
         ''' <summary>
-        ''' Visio's default member, EventInfo(0): the context of the marker event being handled
-        ''' ("" outside one).
+        ''' EventInfo(0): the context of the marker event being handled ("" outside one).
         ''' </summary>
-        Default Public ReadOnly Property EventInfo(ByVal nEventSeqNum As Integer) As String
+        Public ReadOnly Property EventInfo(ByVal nEventSeqNum As Integer) As String
             Get
                 Return If(_eventInfo.Count > 0, _eventInfo.Peek(), "")
             End Get
