@@ -8,7 +8,7 @@ Imports Visio = Microsoft.Office.Interop.Visio
 ''' </summary>
 Public Module Common
 
-    ''' <summary>The four bands of the product selector, as nicAnchorBars.vb numbers them.</summary>
+    ''' <summary>The four bands of the product selector, as nicAnchorBar.Workers.vb numbers them.</summary>
     Public Enum GroupType
         ByProductLine = 1
         ByRange = 2
