@@ -11,14 +11,14 @@ Public Class SelectProduct
         End If
 
         For Each data As nicProduct In results
-            Dim nicItem As ListViewItem = Nothing
+            Dim listItem As ListViewItem = Nothing
             ' The part number is the item key; the description and range are the shown text, which
             ' the list sorts on.
-            nicItem = Me.lsvResults.Items.Add(data.PartNumber _
+            listItem = Me.lsvResults.Items.Add(data.PartNumber _
                                               , data.FullDescription & " - " & data.Range _
                                               , 3)
-            nicItem.ImageIndex = nicItem.ImageIndex
-            nicItem.Tag = data
+            listItem.ImageIndex = listItem.ImageIndex
+            listItem.Tag = data
         Next
 
         If Me.lsvResults.Items.Count > 0 Then
@@ -39,11 +39,11 @@ Public Class SelectProduct
         Try
 
             'Set product and image
-            Dim data As Object = Me.lsvResults.SelectedItems.Item(0)
-            If TryCast(data.Tag, nicProduct) IsNot Nothing Then
-                Dim elem As nicProduct = DirectCast(data.Tag, nicProduct)
+            Dim selectedItem As ListViewItem = Me.lsvResults.SelectedItems.Item(0)
+            If TryCast(selectedItem.Tag, nicProduct) IsNot Nothing Then
+                Dim elem As nicProduct = DirectCast(selectedItem.Tag, nicProduct)
 
-                Me.prgResult.SelectedObject = TryCast(elem, nicProduct)
+                Me.prgResult.SelectedObject = elem
 
                 ' Products without their own picture show the master's.
                 If elem.Image Is Nothing Then

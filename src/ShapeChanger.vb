@@ -135,11 +135,11 @@ Public Class ShapeChanger
                 For i = 1 To sourceShape.RowCount(vsoSection)
                     ' VB And evaluates both sides. With an empty rowName, rows are matched
                     ' only by their tag-name formula, ignoring case.
-                    If rowName.Length > 0 And UCase(sourceShape.CellsSRC(vsoSection, i - 1, 2).RowName) = UCase(rowName) Then
+                    If rowName.Length > 0 And UCase(sourceShape.CellsSRC(vsoSection, i - 1, Visio.VisCellIndices.visSmartTagName).RowName) = UCase(rowName) Then
                         vsoRow = i - 1
                         bFound = True
                         Exit For
-                    ElseIf UCase(sourceShape.CellsSRC(vsoSection, i - 1, 2).FormulaU) = UCase(tagName) Then
+                    ElseIf UCase(sourceShape.CellsSRC(vsoSection, i - 1, Visio.VisCellIndices.visSmartTagName).FormulaU) = UCase(tagName) Then
                         vsoRow = i - 1
                         bFound = True
                         Exit For
@@ -205,19 +205,19 @@ Public Class ShapeChanger
             ' case-sensitive match on the action formula counts.
             For i = 1 To sourceShape.RowCount(vsoSection)
                 If sourceShape.Application.Version > 10 Then
-                    If cellName.Length > 0 And UCase(sourceShape.CellsSRC(vsoSection, i - 1, 3).RowName) = UCase(cellName) Then
+                    If cellName.Length > 0 And UCase(sourceShape.CellsSRC(vsoSection, i - 1, Visio.VisCellIndices.visActionAction).RowName) = UCase(cellName) Then
                         vsoRow = i - 1
                         bFound = True
                         Exit For
-                    ElseIf UCase(sourceShape.CellsSRC(vsoSection, i - 1, 3).FormulaU) = UCase(actionCell) Then
-                        If UCase(sourceShape.CellsSRC(vsoSection, i - 1, 14).FormulaU) = UCase(tagNameCell) Then
+                    ElseIf UCase(sourceShape.CellsSRC(vsoSection, i - 1, Visio.VisCellIndices.visActionAction).FormulaU) = UCase(actionCell) Then
+                        If UCase(sourceShape.CellsSRC(vsoSection, i - 1, Visio.VisCellIndices.visActionTagName).FormulaU) = UCase(tagNameCell) Then
                             vsoRow = i - 1
                             bFound = True
                             Exit For
                         End If
                     End If
                 Else
-                    If sourceShape.CellsSRC(vsoSection, i - 1, 3).FormulaU = actionCell Then
+                    If sourceShape.CellsSRC(vsoSection, i - 1, Visio.VisCellIndices.visActionAction).FormulaU = actionCell Then
                         vsoRow = i - 1
                         bFound = True
                         Exit For
@@ -377,19 +377,19 @@ Public Class ShapeChanger
             Else
                 Return (Nothing)
             End If
-            results(0) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsValue).FormulaU, Object)
-            results(1) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsPrompt).FormulaU, Object)
-            results(2) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsLabel).FormulaU, Object)
-            results(3) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsType).FormulaU, Object)
-            results(4) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsFormat).FormulaU, Object)
-            results(5) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsSortKey).FormulaU, Object)
-            results(6) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsInvis).FormulaU, Object)
-            results(7) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsAsk).FormulaU, Object)
+            results(0) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsValue).FormulaU
+            results(1) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsPrompt).FormulaU
+            results(2) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsLabel).FormulaU
+            results(3) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsType).FormulaU
+            results(4) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsFormat).FormulaU
+            results(5) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsSortKey).FormulaU
+            results(6) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsInvis).FormulaU
+            results(7) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsAsk).FormulaU
             ' Reads the version through the Application property, so that property must be set
             ' before this is called.
             If mvsoApplication.Version > 10 Then
-                results(8) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsLangID).FormulaU, Object)
-                results(9) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsCalendar).FormulaU, Object)
+                results(8) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsLangID).FormulaU
+                results(9) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCustPropsCalendar).FormulaU
             End If
 
         Catch ex As COMException
@@ -424,8 +424,8 @@ Public Class ShapeChanger
                 GoTo cleanup
             End If
             ReDim results(iCellNumber)
-            results(0) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visUserPrompt).FormulaU, Object)
-            results(1) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visUserValue).FormulaU, Object)
+            results(0) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visUserPrompt).FormulaU
+            results(1) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visUserValue).FormulaU
         Catch ex As COMException
             LogException(ex)
             DisplayException(sourceShape.Application, ex)
@@ -470,19 +470,19 @@ cleanup:
                 GoTo cleanup
             End If
             ReDim results(iCellNumber)
-            results(0) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 3).FormulaU, Object)
-            results(1) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 0).FormulaU, Object)
-            results(2) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 1).FormulaU, Object)
-            results(3) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 4).FormulaU, Object)
-            results(4) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 5).FormulaU, Object)
+            results(0) = sourceShape.CellsSRC(vsoSection, sourceRow, Visio.VisCellIndices.visActionAction).FormulaU
+            results(1) = sourceShape.CellsSRC(vsoSection, sourceRow, Visio.VisCellIndices.visActionMenu).FormulaU
+            results(2) = sourceShape.CellsSRC(vsoSection, sourceRow, Visio.VisCellIndices.visActionPrompt).FormulaU
+            results(3) = sourceShape.CellsSRC(vsoSection, sourceRow, Visio.VisCellIndices.visActionChecked).FormulaU
+            results(4) = sourceShape.CellsSRC(vsoSection, sourceRow, Visio.VisCellIndices.visActionDisabled).FormulaU
             ' Like GetPropCell, this depends on the Application property having been set.
             If mvsoApplication.Version > 10 Then
-                results(5) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 14).FormulaU, Object)
-                results(6) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 15).FormulaU, Object)
-                results(7) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 16).FormulaU, Object)
-                results(8) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 6).FormulaU, Object)
-                results(9) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 7).FormulaU, Object)
-                results(10) = CType(sourceShape.CellsSRC(vsoSection, sourceRow, 8).FormulaU, Object)
+                results(5) = sourceShape.CellsSRC(vsoSection, sourceRow, Visio.VisCellIndices.visActionTagName).FormulaU
+                results(6) = sourceShape.CellsSRC(vsoSection, sourceRow, Visio.VisCellIndices.visActionButtonFace).FormulaU
+                results(7) = sourceShape.CellsSRC(vsoSection, sourceRow, Visio.VisCellIndices.visActionSortKey).FormulaU
+                results(8) = sourceShape.CellsSRC(vsoSection, sourceRow, Visio.VisCellIndices.visActionReadOnly).FormulaU
+                results(9) = sourceShape.CellsSRC(vsoSection, sourceRow, Visio.VisCellIndices.visActionInvisible).FormulaU
+                results(10) = sourceShape.CellsSRC(vsoSection, sourceRow, Visio.VisCellIndices.visActionBeginGroup).FormulaU
             End If
         Catch ex As COMException
             LogException(ex)
@@ -524,15 +524,15 @@ cleanup:
                     GoTo cleanup
                 End If
                 ReDim results(iCellNumber)
-                results(0) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 0).FormulaU, Object)
-                results(1) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 1).FormulaU, Object)
-                results(2) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 2).FormulaU, Object)
-                results(3) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 3).FormulaU, Object)
-                results(4) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 4).FormulaU, Object)
-                results(5) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 5).FormulaU, Object)
-                results(6) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 6).FormulaU, Object)
-                results(7) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 15).FormulaU, Object)
-                results(8) = CType(sourceShape.CellsSRC(vsoSection, rowNumber, 7).FormulaU, Object)
+                results(0) = sourceShape.CellsSRC(vsoSection, rowNumber, Visio.VisCellIndices.visSmartTagX).FormulaU
+                results(1) = sourceShape.CellsSRC(vsoSection, rowNumber, Visio.VisCellIndices.visSmartTagY).FormulaU
+                results(2) = sourceShape.CellsSRC(vsoSection, rowNumber, Visio.VisCellIndices.visSmartTagName).FormulaU
+                results(3) = sourceShape.CellsSRC(vsoSection, rowNumber, Visio.VisCellIndices.visSmartTagXJustify).FormulaU
+                results(4) = sourceShape.CellsSRC(vsoSection, rowNumber, Visio.VisCellIndices.visSmartTagYJustify).FormulaU
+                results(5) = sourceShape.CellsSRC(vsoSection, rowNumber, Visio.VisCellIndices.visSmartTagDisplayMode).FormulaU
+                results(6) = sourceShape.CellsSRC(vsoSection, rowNumber, Visio.VisCellIndices.visSmartTagButtonFace).FormulaU
+                results(7) = sourceShape.CellsSRC(vsoSection, rowNumber, Visio.VisCellIndices.visSmartTagDescription).FormulaU
+                results(8) = sourceShape.CellsSRC(vsoSection, rowNumber, Visio.VisCellIndices.visSmartTagDisabled).FormulaU
             End If
 
         Catch ex As COMException
@@ -574,12 +574,12 @@ cleanup:
                 End If
             End If
             ReDim results(iCellNumber)
-            results(0) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctX).FormulaU, Object)
-            results(1) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctY).FormulaU, Object)
-            results(2) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctDirX).FormulaU, Object)
-            results(3) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctDirY).FormulaU, Object)
-            results(4) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctType).FormulaU, Object)
-            results(5) = CType(sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctD).FormulaU, Object)
+            results(0) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctX).FormulaU
+            results(1) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctY).FormulaU
+            results(2) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctDirX).FormulaU
+            results(3) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctDirY).FormulaU
+            results(4) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctType).FormulaU
+            results(5) = sourceShape.CellsSRC(vsoSection, vsoRow, Visio.VisCellIndices.visCnnctD).FormulaU
 
         Catch ex As COMException
             LogException(ex)
@@ -685,8 +685,6 @@ cleanup:
         Dim vsoMaster As Visio.Master
         Dim formula As String
         Dim opcShape As Visio.Shape
-        Dim exGeneric As Exception
-        Dim exCOM As COMException
         Try
             opcShape = Nothing
             vsoMaster = Nothing
@@ -758,10 +756,10 @@ cleanup:
                 End If
             Next
             If triggerFormula And Not vsoCell Is Nothing Then vsoCell.Trigger()
-        Catch exCOM
+        Catch exCOM As COMException
             LogException(exCOM)
             DisplayException(sourceShape.Application, exCOM)
-        Catch exGeneric
+        Catch exGeneric As Exception
             LogException(exGeneric)
             DisplayException(sourceShape.Application, exGeneric)
         End Try
