@@ -524,14 +524,14 @@ Public Class nicProducts
 
     ''' <summary>
     ''' A master counts as a product master only if it has at least one shape and its first shape
-    ''' (Shapes is 1-based) has a Prop.ProductLine cell. Passing 0 to CellExistsU also accepts a
+    ''' (Shapes is 1-based) has a Prop.ProductLine cell. visExistsAnywhere also accepts a
     ''' cell inherited rather than set locally.
     ''' </summary>
     Private Function isnicMaster(ByVal mst As Master) As Boolean
         Dim result As Boolean = False
         If mst.Shapes.Count = 0 Then
             result = False
-        ElseIf mst.Shapes(1).CellExistsU("Prop.ProductLine", 0) = 0 Then
+        ElseIf mst.Shapes(1).CellExistsU("Prop.ProductLine", VisExistsFlags.visExistsAnywhere) = 0 Then
             result = False
         Else
             result = True

@@ -115,9 +115,9 @@ Partial Public Class nicAnchorBar
     Public Sub HandlePageAdded(addedPage As Page)
         Try
             If findPageNode(addedPage, tvwExplorer) Is Nothing Then 'not there yet
-                ' UniqueID(1) gets the page sheet's GUID, creating one if the sheet has none. The
+                ' visGetOrMakeGUID gets the page sheet's GUID, creating one if the sheet has none. The
                 ' page goes under the document root node at index 0.
-                Dim pageNode As TreeNode = tvwExplorer.Nodes.Item(0).Nodes.Add(addedPage.PageSheet.UniqueID(1), addedPage.Name)
+                Dim pageNode As TreeNode = tvwExplorer.Nodes.Item(0).Nodes.Add(addedPage.PageSheet.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID), addedPage.Name)
                 pageNode.Tag = addedPage
                 pageNode.ImageIndex = 1
                 pageNode.SelectedImageIndex = pageNode.ImageIndex
@@ -203,7 +203,7 @@ Partial Public Class nicAnchorBar
 
             While itemsEnum.MoveNext
                 shp = itemsEnum.Current
-                cellboxUniqID = shp.UniqueID(1)
+                cellboxUniqID = shp.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID)
                 ' Shapes that are not in theDrawing.Items are skipped without a row.
                 If theDrawing.Items.Any(Function(it) it.UniqueID = cellboxUniqID) Then
                     nic = theDrawing.Items.First(Function(it) it.UniqueID = cellboxUniqID)
@@ -280,7 +280,7 @@ Partial Public Class nicAnchorBar
     <CLSCompliant(False)> _
     Public Sub HandleShapeAdded(shp As Shape)
         Try
-            Dim shapeID As String = shp.UniqueID(1)
+            Dim shapeID As String = shp.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID)
             'See if the shape is already listed in the drawing explorer
             Dim treeShape As TreeNode = findShapeNode(shapeID, tvwExplorer)
             ' If the shape already has a node, it is reselected and AfterSelect is run directly
@@ -387,7 +387,7 @@ Partial Public Class nicAnchorBar
     <CLSCompliant(False)> _
     Public Sub HandleShapeDeleted(deletedItem As Shape, childItemsDeleted As Boolean, newParent As Shape)
         Try
-            Dim deletedID As String = deletedItem.UniqueID(1)
+            Dim deletedID As String = deletedItem.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID)
             Dim newParentID As String
 
             Dim parentTreeNode As TreeNode
@@ -400,7 +400,7 @@ Partial Public Class nicAnchorBar
                     ' one, they go to the page node.
                     parentTreeNode = treeShape.Parent
                 Else
-                    newParentID = newParent.UniqueID(1)
+                    newParentID = newParent.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID)
                     parentTreeNode = findPageNode(deletedItem.ContainingPage, tvwExplorer)
                 End If
 
@@ -451,7 +451,7 @@ Partial Public Class nicAnchorBar
     <CLSCompliant(False)> _
     Public Sub HandleItemNameChanged(modifiedItem As Shape)
         Try
-            Dim modifiedItemID As String = modifiedItem.UniqueID(1)
+            Dim modifiedItemID As String = modifiedItem.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID)
             Dim treeShape As TreeNode = findShapeNode(modifiedItemID, tvwExplorer)
             If Not treeShape Is Nothing Then
                 'test the undo
@@ -549,7 +549,7 @@ Partial Public Class nicAnchorBar
 
             Dim parentShapePage As TreeNode = findPageNode(parentItem.ContainingPage, tvwExplorer)
             'unlike when it is invoked from shape.deleted this event handler passes the parent as an argument
-            Dim parentShapeID As String = parentItem.UniqueID(1)
+            Dim parentShapeID As String = parentItem.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID)
             parentTreeNode = findShapeNode(parentShapeID, tvwExplorer)
 
             ' A parent or child that is missing from the tree is added first through
@@ -561,7 +561,7 @@ Partial Public Class nicAnchorBar
                 parentTreeNode = findShapeNode(parentShapeID, tvwExplorer)
             End If
 
-            childShapeUniqueID = childItem.UniqueID(1)
+            childShapeUniqueID = childItem.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID)
             shapeTreeNode = findShapeNode(childShapeUniqueID, tvwExplorer)
             If shapeTreeNode Is Nothing Then
                 'if this is triggering from a pastletter event the shpe may not be available in the tree
@@ -629,7 +629,7 @@ Partial Public Class nicAnchorBar
                 Exit Sub
             End If
             Dim parentPage As Page = ItemShape.ContainingPage
-            Dim shapeUniqueID As String = ItemShape.UniqueID(1)  'this event handler passes the child shape as added shape
+            Dim shapeUniqueID As String = ItemShape.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID)  'this event handler passes the child shape as added shape
             Dim shapeTreeNode As TreeNode = findShapeNode(shapeUniqueID, tvwExplorer)
             If shapeTreeNode Is Nothing Then Exit Sub
             If isShapeNode(shapeTreeNode.Parent) Then

@@ -224,7 +224,7 @@ Partial Public Class nicAnchorBar
         Try
             ' Page nodes are keyed by this page ID. The tree search covers all levels and takes
             ' the first match, and an empty ID returns Nothing without searching.
-            Dim uniqueID = visioPage.PageSheet.UniqueID(1) 'visPropCreator = 1
+            Dim uniqueID = visioPage.PageSheet.UniqueID(Visio.VisUniqueIDArgs.visGetOrMakeGUID)
             If tvw.Nodes.Count = 0 Then
                 Return (Nothing)
             Else
@@ -376,7 +376,7 @@ Partial Public Class nicAnchorBar
 
         If theNode IsNot Nothing AndAlso TypeOf (theNode.Tag) Is String Then
             For Each currentPage As Visio.Page In theDrawing.Document.Pages
-                If currentPage.PageSheet.UniqueID(1) = theNode.Tag.ToString Then
+                If currentPage.PageSheet.UniqueID(Visio.VisUniqueIDArgs.visGetOrMakeGUID) = theNode.Tag.ToString Then
                     Return (True)
                 End If
             Next
@@ -564,7 +564,7 @@ Partial Public Class nicAnchorBar
             ' ID and the Tag is the shape GUID, and the text reads as description plus shape ID,
             ' for example "Desc [12]".
             If theDrawing.IsNicShape(currentShape) Then
-                shapeGuid = currentShape.UniqueID(1)
+                shapeGuid = currentShape.UniqueID(Visio.VisUniqueIDArgs.visGetOrMakeGUID)
                 If theDrawing.Items.Any(Function(itm) itm.UniqueID = shapeGuid OrElse _
                                      itm.Shape.ID.ToString = shapeGuid) Then
                     currentItem = theDrawing.Items.First(Function(itm) itm.UniqueID = shapeGuid OrElse _
@@ -710,7 +710,7 @@ Partial Public Class nicAnchorBar
                     ' The part number cell is only rewritten when the master's first shape has it.
                     ' The formula picks entry Index from the cell's own format list; for example
                     ' Index 2 gives "=INDEX(2,Prop.PartNumber.Format)".
-                    If mstr.Shapes(1).CellExistsU("Prop.PartNumber", 0) <> 0 Then mstr.Shapes(1).Cells("Prop.PartNumber").FormulaU = "=INDEX(" & CStr(nicPd.Index) & ",Prop.PartNumber.Format)"
+                    If mstr.Shapes(1).CellExistsU("Prop.PartNumber", Visio.VisExistsFlags.visExistsAnywhere) <> 0 Then mstr.Shapes(1).Cells("Prop.PartNumber").FormulaU = "=INDEX(" & CStr(nicPd.Index) & ",Prop.PartNumber.Format)"
                 End If
                 ' Without an image of its own, the product shows its master's picture.
                 If nicPd.Image Is Nothing Then

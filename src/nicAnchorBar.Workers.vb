@@ -498,7 +498,7 @@ Partial Public Class nicAnchorBar
                 Dim pageNode As TreeNode = findPageNode(workerPage, trvExplorer)
                 workerDrawing.CollectItems(workerPage)
                 If pageNode Is Nothing Then
-                    pageNode = trvExplorer.Invoke(New AddDelegate(AddressOf rootNode.Nodes.Add), New Object() {workerPage.PageSheet.UniqueID(1), workerPage.Name, 1, 1})
+                    pageNode = trvExplorer.Invoke(New AddDelegate(AddressOf rootNode.Nodes.Add), New Object() {workerPage.PageSheet.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID), workerPage.Name, 1, 1})
                     pageNode.Tag = workerPage
                     addShapeNodesForPage(workerDrawing, workerPage, pageNode)
                 Else

@@ -3209,7 +3209,7 @@ Public Class nicDrawing
 
 
         ' An inherited cell counts, because the local-only flag is 0.
-        If shp.CellExistsU("Prop.ProductLine", 0) = 0 Then
+        If shp.CellExistsU("Prop.ProductLine", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
             Return False
         Else
             Return True
@@ -3222,7 +3222,7 @@ Public Class nicDrawing
     ''' </summary>
     Public Function IsVNEShape(ByVal shp As Visio.Shape) As Boolean
 
-        If shp.CellExistsU("User.ShapeClass", 0) = 0 Then
+        If shp.CellExistsU("User.ShapeClass", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
             Return False
         Else
             If shp.Cells("User.ShapeClass").ResultIU = 7 Then

@@ -78,7 +78,7 @@ Public Class nicItem
                         _nicMaster.Master = _shape.Master
                     End If
                     _nicProduct.ProductLine = _shape.Cells("Prop.ProductLine").ResultStr("")
-                    If _shape.CellExistsU("Prop.Range", 0) Then
+                    If _shape.CellExistsU("Prop.Range", Visio.VisExistsFlags.visExistsAnywhere) Then
                         _nicProduct.Range = _shape.Cells("Prop.Range").ResultStr("")
                     Else
                         ' A shape without Prop.Range is shown with the range "n/a" instead of an
@@ -91,12 +91,12 @@ Public Class nicItem
                     _nicProduct.PartNumber = _shape.Cells("Prop.PartNumber").ResultStr("")
                     _nicProduct.StencilName = _shape.Document.Name
                     _nicProduct.StencilFullName = _shape.Document.FullName
-                    If Not _shape.CellExistsU("Prop.Quantity", 0) = 0 Then
+                    If Not _shape.CellExistsU("Prop.Quantity", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
                         _quantity = CInt(_shape.Cells("Prop.Quantity").ResultIU)
                     Else
                         _quantity = 0
                     End If
-                    If Not _shape.CellExistsU("Prop.Position", 0) = 0 Then
+                    If Not _shape.CellExistsU("Prop.Position", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
                         ' CInt on the text result throws if the text is not numeric; the catch
                         ' below reports it.
                         _position = CInt(_shape.Cells("Prop.Position").ResultStr(""))
@@ -133,10 +133,10 @@ Public Class nicItem
                     If _uPosition.Length = 1 Then
                         _uPosition = "0" & _uPosition
                     End If
-                    If Not _shape.CellExistsU("Prop.UPosition", 0) = 0 Then _shape.Cells("Prop.UPosition").FormulaU = "=""" & _uPosition & """"
+                    If Not _shape.CellExistsU("Prop.UPosition", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then _shape.Cells("Prop.UPosition").FormulaU = "=""" & _uPosition & """"
                 End If
             Else
-                If _shape.CellExistsU("Prop.UPosition", 0) < 0 Then _shape.Cells("Prop.UPosition").FormulaU = "=""" & _uPosition & """"
+                If _shape.CellExistsU("Prop.UPosition", Visio.VisExistsFlags.visExistsAnywhere) < 0 Then _shape.Cells("Prop.UPosition").FormulaU = "=""" & _uPosition & """"
             End If
         End Set
     End Property
@@ -240,14 +240,14 @@ Public Class nicItem
                     _parentCell = _shape.Connects(2).ToCell
                 End If
                 ' A shape with Prop.UPosition takes that value, and Prop.Position is then ignored.
-                If Not _shape.CellExistsU("Prop.UPosition", 0) = 0 Then
+                If Not _shape.CellExistsU("Prop.UPosition", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
                     Me.UPosition = _drawing.GetUPosition(_parentCell)
-                ElseIf Not _shape.CellExistsU("Prop.Position", 0) = 0 Then
+                ElseIf Not _shape.CellExistsU("Prop.Position", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
                     _position = _drawing.GetPosition(_parentCell)
                     ' Writes the cell only when the value differs, so no needless formula changes
                     ' are made.
                     If Not _shape.Cells("Prop.Position").ResultStr("") = CStr(_position) Then _shape.Cells("Prop.Position").FormulaU = "=""" & CStr(_position) & """"
-                    If Not _parentShape.CellExistsU("Prop.ProductLine", 0) = 0 Then
+                    If Not _parentShape.CellExistsU("Prop.ProductLine", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
                         ' Only 2D Voice Connectivity shapes on a parent of the same product line
                         ' are turned to match the parent's orientation.
                         If _shape.OneD = 0 And _parentShape.Cells("Prop.ProductLine").ResultStr("") = _shape.Cells("Prop.ProductLine").ResultStr("") And _parentShape.Cells("Prop.ProductLine").ResultStr("") = "Voice Connectivity" Then

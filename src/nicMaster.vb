@@ -52,12 +52,12 @@ Public Class nicMaster
                 Dim shp As Visio.Shape = _master.Shapes(1)
                 ' Only masters whose first shape has Prop.Range get products; other masters keep
                 ' just their name.
-                If Not shp.CellExistsU("Prop.Range", 0) = 0 Then
+                If Not shp.CellExistsU("Prop.Range", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
                     addPart(shp)
                     ' Sub-shapes with a product line and a positive quantity go into the same
                     ' product and range lists as the main shape.
                     For Each s As Visio.Shape In shp.Shapes
-                        If IsNicShape(s) AndAlso Not s.CellExistsU("Prop.Quantity", 0) = 0 AndAlso s.Cells("Prop.Quantity").ResultIU > 0 Then
+                        If IsNicShape(s) AndAlso Not s.CellExistsU("Prop.Quantity", Visio.VisExistsFlags.visExistsAnywhere) = 0 AndAlso s.Cells("Prop.Quantity").ResultIU > 0 Then
                             addPart(s)
                         End If
                     Next
@@ -86,7 +86,7 @@ Public Class nicMaster
     ''' </summary>
     Private Sub addPart(ByVal shp As Visio.Shape)
         Try
-            If shp.CellExistsU("Prop.Range", 0) = 0 Then Exit Sub
+            If shp.CellExistsU("Prop.Range", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then Exit Sub
             Dim rng As String = shp.Cells("Prop.Range").ResultStr("")
             ' Each part overwrites the product line, so the last shape read decides it.
             _productLine = shp.Cells("Prop.ProductLine").ResultStr("")
@@ -99,8 +99,8 @@ Public Class nicMaster
 
             ' Width and height lists are optional; a product only gets a value if its index is
             ' within the list.
-            If Not shp.CellExistsU("User.WidthList", 0) = 0 Then widths = Split(shp.Cells("User.WidthList").ResultStr(""), ";")
-            If Not shp.CellExistsU("User.HeightList", 0) = 0 Then heights = Split(shp.Cells("User.HeightList").ResultStr(""), ";")
+            If Not shp.CellExistsU("User.WidthList", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then widths = Split(shp.Cells("User.WidthList").ResultStr(""), ";")
+            If Not shp.CellExistsU("User.HeightList", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then heights = Split(shp.Cells("User.HeightList").ResultStr(""), ";")
 
             For i As Integer = 0 To descriptions.Length - 1
                 If prtNumbers.Length > i Then
@@ -143,7 +143,7 @@ Public Class nicMaster
     Private Function IsNicShape(ByVal shp As Visio.Shape) As Boolean
         Dim rtnBool As Boolean = False
 
-        If shp.CellExistsU("Prop.ProductLine", 0) = 0 Then
+        If shp.CellExistsU("Prop.ProductLine", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
             rtnBool = False
         Else
             rtnBool = True
