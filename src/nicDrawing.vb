@@ -457,7 +457,7 @@ Public Class nicDrawing
                                 For Each shape As Visio.Shape In cellChanged.Application.ActiveWindow.Selection
                                     ' shape(name, 0) is used throughout as a cell-existence test;
                                     ' a non-zero result means the cell is present.
-                                    If shape("User.DisplayAssetNumber", 0) Then
+                                    If shape.CellExistsU("User.DisplayAssetNumber", Visio.VisExistsFlags.visExistsAnywhere) Then
                                         If shape IsNot cellChanged.Shape Then
                                             shape.Cells("User.DisplayAssetNumber").FormulaU = cellChanged.Shape.Cells("User.DisplayAssetNumber").FormulaU
                                         End If
@@ -473,7 +473,7 @@ Public Class nicDrawing
                                 isChangingDisplayPartNumber = True
 
                                 For Each shape As Visio.Shape In cellChanged.Application.ActiveWindow.Selection
-                                    If shape("User.DisplayPartNumber", 0) Then
+                                    If shape.CellExistsU("User.DisplayPartNumber", Visio.VisExistsFlags.visExistsAnywhere) Then
                                         If shape IsNot cellChanged.Shape Then
                                             shape.Cells("User.DisplayPartNumber").FormulaU = cellChanged.Shape.Cells("User.DisplayPartNumber").FormulaU
                                         End If
@@ -489,7 +489,7 @@ Public Class nicDrawing
                                 isChangingHideAssetData = True
 
                                 For Each shape As Visio.Shape In cellChanged.Application.ActiveWindow.Selection
-                                    If shape("User.HideAssetData", 0) Then
+                                    If shape.CellExistsU("User.HideAssetData", Visio.VisExistsFlags.visExistsAnywhere) Then
                                         If shape IsNot cellChanged.Shape Then
                                             shape.Cells("User.HideAssetData").FormulaU = cellChanged.Shape.Cells("User.HideAssetData").FormulaU
                                         End If
@@ -505,7 +505,7 @@ Public Class nicDrawing
                                 isChangingHideText = True
 
                                 For Each shape As Visio.Shape In cellChanged.Application.ActiveWindow.Selection
-                                    If shape("User.HideText", 0) Then
+                                    If shape.CellExistsU("User.HideText", Visio.VisExistsFlags.visExistsAnywhere) Then
                                         If shape IsNot cellChanged.Shape Then
                                             shape.Cells("User.HideText").FormulaU = cellChanged.Shape.Cells("User.HideText").FormulaU
                                         End If
@@ -559,7 +559,7 @@ Public Class nicDrawing
                             ' value adds it.
                             For Each item As Visio.Shape In cellChanged.Shape.Shapes
 
-                                If item("Prop.Quantity", 0) Then
+                                If item.CellExistsU("Prop.Quantity", Visio.VisExistsFlags.visExistsAnywhere) Then
 
                                     If item.Cells("Prop.Quantity").ResultIU = 0 Then
                                         handleShapeDeleted(item)
@@ -990,7 +990,7 @@ Public Class nicDrawing
                                         parentShape = connectedLink.ToSheet
 
 
-                                        If connectedLink1.ToSheet("User.ParentShapeID", 0) Then
+                                        If connectedLink1.ToSheet.CellExistsU("User.ParentShapeID", Visio.VisExistsFlags.visExistsAnywhere) Then
 
                                             Dim parentItemID As String = connectedLink1.ToSheet.Cells("User.ParentShapeID").ResultStr("")
 
@@ -1263,7 +1263,7 @@ Public Class nicDrawing
             ' defaulting to "0", and closed. Closing applies the change to the document's master,
             ' so later instances carry the cell.
             If IsVNEShape(masterShape) And masterShape.OneD <> 0 Then
-                If masterShape("Prop.UPosition", 0) = 0 Then
+                If masterShape.CellExistsU("Prop.UPosition", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
                     Dim newMaster As Visio.Master = addedMaster.Open()
                     Dim shapeChanger = New ShapeChanger()
 
@@ -1744,7 +1744,7 @@ Public Class nicDrawing
                 For iConn As Integer = 0 To iStart + iInstances.Length
                     iCount += 1
 
-                    If shpTarget("Connections.X" & iCount, 0) = 0 Then
+                    If shpTarget.CellExistsU("Connections.X" & iCount, Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
                         Exit For
                     End If
 
@@ -2234,7 +2234,7 @@ Public Class nicDrawing
 
             ' bDownwards is changed only when the target has User.NumberDown; otherwise the
             ' caller's value stands.
-            If shpTarget("User.NumberDown", 0) Then
+            If shpTarget.CellExistsU("User.NumberDown", Visio.VisExistsFlags.visExistsAnywhere) Then
                 bDownwards = shpTarget.Cells("User.NumberDown").ResultIU <> 0
             End If
 
@@ -2315,7 +2315,7 @@ Public Class nicDrawing
 
             shpTarget = cnx.ToSheet
 
-            If shpTarget("User.NumberDown", 0) Then
+            If shpTarget.CellExistsU("User.NumberDown", Visio.VisExistsFlags.visExistsAnywhere) Then
                 bDownwards = shpTarget.Cells("User.NumberDown").ResultIU <> 0
             End If
 
@@ -2393,7 +2393,7 @@ Public Class nicDrawing
             For Each itemShape In sel
                 iIndex += 1
 
-                If itemShape("Prop.ProductDescription", 0) Then
+                If itemShape.CellExistsU("Prop.ProductDescription", Visio.VisExistsFlags.visExistsAnywhere) Then
                     If Len(itemShape.Cells("Prop.ProductDescription").Formula) > 0 Then
                         strName = itemShape.Cells("Prop.ProductDescription").ResultStr("")
                     Else
@@ -2503,7 +2503,7 @@ Public Class nicDrawing
             dWidth = (srcRight - srcLeft)
             dHeight = (srcTop - srcBottom)
 
-            If shpTarget("Connections.C" & (iStart + 1).ToString, 0) = 0 Then
+            If shpTarget.CellExistsU("Connections.C" & (iStart + 1).ToString, Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
                 iClass = 2
 
             Else
@@ -2518,7 +2518,7 @@ Public Class nicDrawing
             ' cell index iStart + 2 is used, which is row iStart + 1. For every other target,
             ' including one without the cell, the comparison row is iStart + 2.
             iOffset = 2
-            If shpTarget("Prop.Manufacturer", 0) = 0 Then
+            If shpTarget.CellExistsU("Prop.Manufacturer", Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
                 iOffset = 3
 
             Else
@@ -2530,7 +2530,7 @@ Public Class nicDrawing
 
             ' If the comparison row does not exist, the method returns with iRemaining still 0,
             ' and AddMore then reports that there are no free ports.
-            If shpTarget("Connections.X" & (iStart + iOffset).ToString, 0) = 0 Then
+            If shpTarget.CellExistsU("Connections.X" & (iStart + iOffset).ToString, Visio.VisExistsFlags.visExistsAnywhere) = 0 Then
                 Exit Sub
 
             End If
@@ -3236,7 +3236,7 @@ Public Class nicDrawing
 
     Public Sub SetCountry()
         Try
-            If Me.visioDocument.DocumentSheet("User.Country", 0) Then
+            If Me.visioDocument.DocumentSheet.CellExistsU("User.Country", Visio.VisExistsFlags.visExistsAnywhere) Then
                 'Don't do the Country selection screen anymore
 
                 Dim theCountry As String = My.Settings.DefaultCountry

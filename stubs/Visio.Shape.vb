@@ -199,13 +199,6 @@ Namespace Microsoft.Office.Interop.Visio
 
 #Region "Cells"
 
-        ''' <summary>Visio's default member: CellExists(name, flags), non-zero when the cell exists.</summary>
-        Default Public ReadOnly Property CellExists(ByVal localeSpecificCellName As String, ByVal fExistsLocally As Short) As Short
-            Get
-                Return CellExistsU(localeSpecificCellName, fExistsLocally)
-            End Get
-        End Property
-
         Public ReadOnly Property CellExistsU(ByVal localeIndependentCellName As String, ByVal fExistsLocally As Short) As Short
             Get
                 Return If(TryCell(localeIndependentCellName) IsNot Nothing, CShort(-1), CShort(0))
