@@ -39,7 +39,7 @@ Public Class ApplicationEventSink
     Public Function VisEventProc(ByVal nEventCode As Short, ByVal pSourceObj As Object, ByVal nEventID As Integer, ByVal nEventSeqNum As Integer, ByVal pSubjectObj As Object, ByVal vMoreInfo As Object) As Object Implements IVisEventProc.VisEventProc
 
         Dim activeWindow As Visio.Window
-        Dim avstSelection As Visio.Selection
+        Dim theSelection As Visio.Selection
         Dim aDrawing As nicDrawing
         Dim theDocument As Visio.Document
 
@@ -65,35 +65,35 @@ Public Class ApplicationEventSink
                     ' IsQuiting is only ever set to True in this class.
                     IsQuiting = True
                 Case 903
-                    avstSelection = pSubjectObj
-                    aDrawing = GetDrawing(avstSelection.Document)
+                    theSelection = pSubjectObj
+                    aDrawing = GetDrawing(theSelection.Document)
 
                 Case Visio.VisEventCodes.visEvtCodeBefWinSelDel
                     ' Only a Selection subject is handled, and any other subject passes through
                     ' with no action.
                     If TypeOf pSubjectObj Is Visio.Selection Then
-                        avstSelection = pSubjectObj
-                        aDrawing = GetDrawing(avstSelection.Document)
+                        theSelection = pSubjectObj
+                        aDrawing = GetDrawing(theSelection.Document)
                         If Not aDrawing Is Nothing Then
-                            aDrawing.HandleBeforeWindowSelDelete(avstSelection)
+                            aDrawing.HandleBeforeWindowSelDelete(theSelection)
                         End If
                     End If
 
                 Case Visio.VisEventCodes.visEvtCodeWinSelChange
                     activeWindow = pSubjectObj
-                    avstSelection = activeWindow.Selection
-                    aDrawing = GetDrawing(avstSelection.Document)
+                    theSelection = activeWindow.Selection
+                    aDrawing = GetDrawing(theSelection.Document)
                     If Not aDrawing Is Nothing Then
-                        aDrawing.HandleSelectionChanged(avstSelection)
+                        aDrawing.HandleSelectionChanged(theSelection)
                     End If
 
                 Case Visio.VisEventCodes.visEvtApp + Visio.VisEventCodes.visEvtMarker
                     handleMarkerEvent(pSourceObj)
                 Case Visio.VisEventCodes.visEvtCodeBefSelDel
-                    avstSelection = pSubjectObj
-                    aDrawing = GetDrawing(avstSelection.Document)
+                    theSelection = pSubjectObj
+                    aDrawing = GetDrawing(theSelection.Document)
                     If Not aDrawing Is Nothing Then
-                        aDrawing.HandleBeforeSelectionDelete(avstSelection)
+                        aDrawing.HandleBeforeSelectionDelete(theSelection)
                     End If
 
                 Case Visio.VisEventCodes.visEvtApp + Visio.VisEventCodes.visEvtWinActivate
@@ -125,9 +125,9 @@ Public Class ApplicationEventSink
 
             End Select
 
-        Catch exc1 As System.ApplicationException
+        Catch appEx As System.ApplicationException
 
-        Catch exc2 As System.Runtime.InteropServices.COMException
+        Catch comEx As System.Runtime.InteropServices.COMException
 
         End Try
 
@@ -162,7 +162,7 @@ Public Class ApplicationEventSink
         ' cmd→"45" and doc→"3". Values stay strings.
         contextSegments = context.Trim.Split("/".ToCharArray)
 
-        For index = 0 To CInt(contextSegments.Length) - 1
+        For index = 0 To contextSegments.Length - 1
             aSegment = contextSegments(index).Trim
             If aSegment.Length > 0 Then
                 ' A segment is kept only when it holds exactly one "=", so "a=b=c" and "flag" are
@@ -518,7 +518,7 @@ Public Class ApplicationEventSink
                                 ' Attaches to the document's own EventList a QueueMarkerEvent. Its
                                 ' context uses the same "/key=value" form read by
                                 ' parseMarkerEventContext, with cmd set to DOCUMENT_OPENED (2).
-                                theDocument.EventList.Add(2, 1, "QueueMarkerEvent", "/solution=NortavelIC" + " /cmd=" + CStr(CInt(DOCUMENT_OPENED)))
+                                theDocument.EventList.Add(Visio.VisEventCodes.visEvtCodeDocOpen, 1, "QueueMarkerEvent", "/solution=NortavelIC" + " /cmd=" + CStr(DOCUMENT_OPENED))
 
                                 handleDocumentOpenedEvent(docId)
                             End If
@@ -546,26 +546,26 @@ Public Class ApplicationEventSink
                     Case ADD_MORE_SHAPE
 
                         Try
-                            Dim ddocId As Integer
-                            Dim ppageId As Integer
-                            Dim sshapeId As String
-                            Dim dtheDocument As Visio.Document
-                            Dim ppage As Visio.Page
-                            Dim sshape As Visio.Shape
+                            Dim shapeDocId As Integer
+                            Dim shapePageId As Integer
+                            Dim shapeId As String
+                            Dim shapeDocument As Visio.Document
+                            Dim shapePage As Visio.Page
+                            Dim targetShape As Visio.Shape
 
                             If Not drawing Is Nothing Then
                                 ' The parameters arrive as strings. Doc and page convert
                                 ' implicitly to Integer: a missing key gives 0, and non-numeric
                                 ' text throws. Shape stays a string and goes to ItemU unchanged.
-                                ddocId = params("doc")
-                                ppageId = params("page")
-                                sshapeId = params("shape")
+                                shapeDocId = params("doc")
+                                shapePageId = params("page")
+                                shapeId = params("shape")
 
-                                dtheDocument = visioApplication.Documents(ddocId)
-                                ppage = dtheDocument.Pages.ItemU(ppageId)
-                                sshape = ppage.Shapes.ItemU(sshapeId)
+                                shapeDocument = visioApplication.Documents(shapeDocId)
+                                shapePage = shapeDocument.Pages.ItemU(shapePageId)
+                                targetShape = shapePage.Shapes.ItemU(shapeId)
 
-                                drawing.AddMore(sshape)
+                                drawing.AddMore(targetShape)
                             End If
 
                         Catch exc As Exception
@@ -577,27 +577,27 @@ Public Class ApplicationEventSink
                     Case ADD_PRODUCTS_TO_SHAPE
 
                         Try
-                            Dim ddocId As Integer
-                            Dim ppageId As Integer
-                            Dim sshapeId As String
-                            Dim dtheDocument As Visio.Document
-                            Dim ppage As Visio.Page
-                            Dim sshape As Visio.Shape
+                            Dim shapeDocId As Integer
+                            Dim shapePageId As Integer
+                            Dim shapeId As String
+                            Dim shapeDocument As Visio.Document
+                            Dim shapePage As Visio.Page
+                            Dim targetShape As Visio.Shape
 
                             If Not drawing Is Nothing Then
 
-                                ddocId = params("doc")
-                                ppageId = params("page")
-                                sshapeId = params("shape")
+                                shapeDocId = params("doc")
+                                shapePageId = params("page")
+                                shapeId = params("shape")
 
-                                dtheDocument = visioApplication.Documents(ddocId)
-                                ppage = dtheDocument.Pages.ItemU(ppageId)
-                                sshape = ppage.Shapes.ItemU(sshapeId)
+                                shapeDocument = visioApplication.Documents(shapeDocId)
+                                shapePage = shapeDocument.Pages.ItemU(shapePageId)
+                                targetShape = shapePage.Shapes.ItemU(shapeId)
 
                                 ' "args" is optional. Without it the shape is still looked up, but
                                 ' no products are added.
                                 If (params.ContainsKey("args")) Then
-                                    drawing.AddProductsToItem(sshape, params("args"))
+                                    drawing.AddProductsToItem(targetShape, params("args"))
                                 End If
 
                             End If
@@ -612,22 +612,22 @@ Public Class ApplicationEventSink
                     Case SELECT_PRODUCTS_FROM_SHAPE
 
                         Try
-                            Dim ddocId As Integer
-                            Dim ppageId As Integer
-                            Dim sshapeId As String
-                            Dim dtheDocument As Visio.Document
-                            Dim ppage As Visio.Page
-                            Dim sshape As Visio.Shape
+                            Dim shapeDocId As Integer
+                            Dim shapePageId As Integer
+                            Dim shapeId As String
+                            Dim shapeDocument As Visio.Document
+                            Dim shapePage As Visio.Page
+                            Dim targetShape As Visio.Shape
 
                             If Not drawing Is Nothing Then
 
-                                ddocId = params("doc")
-                                ppageId = params("page")
-                                sshapeId = params("shape")
+                                shapeDocId = params("doc")
+                                shapePageId = params("page")
+                                shapeId = params("shape")
 
-                                dtheDocument = visioApplication.Documents(ddocId)
-                                ppage = dtheDocument.Pages.ItemU(ppageId)
-                                sshape = ppage.Shapes.ItemU(sshapeId)
+                                shapeDocument = visioApplication.Documents(shapeDocId)
+                                shapePage = shapeDocument.Pages.ItemU(shapePageId)
+                                targetShape = shapePage.Shapes.ItemU(shapeId)
 
                             End If
 
@@ -641,22 +641,22 @@ Public Class ApplicationEventSink
                     Case REMOVE_SHAPE_FROM_VIEW
 
                         Try
-                            Dim ddocId As Integer
-                            Dim ppageId As Integer
-                            Dim sshapeId As String
-                            Dim dtheDocument As Visio.Document
-                            Dim ppage As Visio.Page
-                            Dim sshape As Visio.Shape
+                            Dim shapeDocId As Integer
+                            Dim shapePageId As Integer
+                            Dim shapeId As String
+                            Dim shapeDocument As Visio.Document
+                            Dim shapePage As Visio.Page
+                            Dim targetShape As Visio.Shape
 
                             If Not drawing Is Nothing Then
 
-                                ddocId = params("doc")
-                                ppageId = params("page")
-                                sshapeId = params("shape")
+                                shapeDocId = params("doc")
+                                shapePageId = params("page")
+                                shapeId = params("shape")
 
-                                dtheDocument = visioApplication.Documents(ddocId)
-                                ppage = dtheDocument.Pages.ItemU(ppageId)
-                                sshape = ppage.Shapes.ItemU(sshapeId)
+                                shapeDocument = visioApplication.Documents(shapeDocId)
+                                shapePage = shapeDocument.Pages.ItemU(shapePageId)
+                                targetShape = shapePage.Shapes.ItemU(shapeId)
 
                             End If
 
@@ -670,24 +670,24 @@ Public Class ApplicationEventSink
                     Case SHOW_SHAPE_CONNECTIONS
 
                         Try
-                            Dim ddocId As Integer
-                            Dim ppageId As Integer
-                            Dim sshapeId As String
-                            Dim dtheDocument As Visio.Document
-                            Dim ppage As Visio.Page
-                            Dim sshape As Visio.Shape
+                            Dim shapeDocId As Integer
+                            Dim shapePageId As Integer
+                            Dim shapeId As String
+                            Dim shapeDocument As Visio.Document
+                            Dim shapePage As Visio.Page
+                            Dim targetShape As Visio.Shape
 
                             If Not drawing Is Nothing Then
 
-                                ddocId = params("doc")
-                                ppageId = params("page")
-                                sshapeId = params("shape")
+                                shapeDocId = params("doc")
+                                shapePageId = params("page")
+                                shapeId = params("shape")
 
-                                dtheDocument = visioApplication.Documents(ddocId)
-                                ppage = dtheDocument.Pages.ItemU(ppageId)
-                                sshape = ppage.Shapes.ItemU(sshapeId)
+                                shapeDocument = visioApplication.Documents(shapeDocId)
+                                shapePage = shapeDocument.Pages.ItemU(shapePageId)
+                                targetShape = shapePage.Shapes.ItemU(shapeId)
 
-                                drawing.SelectConnected(sshape, True, False, False, Nothing)
+                                drawing.SelectConnected(targetShape, True, False, False, Nothing)
 
                             End If
 
@@ -719,24 +719,24 @@ Public Class ApplicationEventSink
                     Case MOVE_SHAPE
 
                         Try
-                            Dim ddocId As Integer
-                            Dim ppageId As Integer
-                            Dim sshapeId As String
-                            Dim dtheDocument As Visio.Document
-                            Dim ppage As Visio.Page
-                            Dim sshape As Visio.Shape
+                            Dim shapeDocId As Integer
+                            Dim shapePageId As Integer
+                            Dim shapeId As String
+                            Dim shapeDocument As Visio.Document
+                            Dim shapePage As Visio.Page
+                            Dim targetShape As Visio.Shape
 
                             If Not drawing Is Nothing Then
 
-                                ddocId = params("doc")
-                                ppageId = params("page")
-                                sshapeId = params("shape")
+                                shapeDocId = params("doc")
+                                shapePageId = params("page")
+                                shapeId = params("shape")
 
-                                dtheDocument = visioApplication.Documents(ddocId)
-                                ppage = dtheDocument.Pages.ItemU(ppageId)
-                                sshape = ppage.Shapes.ItemU(sshapeId)
+                                shapeDocument = visioApplication.Documents(shapeDocId)
+                                shapePage = shapeDocument.Pages.ItemU(shapePageId)
+                                targetShape = shapePage.Shapes.ItemU(shapeId)
 
-                                drawing.MoveShape(sshape)
+                                drawing.MoveShape(targetShape)
 
                             End If
 
@@ -773,7 +773,7 @@ Public Class ApplicationEventSink
                                 docId = CInt(params("doc"))
                                 theDocument = visioApplication.Documents.Item(docId)
 
-                                theDocument.EventList.Add(2, 1, "QueueMarkerEvent", "/solution=NortavelIC" + " /cmd=" + CStr(CInt(DOCUMENT_OPENED)))
+                                theDocument.EventList.Add(Visio.VisEventCodes.visEvtCodeDocOpen, 1, "QueueMarkerEvent", "/solution=NortavelIC" + " /cmd=" + CStr(DOCUMENT_OPENED))
 
                                 handleDocumentOpenedEvent(docId)
                             End If
@@ -978,19 +978,17 @@ Public Class ApplicationEventSink
     Private Sub closeShapeSearchWindow(ByVal theDocument As Visio.Document)
 
         Dim visWindow As Visio.Window
-        Dim visWindowNext As Visio.Window
         Dim intNbrWindows As Short
         Dim i As Short
 
-        intNbrWindows = CType(visioApplication.Windows.Count, Short)
+        intNbrWindows = visioApplication.Windows.Count
 
-        ' Visio collections are 1-based. The count is read once and cast to Short, so the loop
+        ' Visio collections are 1-based. The count is read once, so the loop
         ' covers the windows that were open when it started.
         For i = 1 To intNbrWindows
             visWindow = visioApplication.Windows.Item(i)
             If visWindow.Document Is theDocument Then
-                visWindowNext = visWindow
-                closeShapeSearchWindow(visWindowNext)
+                closeShapeSearchWindow(visWindow)
             End If
         Next i
 

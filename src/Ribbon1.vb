@@ -18,11 +18,9 @@ Public Class Ribbon1
     ''' This custom XML defines the contents of the application’s Ribbon customizations.
     ''' </summary>
     Public Function GetCustomUI(ByVal ribbonId As String) As String Implements Office.IRibbonExtensibility.GetCustomUI
-        Dim xmlText As String = Nothing
         ' The resource name is the root namespace followed by the file name, and the lookup
         ' ignores case.
-        xmlText = GetResourceText("MineRo.Ribbon1.xml")
-        Return xmlText
+        Return GetResourceText("MineRo.Ribbon1.xml")
     End Function
 
     ' This member is a Ribbon callback. It assigns the Ribbon object, creating an instance

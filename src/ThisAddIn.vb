@@ -23,7 +23,7 @@ Public Class ThisAddIn
     ''' This advise is kept so Shutdown can delete it. Until Delete is called, Visio keeps
     ''' delivering marker events to the sink.
     ''' </summary>
-    Private _resultEvent As Visio.Event
+    Private _markerEvent As Visio.Event
     Private _applicationEventSink As ApplicationEventSink
 
 
@@ -44,7 +44,7 @@ Public Class ThisAddIn
     ''' </summary>
     Private Sub ThisAddIn_Startup() Handles Me.Startup
 
-        Dim coll As Visio.EventList
+        Dim eventList As Visio.EventList
         Dim msg As String
         Dim majorVer As Short = 0
 
@@ -70,7 +70,7 @@ Public Class ThisAddIn
 
                 majorVer = CType(Convert.ToDouble(_visioApplication.Version, CultureInfo.InvariantCulture), Short)
                 ' Below version 11 neither the sink nor the advise is created, so
-                ' _applicationEventSink and _resultEvent stay Nothing.
+                ' _applicationEventSink and _markerEvent stay Nothing.
                 If (0 = majorVer) Or (majorVer < 11) Then
 
                     ' This add-in relies on core functionality that is not available before
@@ -90,11 +90,11 @@ Public Class ThisAddIn
                     _applicationEventSink = New ApplicationEventSink(_visioApplication)
 
                     ' Subscribe the event sink to the application's marker events.
-                    coll = _visioApplication.EventList
+                    eventList = _visioApplication.EventList
                     ' The event code is the sum of the object flag visEvtApp and the event
                     ' visEvtMarker. AddAdvise takes it as a Short. The two empty strings are the
                     ' event arguments and target arguments.
-                    _resultEvent = coll.AddAdvise(CType((Visio.VisEventCodes.visEvtApp + Visio.VisEventCodes.visEvtMarker), Short), _applicationEventSink, "", "")
+                    _markerEvent = eventList.AddAdvise(CType((Visio.VisEventCodes.visEvtApp + Visio.VisEventCodes.visEvtMarker), Short), _applicationEventSink, "", "")
                 End If
             End If
 
@@ -122,10 +122,10 @@ Public Class ThisAddIn
                 ' can see the add-in is unloading.
                 _applicationEventSink.IsQuiting = True
             End If
-            If _resultEvent IsNot Nothing Then
+            If _markerEvent IsNot Nothing Then
                 ' After Delete, Visio no longer calls the sink for marker events.
-                _resultEvent.Delete()
-                _resultEvent = Nothing
+                _markerEvent.Delete()
+                _markerEvent = Nothing
             End If
 
             ' Clear up the eventSink explicitely before _visioApplication is set to null.
@@ -243,16 +243,16 @@ Public Class ThisAddIn
     Public Function ReportExists(ByVal rptName As String) As Boolean
         ' Row indices run from 0 to RowCount - 1. An empty section runs no iterations and returns
         ' False.
-        For a = 0 To _visioApplication.ActiveDocument.DocumentSheet.RowCount(CType(Visio.VisSectionIndices.visSectionProp, Short)) - 1
-            Dim s As String
+        For rowIndex = 0 To _visioApplication.ActiveDocument.DocumentSheet.RowCount(CType(Visio.VisSectionIndices.visSectionProp, Short)) - 1
+            Dim rowName As String
 
-            s = _visioApplication.ActiveDocument.DocumentSheet.CellsSRC(CType(Visio.VisSectionIndices.visSectionProp, Short), CType(a, Short), CType(Visio.VisCellIndices.visCustPropsLabel, Short)).RowNameU
+            rowName = _visioApplication.ActiveDocument.DocumentSheet.CellsSRC(CType(Visio.VisSectionIndices.visSectionProp, Short), CType(rowIndex, Short), CType(Visio.VisCellIndices.visCustPropsLabel, Short)).RowNameU
 
             ' Strings.Left returns the whole string when it is shorter than 10 characters, so
             ' short row names simply fail the comparison.
-            If Strings.Left(s, 10) = "visPropRpt" Then
+            If Strings.Left(rowName, 10) = "visPropRpt" Then
 
-                Dim xmlStr = _visioApplication.ActiveDocument.DocumentSheet.CellsSRC(CType(Visio.VisSectionIndices.visSectionProp, Short), CType(a, Short), CType(Visio.VisCellIndices.visCustPropsValue, Short)).FormulaU
+                Dim xmlStr = _visioApplication.ActiveDocument.DocumentSheet.CellsSRC(CType(Visio.VisSectionIndices.visSectionProp, Short), CType(rowIndex, Short), CType(Visio.VisCellIndices.visCustPropsValue, Short)).FormulaU
 
                 Dim xmlDoc = New System.Xml.XmlDocument()
 
@@ -268,13 +268,13 @@ Public Class ThisAddIn
                 nsmgr.AddNamespace("nm", root.NamespaceURI)
                 ' The descendant axis returns the first Name element anywhere under the root, in
                 ' document order.
-                Dim node1 As System.Xml.XmlNode = root.SelectSingleNode("descendant::nm:Name", nsmgr)
+                Dim nameNode As System.Xml.XmlNode = root.SelectSingleNode("descendant::nm:Name", nsmgr)
 
-                If node1 IsNot Nothing Then
-                    Console.WriteLine(node1.InnerXml)
+                If nameNode IsNot Nothing Then
+                    Console.WriteLine(nameNode.InnerXml)
                     ' Report names must match exactly. Visual Basic's = compares strings under the
                     ' project's Option Compare setting.
-                    If rptName = node1.InnerText Then
+                    If rptName = nameNode.InnerText Then
                         Return True
                     End If
                 End If
