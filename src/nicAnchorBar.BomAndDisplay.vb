@@ -76,17 +76,17 @@ Partial Public Class nicAnchorBar
                 For Each vKVP In _BOM
                     ' The key is the part number and the visible first column is the quantity. Sub
                     ' items must be added in the column order above.
-                    Dim itm As ListViewItem = .Items.Add(vKVP.Key.ToString, vKVP.Value.ToString, 0)
+                    Dim itm As ListViewItem = .Items.Add(vKVP.Key, vKVP.Value.ToString, 0)
                     ' Rows for these keys, or with no product found, keep only the quantity
                     ' column.
                     If vKVP.Key <> "0.0000" And vKVP.Key <> "" Then
                         Dim _prod As nicProduct = Nothing
                         ' The main product list wins over sub products when a part number is in
                         ' both.
-                        If theDrawing.ListOfProducts.ContainsKey(vKVP.Key.ToString) Then
-                            _prod = theDrawing.ListOfProducts.Item(vKVP.Key.ToString)
-                        ElseIf theDrawing.ListOfSubProducts.ContainsKey(vKVP.Key.ToString) Then
-                            _prod = theDrawing.ListOfSubProducts.Item(vKVP.Key.ToString)
+                        If theDrawing.ListOfProducts.ContainsKey(vKVP.Key) Then
+                            _prod = theDrawing.ListOfProducts.Item(vKVP.Key)
+                        ElseIf theDrawing.ListOfSubProducts.ContainsKey(vKVP.Key) Then
+                            _prod = theDrawing.ListOfSubProducts.Item(vKVP.Key)
                         End If
                         If _prod IsNot Nothing Then
                             itm.SubItems.Add(_prod.PartNumber)
@@ -124,12 +124,12 @@ Partial Public Class nicAnchorBar
     ''' </summary>
     Private Sub getBOMItems(ByVal nodIn As TreeNode, ByRef bom As SortedList(Of String, Integer))
         Try
-            Dim vPN As String
+            Dim itemID As String
             If Not TypeOf (nodIn.Tag) Is String Then Exit Sub
-            vPN = nodIn.Tag.ToString
+            itemID = nodIn.Tag.ToString
             ' Item nodes are tagged with the item's UniqueID. Only the first match is used.
-            If theDrawing.Items.Any(Function(x) x.UniqueID = vPN) Then
-                Dim anItem = theDrawing.Items.First(Function(x) x.UniqueID = vPN)
+            If theDrawing.Items.Any(Function(x) x.UniqueID = itemID) Then
+                Dim anItem = theDrawing.Items.First(Function(x) x.UniqueID = itemID)
                 If theDrawing.IsNicShape(anItem.Shape) And anItem.Quantity > 0 Then
                     If bom.ContainsKey(anItem.NICProduct.PartNumber) Then
                         ' Repeated part numbers are summed. Two items of one part with quantities
@@ -209,30 +209,30 @@ Partial Public Class nicAnchorBar
     Private Sub CopyTheListToClipboard(ByVal lvw As ListView)
         Try
             With lvw
-                Dim vHeader As String = ""
+                Dim clipText As String = ""
                 Dim theText(.Items.Count, .Columns.Count - 1) As String
 
                 For t = 0 To .Columns.Count - 1
                     theText(0, t) = .Columns(t).Text
-                    If vHeader.Length = 0 Then
-                        vHeader = .Columns(t).Text
+                    If clipText.Length = 0 Then
+                        clipText = .Columns(t).Text
                     Else
-                        vHeader = vHeader & vbTab & .Columns(t).Text
+                        clipText = clipText & vbTab & .Columns(t).Text
                     End If
                 Next
                 ' Rows without product details give only the quantity, so their line has fewer
                 ' fields than the header.
                 For Each itm As ListViewItem In .Items
                     theText(itm.Index + 1, 0) = itm.Text.Replace(ControlChars.Lf, " ").Replace(ControlChars.Cr, " ")
-                    vHeader = vHeader & vbCrLf & itm.Text.Replace(ControlChars.Lf, " ").Replace(ControlChars.Cr, " ")
+                    clipText = clipText & vbCrLf & itm.Text.Replace(ControlChars.Lf, " ").Replace(ControlChars.Cr, " ")
                     For i = 1 To itm.SubItems.Count - 1
                         theText(itm.Index + 1, i) = itm.SubItems(i).Text.Replace(ControlChars.Lf, " ").Replace(ControlChars.Cr, " ")
-                        vHeader = vHeader & vbTab & itm.SubItems(i).Text.Replace(ControlChars.Lf, " ").Replace(ControlChars.Cr, " ")
+                        clipText = clipText & vbTab & itm.SubItems(i).Text.Replace(ControlChars.Lf, " ").Replace(ControlChars.Cr, " ")
                     Next
                 Next
 
                 Dim dataObj As New DataObject
-                dataObj.SetText(vHeader)
+                dataObj.SetText(clipText)
                 Clipboard.SetDataObject(dataObj)
             End With
         Catch ex As Exception
@@ -338,7 +338,6 @@ Partial Public Class nicAnchorBar
             LogException(ex)
             DisplayException(Globals.ThisAddIn.Application, ex)
             MsgBox("You should still be able to use Copy to Clipboard then Paste in Excel (or any other application)")
-            Exit Sub
         End Try
     End Sub
 
@@ -350,12 +349,10 @@ Partial Public Class nicAnchorBar
         Try
             ' Without a path, GetObject only finds a running instance and throws when there is
             ' none, which leads to CreateObject.
-            Dim ExcelApp As Object = GetObject(, "Excel.Application")
-            Return ExcelApp
+            Return GetObject(, "Excel.Application")
         Catch ex As Exception
             Try
-                Dim ExcelApp As Object = CreateObject("Excel.Application")
-                Return ExcelApp
+                Return CreateObject("Excel.Application")
             Catch ex1 As Exception
                 MessageBox.Show("Unable to open Microsoft Excel")
             End Try

@@ -99,11 +99,9 @@ Partial Public Class nicAnchorBar
     <CLSCompliant(False)> _
     Public Sub HandleDocumentNameChanged(modifiedDoc As Document)
         Try
-            Dim RootNode As TreeNode = Nothing 'some dummy value
             ' The first root node is the document node. An empty tree throws here, and the error
             ' is logged and shown.
-            RootNode = tvwExplorer.Nodes.Item(0)
-            RootNode.Text = modifiedDoc.Name
+            tvwExplorer.Nodes.Item(0).Text = modifiedDoc.Name
 
         Catch ex As Exception
             Common.LogException(ex)
@@ -158,7 +156,7 @@ Partial Public Class nicAnchorBar
     Public Sub HandleSelectionChanged(page As Page, ByVal nicShapes As System.Collections.Generic.Queue(Of Shape), vneShapes As System.Collections.Generic.Queue(Of Shape))
         Try
 
-            Dim cellboxUniqID As String = Nothing
+            Dim shapeUniqueID As String = Nothing
             Dim nic As nicItem = Nothing
             Dim shp As Microsoft.Office.Interop.Visio.Shape = Nothing
             Dim itemsEnum As System.Collections.IEnumerator = Nothing
@@ -203,30 +201,29 @@ Partial Public Class nicAnchorBar
 
             While itemsEnum.MoveNext
                 shp = itemsEnum.Current
-                cellboxUniqID = shp.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID)
+                shapeUniqueID = shp.UniqueID(VisUniqueIDArgs.visGetOrMakeGUID)
                 ' Shapes that are not in theDrawing.Items are skipped without a row.
-                If theDrawing.Items.Any(Function(it) it.UniqueID = cellboxUniqID) Then
-                    nic = theDrawing.Items.First(Function(it) it.UniqueID = cellboxUniqID)
-                    Dim intIdx As Integer = 0
+                If theDrawing.Items.Any(Function(it) it.UniqueID = shapeUniqueID) Then
+                    nic = theDrawing.Items.First(Function(it) it.UniqueID = shapeUniqueID)
                     ' The list item key is the shape's unique ID, so HandleItemNameChanged can
                     ' find the row with ContainsKey.
-                    Dim lsItem As ListViewItem = lsvSel.Items.Add(cellboxUniqID, nic.FullDescription, intIdx)
-                    lsItem.Tag = cellboxUniqID
+                    Dim lsItem As ListViewItem = lsvSel.Items.Add(shapeUniqueID, nic.FullDescription, 0)
+                    lsItem.Tag = shapeUniqueID
                     lsItem.ToolTipText = nic.FullDescription
-                    Dim sp As nicProduct = Nothing
+                    Dim foundProduct As nicProduct = Nothing
                     ' The part number is looked up in the products first, then in the
                     ' sub-products. If neither has it, both part columns stay blank and the master
                     ' column shows the full description, so every row still has five columns.
                     If Not nic.NICProduct.PartNumber Is Nothing Then
                         If theDrawing.ListOfProducts.ContainsKey(nic.NICProduct.PartNumber) Then
-                            sp = theDrawing.ListOfProducts(nic.NICProduct.PartNumber)
+                            foundProduct = theDrawing.ListOfProducts(nic.NICProduct.PartNumber)
                         Else
                             If theDrawing.ListOfSubProducts.ContainsKey(nic.NICProduct.PartNumber) Then
-                                sp = theDrawing.ListOfSubProducts(nic.NICProduct.PartNumber)
+                                foundProduct = theDrawing.ListOfSubProducts(nic.NICProduct.PartNumber)
                             End If
                         End If
                     End If
-                    If Not sp Is Nothing Then
+                    If Not foundProduct Is Nothing Then
                         lsItem.SubItems.Add(nic.NICProduct.PartNumber)
                         lsItem.SubItems.Add(nic.NICProduct.Description)
                         lsItem.SubItems.Add(nic.NICMaster.Name)
@@ -238,7 +235,7 @@ Partial Public Class nicAnchorBar
                     lsItem.SubItems.Add(nic.Quantity)
                     ' Only the first matched shape moves the explorer selection.
                     If lsvSel.Items.Count = 1 Then
-                        tvwExplorer.SelectedNode = findShapeNode(cellboxUniqID, tvwExplorer)
+                        tvwExplorer.SelectedNode = findShapeNode(shapeUniqueID, tvwExplorer)
                         If tvwExplorer.SelectedNode IsNot Nothing Then
                             tvwExplorer.SelectedNode.EnsureVisible()
                         End If
@@ -306,8 +303,7 @@ Partial Public Class nicAnchorBar
                         If Not newTreeNode Is Nothing Then newTreeNode.Parent.Expand()
                         If Not newTreeNode Is Nothing Then
                             If visioApplication.UndoEnabled Then
-                                Dim ushi As New ShapeAddDeleteUndoUnit(newTreeNode)
-                                visioApplication.AddUndoUnit(ushi)
+                                visioApplication.AddUndoUnit(New ShapeAddDeleteUndoUnit(newTreeNode))
                             End If
                         End If
                         If Not newTreeNode Is Nothing Then
@@ -322,9 +318,8 @@ Partial Public Class nicAnchorBar
                 If theDrawing.Items.Any(Function(it As nicItem) it.UniqueID = shapeID) Then
                     Dim nic As nicItem = theDrawing.Items.First(Function(it As nicItem) it.UniqueID = shapeID)
                     tvwExplorer.SelectedNode = treeShape
-                    Dim est As New TreeViewEventArgs(treeShape)
                     'the nic item exists, wy is the shape node not selected, but another node selected
-                    tvwExplorer_AfterSelect(Nothing, est)
+                    tvwExplorer_AfterSelect(Nothing, New TreeViewEventArgs(treeShape))
                 Else
                     SyncTreeWithDrawing(False, False)
                 End If
@@ -689,7 +684,6 @@ Partial Public Class nicAnchorBar
                 lvLi = lsvResults.Items.Add(prod.PartNumber, prod.FullDescription & " - " & prod.Range, 3)
                 lvLi.ImageIndex = lvLi.ImageIndex
                 lvLi.Tag = prod
-                Continue For
             Next
 
         Catch ex As Exception

@@ -174,15 +174,15 @@ Partial Public Class nicAnchorBar
 
     Private Function getPageFromNode(ByVal pageNode As TreeNode) As Visio.Page
 
-        Dim theDrawing As Visio.Page = Nothing
+        Dim nodePage As Visio.Page = Nothing
 
         If isPageNode(pageNode) Then
-            theDrawing = DirectCast(pageNode.Tag, Visio.Page)
+            nodePage = DirectCast(pageNode.Tag, Visio.Page)
         Else
-            theDrawing = Nothing
+            nodePage = Nothing
         End If
 
-        Return (theDrawing)
+        Return (nodePage)
 
     End Function
 
@@ -219,7 +219,7 @@ Partial Public Class nicAnchorBar
     End Function
 
     Private Function findPageNode(ByVal visioPage As Visio.Page, ByVal tvw As TreeView) As TreeNode
-        Dim currentProductNodes As TreeNode() = Nothing
+        Dim matchingNodes As TreeNode() = Nothing
         Dim theNode As TreeNode = Nothing
         Try
             ' Page nodes are keyed by this page ID. The tree search covers all levels and takes
@@ -229,9 +229,9 @@ Partial Public Class nicAnchorBar
                 Return (Nothing)
             Else
                 If uniqueID.Length > 0 Then
-                    currentProductNodes = tvw.Nodes.Find(uniqueID, True)
-                    If currentProductNodes.Count > 0 Then
-                        Return (currentProductNodes.First)
+                    matchingNodes = tvw.Nodes.Find(uniqueID, True)
+                    If matchingNodes.Count > 0 Then
+                        Return (matchingNodes.First)
                     Else
                         Return (Nothing)
                     End If
@@ -383,8 +383,7 @@ Partial Public Class nicAnchorBar
             Return (False)
         End If
 
-        ' Returning Nothing from a Boolean function yields False.
-        Return (Nothing)
+        Return (False)
     End Function
 
     Private Function isShapeNode(ByVal theNode As TreeNode) As Boolean
@@ -405,12 +404,12 @@ Partial Public Class nicAnchorBar
             ElseIf TypeOf (theNode.Tag) Is String Then
                 ' A string Tag counts as an item when it equals an item's unique ID or the text of
                 ' its shape ID.
-                If theDrawing.Items.Any(Function(itm) (DirectCast(itm, nicItem).UniqueID = theNode.Tag.ToString) _
-                                     OrElse (DirectCast(itm, nicItem).Shape.ID.ToString = theNode.Tag.ToString)
+                If theDrawing.Items.Any(Function(itm) (itm.UniqueID = theNode.Tag.ToString) _
+                                     OrElse (itm.Shape.ID.ToString = theNode.Tag.ToString)
                                      ) Then Return (True)
             End If
         End If
-        Return (Nothing)
+        Return (False)
     End Function
 
     Private Function isProductNode(ByVal theNode As TreeNode) As Boolean
@@ -599,7 +598,7 @@ Partial Public Class nicAnchorBar
             Dim currentShape As Visio.Shape
 
             Dim uniqueId As String
-            Dim SortedBandList As New SortedList
+            Dim sortedItems As New SortedList
             Dim ItemEnumerator As IEnumerator
             Dim itemCount As Integer
             Dim theItem As nicItem = Nothing
@@ -618,8 +617,8 @@ Partial Public Class nicAnchorBar
                     ' The shape ID in the key keeps items with the same description apart. A
                     ' repeated key is skipped, so only the first such item gets a node.
                     Dim currentNodeKey As String = theItem.FullDescription & " [" & currentShape.ID & "]"
-                    If Not SortedBandList.ContainsKey(currentNodeKey) Then
-                        SortedBandList.Add(currentNodeKey, theItem)
+                    If Not sortedItems.ContainsKey(currentNodeKey) Then
+                        sortedItems.Add(currentNodeKey, theItem)
                     End If
                 End If
 
@@ -628,11 +627,11 @@ Partial Public Class nicAnchorBar
 
             ' Nodes are added from the highest sorted key down, so the page lists its items in
             ' descending order.
-            For i As Integer = SortedBandList.Count - 1 To 0 Step -1
+            For i As Integer = sortedItems.Count - 1 To 0 Step -1
                 If dwg.IsClosing Then Exit Sub
-                theItem = DirectCast(SortedBandList.GetByIndex(i), nicItem)
-                Dim groupNode As TreeNode = Nothing
-                addItemNode(theItem, pageNode, groupNode)
+                theItem = DirectCast(sortedItems.GetByIndex(i), nicItem)
+                Dim itemNode As TreeNode = Nothing
+                addItemNode(theItem, pageNode, itemNode)
             Next
         Catch ex As Exception
             LogException(ex)
@@ -710,7 +709,7 @@ Partial Public Class nicAnchorBar
                     ' The part number cell is only rewritten when the master's first shape has it.
                     ' The formula picks entry Index from the cell's own format list; for example
                     ' Index 2 gives "=INDEX(2,Prop.PartNumber.Format)".
-                    If mstr.Shapes(1).CellExistsU("Prop.PartNumber", Visio.VisExistsFlags.visExistsAnywhere) <> 0 Then mstr.Shapes(1).Cells("Prop.PartNumber").FormulaU = "=INDEX(" & CStr(nicPd.Index) & ",Prop.PartNumber.Format)"
+                    If mstr.Shapes(1).CellExistsU("Prop.PartNumber", Visio.VisExistsFlags.visExistsAnywhere) <> 0 Then mstr.Shapes(1).Cells("Prop.PartNumber").FormulaU = "=INDEX(" & nicPd.Index & ",Prop.PartNumber.Format)"
                 End If
                 ' Without an image of its own, the product shows its master's picture.
                 If nicPd.Image Is Nothing Then

@@ -23,7 +23,7 @@ Partial Public Class nicAnchorBar
     ''' calls build a chain one level deeper each time rather than siblings. tnLast must already
     ''' refer to a node before the first call, or the call fails with a null reference.
     ''' </summary>
-    Public Sub Add1(ByVal i As Integer)
+    Public Sub AddUnderLastNode(ByVal i As Integer)
         ' Last node added to last node, not the root node???
         tnLast = tnLast.Nodes.Add(nextKey, nextName)
     End Sub

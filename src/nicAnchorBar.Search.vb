@@ -19,7 +19,7 @@ Partial Public Class nicAnchorBar
                             Where c.Name.Equals(prdct.Master.StencilName)).Any Then
                         ' The stencil is opened only when no open document has its name, so an
                         ' already open stencil is not opened a second time.
-                        visioApplication.Documents.OpenEx(prdct.Master.StencilFullName, 4 + 2)
+                        visioApplication.Documents.OpenEx(prdct.Master.StencilFullName, Visio.VisOpenSaveArgs.visOpenRO Or Visio.VisOpenSaveArgs.visOpenDocked)
                     End If
                     With prdct.Master.Master
                         ' Only the master's first shape is changed, and only if it defines

@@ -118,7 +118,6 @@ Partial Public Class nicAnchorBar
             LogException(aCOMx)
             DisplayException(Globals.ThisAddIn.Application, aCOMx)
         End Try
-        Exit Sub
 
     End Sub
 
@@ -178,7 +177,6 @@ Partial Public Class nicAnchorBar
             LogException(aCOMx)
             DisplayException(Globals.ThisAddIn.Application, aCOMx)
         End Try
-        Exit Sub
 
     End Sub
 
@@ -325,13 +323,13 @@ Partial Public Class nicAnchorBar
 
             End If
 
-        Catch anAppEx As Exception
+        Catch ex As Exception
             If eventID Then visioApplication.EndUndoScope(eventID, False)
-            LogException(anAppEx)
-            DisplayException(Globals.ThisAddIn.Application, anAppEx)
+            LogException(ex)
+            DisplayException(Globals.ThisAddIn.Application, ex)
             ' The error is logged and shown, then rethrown to the caller. Throw with the variable
             ' restarts its stack trace here.
-            Throw anAppEx
+            Throw ex
         End Try
     End Sub
 
@@ -368,7 +366,7 @@ Partial Public Class nicAnchorBar
         End If
     End Sub
 
-#Region "Tag Lookup fix"
+#Region "Count, select and options"
 
     ''' <summary>
     ''' Counts shapes of the selected master or product on the active page and sums their Quantity.
@@ -639,9 +637,9 @@ Partial Public Class nicAnchorBar
             Else
                 Me.tvwExplorer.SelectedNode = findShapeNode(shpUniq, Me.tvwExplorer)
             End If
-        Catch anAppEx As Exception
-            LogException(anAppEx)
-            DisplayException(Globals.ThisAddIn.Application, anAppEx)
+        Catch ex As Exception
+            LogException(ex)
+            DisplayException(Globals.ThisAddIn.Application, ex)
         End Try
     End Sub
 

@@ -11,10 +11,10 @@ Partial Public Class nicAnchorBar
 #End Region
 #Region "Private methods"
     Private Function GetTreeItems(ByVal node As TreeNode, ByVal scope As ItemScope) As List(Of nicItem)
-        Dim treebeedItems As New List(Of nicItem) 'collection of items found in selected treenode
-        Dim treebeedItem As nicItem 'temp item holder to push to collection
+        Dim foundItems As New List(Of nicItem) 'collection of items found in selected treenode
+        Dim foundItem As nicItem 'temp item holder to push to collection
         ' A Nothing node yields an empty list, never Nothing.
-        If node Is Nothing Then Return treebeedItems 'exit if node is nothing 
+        If node Is Nothing Then Return foundItems 'exit if node is nothing 
         Dim bChildren As Boolean = False
         Dim bContained As Boolean = False
         Try
@@ -31,8 +31,8 @@ Partial Public Class nicAnchorBar
             End Select
             If isItemNode(node) Then
                 If theDrawing.Items.Any(Function(x) x.UniqueID = CStr(node.Tag)) Then
-                    treebeedItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(node.Tag))
-                    GetConnectedItems(node, bChildren, bContained, treebeedItems)
+                    foundItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(node.Tag))
+                    GetConnectedItems(node, bChildren, bContained, foundItems)
                 End If
             ElseIf isPageNode(node) Then
                 Dim shpPage As Page
@@ -45,9 +45,9 @@ Partial Public Class nicAnchorBar
                 For Each childNode As TreeNode In node.Nodes
                     If isItemNode(childNode) Then
                         If theDrawing.Items.Any(Function(x) x.UniqueID = CStr(childNode.Tag)) Then
-                            treebeedItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(childNode.Tag))
-                            If bContained Then treebeedItems.Add(treebeedItem)
-                            GetConnectedItems(childNode, bChildren, bContained, treebeedItems)
+                            foundItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(childNode.Tag))
+                            If bContained Then foundItems.Add(foundItem)
+                            GetConnectedItems(childNode, bChildren, bContained, foundItems)
 
                         End If
                     End If
@@ -66,9 +66,9 @@ Partial Public Class nicAnchorBar
                         For Each secondChildNode As TreeNode In childNode.Nodes
                             If isItemNode(secondChildNode) Then
                                 If theDrawing.Items.Any(Function(x) x.UniqueID = CStr(secondChildNode.Tag)) Then
-                                    treebeedItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(secondChildNode.Tag))
-                                    If bContained Then treebeedItems.Add(treebeedItem)
-                                    GetConnectedItems(secondChildNode, bChildren, bContained, treebeedItems)
+                                    foundItem = theDrawing.Items.First(Function(x) x.UniqueID = CStr(secondChildNode.Tag))
+                                    If bContained Then foundItems.Add(foundItem)
+                                    GetConnectedItems(secondChildNode, bChildren, bContained, foundItems)
 
                                 End If
                             End If
@@ -85,7 +85,7 @@ Partial Public Class nicAnchorBar
         End Try
         ' After an exception the items collected so far are still returned, so callers can receive
         ' a partial list.
-        Return treebeedItems ' return the collection
+        Return foundItems ' return the collection
     End Function
     Private Sub GetConnectedItems(ByVal shpNode As TreeNode, ByVal bChildren As Boolean, ByVal bIncludeSource As Boolean, ByRef nicItems As List(Of nicItem))
         'Collect all items connected to nicItem shape
@@ -126,7 +126,7 @@ Partial Public Class nicAnchorBar
         Dim nodePrefix As TreeNode = Nothing
         Try
             Dim theBand As New nicBand()
-            theBand.GroupType = 4
+            theBand.GroupType = Common.GroupType.ByPartNumber
             nodePrefix = New TreeNode(theBand.Name, 0, 0)
             ' Selected and unselected images are kept equal so a node's icon does not change when
             ' selected. Image 0 marks a band, 1 a group, 2 a master, and 3 a part number.
@@ -137,13 +137,13 @@ Partial Public Class nicAnchorBar
             ' and the partly filled band node is returned.
             While prefixEnumerator.MoveNext And Not Globals.ThisAddIn.AppEventSink.IsQuiting
                 Dim Prefix As KeyValuePair(Of String, SortedList(Of String, nicProduct)) = CType(prefixEnumerator.Current, KeyValuePair(Of String, SortedList(Of String, nicProduct)))
-                Dim nPrefixPage As TreeNode = Nothing
+                Dim nPrefixGroup As TreeNode = Nothing
 
                 ' Prefix keys of length 0 or 1 get no node and do not count toward the band's
                 ' Items.
                 If Prefix.Key.Length > 1 Then
-                    nPrefixPage = nodePrefix.Nodes.Add(Prefix.Key, Prefix.Key, 1)
-                    nPrefixPage.SelectedImageIndex = nPrefixPage.ImageIndex
+                    nPrefixGroup = nodePrefix.Nodes.Add(Prefix.Key, Prefix.Key, 1)
+                    nPrefixGroup.SelectedImageIndex = nPrefixGroup.ImageIndex
                     Dim prefixGroup As New nicGroup
                     prefixGroup.Band = CType(nodePrefix.Tag, nicBand)
                     ' The band's Items ends equal to the number of group nodes added. The updated
@@ -153,7 +153,7 @@ Partial Public Class nicAnchorBar
                     prefixGroup.Name = Prefix.Key
                     Dim prodList As SortedList(Of String, nicProduct) = Prefix.Value
                     prefixGroup.Items = prodList.Count
-                    nPrefixPage.Tag = prefixGroup
+                    nPrefixGroup.Tag = prefixGroup
 
                     Dim prodEnumerator As IEnumerator = prodList.GetEnumerator
                     While prodEnumerator.MoveNext And Not Globals.ThisAddIn.AppEventSink.IsQuiting
@@ -165,7 +165,7 @@ Partial Public Class nicAnchorBar
 
                         ' The part number is the node key and the full description is the visible
                         ' text.
-                        nPartNumber = nPrefixPage.Nodes.Add(prod.PartNumber, prod.FullDescription, 3)
+                        nPartNumber = nPrefixGroup.Nodes.Add(prod.PartNumber, prod.FullDescription, 3)
                         nPartNumber.SelectedImageIndex = nPartNumber.ImageIndex
                         nPartNumber.Tag = prod
                     End While
@@ -183,7 +183,7 @@ Partial Public Class nicAnchorBar
         Try
 
             Dim theBand As New nicBand()
-            theBand.GroupType = 3
+            theBand.GroupType = Common.GroupType.ByStencil
             nodeStencil = New TreeNode(theBand.Name, 0, 0)
             nodeStencil.SelectedImageIndex = nodeStencil.ImageIndex
             nodeStencil.Tag = theBand
@@ -192,34 +192,34 @@ Partial Public Class nicAnchorBar
             Dim stencilEnumerator As IEnumerator = dwg.ListOfStencils.GetEnumerator
             While stencilEnumerator.MoveNext And Not Globals.ThisAddIn.AppEventSink.IsQuiting
 
-                Dim Stencil_ As KeyValuePair(Of String, SortedList(Of String, nicMaster)) = CType(stencilEnumerator.Current, KeyValuePair(Of String, SortedList(Of String, nicMaster)))
-                Dim MasterList As SortedList(Of String, nicMaster) = Stencil_.Value
+                Dim stencilEntry As KeyValuePair(Of String, SortedList(Of String, nicMaster)) = CType(stencilEnumerator.Current, KeyValuePair(Of String, SortedList(Of String, nicMaster)))
+                Dim MasterList As SortedList(Of String, nicMaster) = stencilEntry.Value
                 ' First throws on an empty master list. The exception is caught below, and the
                 ' stencil band is returned with only the stencils built before it.
-                Dim Stencile As nicMaster = MasterList.First.Value
+                Dim firstMaster As nicMaster = MasterList.First.Value
 
                 'create root node for stencil ie. 'Signals'
                 Dim sTitle As String
                 ' Stencils without a title are shown by StencilName. The node key is always
                 ' StencilName.
-                If Stencile.StencilTitle.Length = 0 Then
-                    sTitle = Stencile.StencilName
+                If firstMaster.StencilTitle.Length = 0 Then
+                    sTitle = firstMaster.StencilName
                 Else
-                    sTitle = Stencile.StencilTitle
+                    sTitle = firstMaster.StencilTitle
                 End If
 
-                Dim nStencilPage As TreeNode = Nothing
+                Dim nStencilGroup As TreeNode = Nothing
                 Dim nMaster As TreeNode = Nothing
 
-                nStencilPage = nodeStencil.Nodes.Add(Stencile.StencilName, sTitle, 1)
-                nStencilPage.SelectedImageIndex = nStencilPage.ImageIndex
+                nStencilGroup = nodeStencil.Nodes.Add(firstMaster.StencilName, sTitle, 1)
+                nStencilGroup.SelectedImageIndex = nStencilGroup.ImageIndex
                 Dim stencilGroup As New nicGroup
                 stencilGroup.Band = CType(nodeStencil.Tag, nicBand)
                 stencilGroup.Band.Items = stencilGroup.Band.Items + 1
                 nodeStencil.Tag = stencilGroup.Band
-                stencilGroup.Name = Stencile.StencilName
+                stencilGroup.Name = firstMaster.StencilName
                 stencilGroup.Items = MasterList.Count
-                nStencilPage.Tag = stencilGroup
+                nStencilGroup.Tag = stencilGroup
 
                 'for each master in the dictionary, create a child node 
                 Dim masterEnumerator As IEnumerator = MasterList.GetEnumerator
@@ -230,7 +230,7 @@ Partial Public Class nicAnchorBar
                     MasterName = Master.Key
                     Dim iMaster As nicMaster = Master.Value
 
-                    nMaster = nStencilPage.Nodes.Add(MasterName, MasterName, 2)
+                    nMaster = nStencilGroup.Nodes.Add(MasterName, MasterName, 2)
                     nMaster.SelectedImageIndex = nMaster.ImageIndex
 
 
@@ -272,28 +272,28 @@ Partial Public Class nicAnchorBar
         Dim nodeRange As TreeNode = Nothing
         Try
             Dim theBand As New nicBand()
-            theBand.GroupType = 2
+            theBand.GroupType = Common.GroupType.ByRange
             nodeRange = New TreeNode(theBand.Name, 0, 0)
             nodeRange.SelectedImageIndex = nodeRange.ImageIndex
             nodeRange.Tag = theBand
             Dim rangeEnumerator As IEnumerator = dwg.ListOfRanges.GetEnumerator
             While rangeEnumerator.MoveNext And Not Globals.ThisAddIn.AppEventSink.IsQuiting
                 Dim Range As KeyValuePair(Of String, List(Of nicProduct)) = CType(rangeEnumerator.Current, KeyValuePair(Of String, List(Of nicProduct)))
-                Dim nRangePage As TreeNode = Nothing
-                Dim nPartNumber As TreeNode
+                Dim nRangeGroup As TreeNode = Nothing
+                Dim nMaster As TreeNode
                 Dim sRange As String = Range.Key
                 Dim prodList As List(Of nicProduct) = Range.Value
-                nRangePage = nodeRange.Nodes.Add(sRange, sRange, 1)
-                nRangePage.SelectedImageIndex = nRangePage.ImageIndex
+                nRangeGroup = nodeRange.Nodes.Add(sRange, sRange, 1)
+                nRangeGroup.SelectedImageIndex = nRangeGroup.ImageIndex
                 Dim rangeGroup As New nicGroup
                 rangeGroup.Band = CType(nodeRange.Tag, nicBand)
                 rangeGroup.Band.Items = rangeGroup.Band.Items + 1
                 nodeRange.Tag = rangeGroup.Band
                 rangeGroup.Name = sRange
                 rangeGroup.Items = prodList.Count
-                nRangePage.Tag = rangeGroup
+                nRangeGroup.Tag = rangeGroup
 
-                nPartNumber = Nothing
+                nMaster = Nothing
                 Dim masterName As String = ""
                 For Each Product In prodList
                     If Globals.ThisAddIn.AppEventSink.IsQuiting Then Exit For
@@ -304,12 +304,12 @@ Partial Public Class nicAnchorBar
                         masterName = Product.MasterName
                         ' The master node shows the master's full description from ListOfMasters
                         ' and is tagged with that master.
-                        nPartNumber = nRangePage.Nodes.Add(masterName, dwg.ListOfMasters(masterName).FullDescription, 2)
-                        nPartNumber.SelectedImageIndex = nPartNumber.ImageIndex
-                        nPartNumber.Tag = dwg.ListOfMasters(masterName)
+                        nMaster = nRangeGroup.Nodes.Add(masterName, dwg.ListOfMasters(masterName).FullDescription, 2)
+                        nMaster.SelectedImageIndex = nMaster.ImageIndex
+                        nMaster.Tag = dwg.ListOfMasters(masterName)
                     End If
                     Dim nProduct As TreeNode = Nothing
-                    nProduct = nPartNumber.Nodes.Add(Product.PartNumber, Product.FullDescription + " -" + Product.ProductLine, 3)
+                    nProduct = nMaster.Nodes.Add(Product.PartNumber, Product.FullDescription + " -" + Product.ProductLine, 3)
                     nProduct.SelectedImageIndex = nProduct.ImageIndex
                     nProduct.Tag = Product
                 Next
@@ -327,7 +327,7 @@ Partial Public Class nicAnchorBar
         Try
 
             Dim theBand As New nicBand()
-            theBand.GroupType = 1
+            theBand.GroupType = Common.GroupType.ByProductLine
             nodeProductLine = New TreeNode(theBand.Name, 0, 0)
             nodeProductLine.SelectedImageIndex = nodeProductLine.ImageIndex
             nodeProductLine.Tag = theBand
@@ -648,7 +648,7 @@ Partial Public Class nicAnchorBar
                     ' BOM results use a different layout from the products worker: 1 drawing, 2
                     ' tree view, 7 copy flag, 8 list view.
                     Dim worker_Drawing As nicDrawing = CType(results(1), nicDrawing)
-                    Dim worker_Selector As TreeView = CType(results(2), TreeView)
+                    Dim worker_Explorer As TreeView = CType(results(2), TreeView)
                     Dim CopytoClipBoard As Boolean = CType(results(7), Boolean)
                     Dim worker_List As ListView = CType(results(8), ListView)
                     ' The finished list goes to the clipboard only when the run asked for it.
