@@ -304,10 +304,10 @@ Public Class nicDrawing
             Dim strCommand As String
 
             If exclude Then
-                strCommand = CStr(5)
+                strCommand = "5"
 
             Else
-                strCommand = CStr(6)
+                strCommand = "6"
 
             End If
 
@@ -853,25 +853,25 @@ Public Class nicDrawing
             Dim parentPoint As Visio.Cell
 
             Dim shapeId As String = Nothing
-            Dim generalDimensions As Boolean = True
+            Dim isProductShape As Boolean = True
 
             Try
 
                 If Not IsNicShape(connectsSubject.FromSheet) And Not IsVNEShape(connectsSubject.FromSheet) Then
-                    generalDimensions = False
+                    isProductShape = False
                 Else
                     shapeId = connectsSubject.FromSheet.UniqueID(Visio.VisUniqueIDArgs.visGetOrMakeGUID)
                 End If
 
             Catch ex As System.Runtime.InteropServices.COMException
                 ' If FromSheet cannot be read, the event is dropped without notice.
-                generalDimensions = False
+                isProductShape = False
                 Return
             End Try
 
             Dim booThere As Boolean
 
-            If generalDimensions Then
+            If isProductShape Then
 
                 childShape = connectsSubject.FromSheet
                 ' The parent and point come from the child's first connect, which need not be the
@@ -1055,7 +1055,7 @@ Public Class nicDrawing
 
 
         Dim selectionShape As Visio.Shape
-        Dim sz As String
+        Dim shapeId As String
 
         ' The counter is converted to Boolean here, so any non-zero value exits.
         If Me.excludingDocumentEvents Then
@@ -1071,15 +1071,15 @@ Public Class nicDrawing
             ' parent is going.
             For Each selectionShape In nics
 
-                sz = selectionShape.UniqueID(Visio.VisUniqueIDArgs.visGetOrMakeGUID)
+                shapeId = selectionShape.UniqueID(Visio.VisUniqueIDArgs.visGetOrMakeGUID)
 
                 Try
                     ' All of these tests together only require a non-empty ID. visGetOrMakeGUID
                     ' assigns an ID to a shape that has none.
-                    If sz IsNot Nothing AndAlso (Not (sz = String.Empty) And Not sz.Equals("") And sz.Length > 0) Then
+                    If shapeId IsNot Nothing AndAlso (Not (shapeId = String.Empty) And Not shapeId.Equals("") And shapeId.Length > 0) Then
 
-                        If Not shapesToDelete.ContainsKey(sz) Then
-                            shapesToDelete.Add(sz, selectionShape.ContainingPageID)
+                        If Not shapesToDelete.ContainsKey(shapeId) Then
+                            shapesToDelete.Add(shapeId, selectionShape.ContainingPageID)
                         End If
 
                     End If
@@ -1210,8 +1210,7 @@ Public Class nicDrawing
             ' A pending drag from the panel writes its part number into the dropped shape before
             ' the item is built.
             If (IsNicShape(addedShape) And Not Me.DragProduct Is Nothing) Then
-                Dim nicProduct As MineRo.nicProduct = Me.DragProduct
-                addedShape.Cells("Prop.PartNumber").FormulaU = "=""" & nicProduct.PartNumber & """"
+                addedShape.Cells("Prop.PartNumber").FormulaU = "=""" & Me.DragProduct.PartNumber & """"
             End If
 
 
@@ -1355,7 +1354,7 @@ Public Class nicDrawing
 
     Private Sub handleShapeDeleted(ByVal deletedShape As Visio.Shape)
 
-        Dim shapeSz As String
+        Dim shapeId As String
         Dim iUndoScope As Int32
 
         Try
@@ -1366,13 +1365,13 @@ Public Class nicDrawing
 
             ' visGetGUID does not create an ID, so a shape that never had one is not sent to the
             ' panel.
-            shapeSz = deletedShape.UniqueID(Visio.VisUniqueIDArgs.visGetGUID)
+            shapeId = deletedShape.UniqueID(Visio.VisUniqueIDArgs.visGetGUID)
 
-            If shapeSz.Length > 0 Then
+            If shapeId.Length > 0 Then
 
 
-                If itemsList.ContainsKey(shapeSz) Then
-                    itemsList.Remove(shapeSz)
+                If itemsList.ContainsKey(shapeId) Then
+                    itemsList.Remove(shapeId)
                 End If
 
                 If (Not theAnchorBar Is Nothing) And IsExplorerWindowOpen() Then
@@ -1399,16 +1398,16 @@ Public Class nicDrawing
             If Me.shapesToUpdate.Count > 0 Then
 
                 Dim pag As Visio.Page
-                Dim sz As String
+                Dim shapeId As String
 
                 For Each kvp As KeyValuePair(Of String, Int32) In Me.shapesToUpdate
-                    sz = kvp.Key
+                    shapeId = kvp.Key
                     pag = Me.visioDocument.Pages.ItemFromID(kvp.Value)
 
                     Try
                         ' A shape that can no longer be found raises COMException and is dropped
                         ' without notice.
-                        Dim aShape = pag.Shapes.ItemU("*" & sz)
+                        Dim aShape = pag.Shapes.ItemU("*" & shapeId)
                         If aShape IsNot Nothing Then
                             Me.theAnchorBar.HandleItemNameChanged(aShape)
                             aShape = Nothing
@@ -1438,10 +1437,10 @@ Public Class nicDrawing
             If Me.shapesToDelete.Count > 0 Then
 
                 Dim pag As Visio.Page
-                Dim sz As String
+                Dim shapeId As String
 
                 For Each kvp As KeyValuePair(Of String, Int32) In Me.shapesToDelete
-                    sz = kvp.Key
+                    shapeId = kvp.Key
                     pag = Me.visioDocument.Pages.ItemFromID(kvp.Value)
 
                     Try
@@ -1518,9 +1517,6 @@ Public Class nicDrawing
             Dim nics As New Generic.Queue(Of Visio.Shape)
             Dim connectors As New Generic.Queue(Of Visio.Shape)
 
-            Dim selectionShape As Visio.Shape = Nothing
-            Dim nicEnumer As IEnumerator(Of Visio.Shape) = Nothing
-            Dim sz As String = Nothing
 
             If Me.excludingDocumentEvents > 0 Then
                 Exit Sub
@@ -1617,10 +1613,10 @@ Public Class nicDrawing
                         Case "m"
                             Dim theCriteria As String = splitItem.GetValue(1).ToString.ToLower
                             'Filter on the MasterName field - collect by master...
-                            Dim theMasterName = (From sp In Products
+                            Dim matchingProducts = (From sp In Products
                                                 Where sp.MasterName.ToLower.Equals(theCriteria))
 
-                            For Each itm In theMasterName.ToList
+                            For Each itm In matchingProducts.ToList
                                 If Not theFilteredItems.Any(Function(o) o.PartNumber.ToLower.Equals((itm.PartNumber.ToLower))) Then
                                     theFilteredItems.Add(itm)
                                 End If
@@ -1629,10 +1625,10 @@ Public Class nicDrawing
                         Case "p"
                             Dim theCriteria As String = splitItem.GetValue(1).ToString.ToLower
                             'Filter on the PartNumber field - collect by part numbers...
-                            Dim thePrefix = (From sp In Products
+                            Dim matchingProducts = (From sp In Products
                                                 Where sp.PartNumber.ToLower.Equals(theCriteria))
 
-                            For Each itm In thePrefix.ToList
+                            For Each itm In matchingProducts.ToList
                                 If Not theFilteredItems.Any(Function(o) o.PartNumber.ToLower.Equals((itm.PartNumber.ToLower))) Then
                                     theFilteredItems.Add(itm)
                                 End If
@@ -1760,8 +1756,8 @@ Public Class nicDrawing
                     If iIndex > 0 And theProduct.Width.Length > 0 Then
 
                         'Check if the product width is greater than the range between the points
-                        Dim setProduct As Double = Globals.ThisAddIn.Application.ConvertResult(theProduct.Width, Nothing, "in")
-                        If (setProduct * 0.9) > (dCurr - dPrev) Then
+                        Dim dProductWidth As Double = Globals.ThisAddIn.Application.ConvertResult(theProduct.Width, Nothing, "in")
+                        If (dProductWidth * 0.9) > (dCurr - dPrev) Then
                             skipped = True
                         End If
 
@@ -1807,7 +1803,7 @@ Public Class nicDrawing
         'Adds more copies of the shpItem, and attaches them at the correct spot
 
         Dim iUndoScope As Integer
-        Dim shpNew As Visio.Shape = Nothing
+        Dim shpTarget As Visio.Shape = Nothing
         Dim iStart, iFirst, iCount, iTotal, iSkipped, iStep, iUPoint As Integer
         Dim dFirst, dTo, dLast, dLastGood As Integer
         Dim bDownwards As Boolean
@@ -1842,7 +1838,7 @@ Public Class nicDrawing
             ' checkConnections sets the target, the glued start row, that row's point type, the
             ' numbering direction, and the row of each other selected shape glued to the same
             ' target.
-            checkConnections(shpItem, shpNew, cnx, iStart, iUPoint, bDownwards, iInstances)
+            checkConnections(shpItem, shpTarget, cnx, iStart, iUPoint, bDownwards, iInstances)
 
             If cnx Is Nothing Then Exit Sub
 
@@ -1855,7 +1851,7 @@ Public Class nicDrawing
             strList = getShapeList(theWindowSel, dicShapes)
 
             'Get the Net Margin
-            getConnectionSteps(shpItem, shpNew, bDownwards, iStart, iUPoint, dLeft, dRight, dBottom, dTop, dicShapes, iStep, iSkipped, iFirst, bSourceIsHorizontal, bTargetIsHorizontal, iCount, dItemWidth, dItemHeight)
+            getConnectionSteps(shpItem, shpTarget, bDownwards, iStart, iUPoint, dLeft, dRight, dBottom, dTop, dicShapes, iStep, iSkipped, iFirst, bSourceIsHorizontal, bTargetIsHorizontal, iCount, dItemWidth, dItemHeight)
 
             If iCount = 0 Then
                 Dim strMsg As String = "Sorry, but there are no free ports at the end of this item."
@@ -1886,7 +1882,7 @@ Public Class nicDrawing
             End If
 
             'Need to pass along Item Height to see if this (next) item can fit in the one above.
-            iSkipped = getSkippedPoint(shpNew, iStart, bSourceIsHorizontal, bTargetIsHorizontal, bDownwards)
+            iSkipped = getSkippedPoint(shpTarget, iStart, bSourceIsHorizontal, bTargetIsHorizontal, bDownwards)
 
             ' getSkippedPoint is called again after the direction may have been reversed, so its
             ' result matches the direction actually used. Its value is not read again before
@@ -1922,7 +1918,7 @@ Public Class nicDrawing
 
             ' connectItems stops at the first row that has no X cell, so a dTo beyond the last row
             ' is harmless.
-            connectItems(shpItem, shpNew, theWindowSel, dFirst, dTo, iStep, dLastGood, iStart, iUPoint, bDownwards, bSourceIsHorizontal, bTargetIsHorizontal, dLeft, dRight, dBottom, dTop, iInstances)
+            connectItems(shpItem, shpTarget, theWindowSel, dFirst, dTo, iStep, dLastGood, iStart, iUPoint, bDownwards, bSourceIsHorizontal, bTargetIsHorizontal, dLeft, dRight, dBottom, dTop, iInstances)
 
             Document.Application.EndUndoScope(iUndoScope, True)
 
@@ -1942,7 +1938,7 @@ Public Class nicDrawing
 
         'Moves the shpItem (and the selection) along the connection points of its target
 
-        Dim shpNew As Visio.Shape = Nothing
+        Dim shpTarget As Visio.Shape = Nothing
         Dim iStart, iFirst, iFinish, iLastSkipped, iStep, iUPoint As Integer
         Dim bDownwards As Boolean
         Dim cnx As Visio.Connect = Nothing
@@ -1958,7 +1954,7 @@ Public Class nicDrawing
 
 
         Try
-            shpNew = Nothing
+            shpTarget = Nothing
             cnx = Nothing
             iInstances = Nothing
             theWindowSel = Nothing
@@ -1971,7 +1967,7 @@ Public Class nicDrawing
                 Exit Sub
             End If
 
-            checkConnections(shpItem, shpNew, cnx, iStart, iUPoint, bDownwards, iInstances)
+            checkConnections(shpItem, shpTarget, cnx, iStart, iUPoint, bDownwards, iInstances)
 
             If cnx Is Nothing Then Exit Sub
 
@@ -1981,7 +1977,7 @@ Public Class nicDrawing
             strList = getShapeList(theWindowSel, dicShapes)
 
             'Get the Net Margin
-            getConnectionSteps(shpItem, shpNew, bDownwards, iStart, iUPoint, dLeft, dRight, dBottom, dTop, dicShapes, iStep, iLastSkipped, iFirst, bSourceIsHorizontal, bTargetIsHorizontal, iFinish, dItemWidth, dItemHeight)
+            getConnectionSteps(shpItem, shpTarget, bDownwards, iStart, iUPoint, dLeft, dRight, dBottom, dTop, dicShapes, iStep, iLastSkipped, iFirst, bSourceIsHorizontal, bTargetIsHorizontal, iFinish, dItemWidth, dItemHeight)
 
             strMore = "How many positions do you want to move (" & theWindowSel.Count & " items) :" & strList & " ?"
             vReply = InputBox(strMore, shpItem.Master.Name & " Mover", 1.ToString)
@@ -2003,7 +1999,7 @@ Public Class nicDrawing
 
             ' The step size is the row distance to the next point of the same type on the same
             ' line. A move of n positions therefore jumps n times that distance.
-            iLastSkipped = getSkippedPoint(shpNew, iStart, bSourceIsHorizontal, bTargetIsHorizontal, bDownwards)
+            iLastSkipped = getSkippedPoint(shpTarget, iStart, bSourceIsHorizontal, bTargetIsHorizontal, bDownwards)
 
             Dim iTo, iFrom As Integer
             ' Example: iStart 4, iAdd 2 and a step of 2 give iTo = 8, which is the row moveItems
@@ -2029,7 +2025,7 @@ Public Class nicDrawing
                 ' applied.
                 isMoving = True
 
-                moveItems(shpItem, shpNew, theWindowSel, iTo, iFrom, iStep, iStart, iStart, iUPoint, bDownwards, bSourceIsHorizontal, bTargetIsHorizontal, iInstances, dicShapes)
+                moveItems(shpItem, shpTarget, theWindowSel, iTo, iFrom, iStep, iStart, iStart, iUPoint, bDownwards, bSourceIsHorizontal, bTargetIsHorizontal, iInstances, dicShapes)
                 ' The selection captured before the move is reselected once the glues are done.
                 shpItem.Application.ActiveWindow.Selection = theWindowSel
                 isMoving = False
@@ -2668,12 +2664,12 @@ Public Class nicDrawing
         Dim dSourceHeight As Double
         Dim iOrigX, iOrigY, iLastX, iLastY, iTargetX, iTargetY As Double, iNewX, iNewY As Double
         Dim iCollision As Integer
-        Dim sdCellType As Short
+        Dim iSection As Short
         Dim shpDebug As Visio.Shape
         Dim shpDebug2 As Visio.Shape = Nothing
 
         shpDebug = Nothing
-        sdCellType = Visio.VisSectionIndices.visSectionConnectionPts
+        iSection = Visio.VisSectionIndices.visSectionConnectionPts
 
         ' The height here is the extent along the stacking direction. For an unrotated 2-D shape
         ' it is the box's width.
@@ -2684,14 +2680,14 @@ Public Class nicDrawing
             shpDebug = shpSource.ContainingPage.DrawRectangle(dLeft, dBottom, dRight, dTop)
         End If
 
-        iOrigX = shpTarget.CellsSRC(sdCellType, CShort(iOrigPoint), Visio.VisCellIndices.visCnnctX).ResultIU
-        iOrigY = shpTarget.CellsSRC(sdCellType, CShort(iOrigPoint), Visio.VisCellIndices.visCnnctY).ResultIU
+        iOrigX = shpTarget.CellsSRC(iSection, CShort(iOrigPoint), Visio.VisCellIndices.visCnnctX).ResultIU
+        iOrigY = shpTarget.CellsSRC(iSection, CShort(iOrigPoint), Visio.VisCellIndices.visCnnctY).ResultIU
 
-        iLastX = shpTarget.CellsSRC(sdCellType, CShort(iLastPoint), Visio.VisCellIndices.visCnnctX).ResultIU
-        iLastY = shpTarget.CellsSRC(sdCellType, CShort(iLastPoint), Visio.VisCellIndices.visCnnctY).ResultIU
+        iLastX = shpTarget.CellsSRC(iSection, CShort(iLastPoint), Visio.VisCellIndices.visCnnctX).ResultIU
+        iLastY = shpTarget.CellsSRC(iSection, CShort(iLastPoint), Visio.VisCellIndices.visCnnctY).ResultIU
 
-        iTargetX = shpTarget.CellsSRC(sdCellType, CShort(iTargetPoint), Visio.VisCellIndices.visCnnctX).ResultIU
-        iTargetY = shpTarget.CellsSRC(sdCellType, CShort(iTargetPoint), Visio.VisCellIndices.visCnnctY).ResultIU
+        iTargetX = shpTarget.CellsSRC(iSection, CShort(iTargetPoint), Visio.VisCellIndices.visCnnctX).ResultIU
+        iTargetY = shpTarget.CellsSRC(iSection, CShort(iTargetPoint), Visio.VisCellIndices.visCnnctY).ResultIU
 
         ' The candidate position is the target point shifted back by the offset from iOrigPoint to
         ' iLastPoint. For example, with a vertical target, orig Y 1.0, last Y 2.0 and target Y
@@ -2795,7 +2791,7 @@ Public Class nicDrawing
     ''' </summary>
     Private Function isAlreadyConnected(ByVal shpTarget As Visio.Shape, ByVal iCnxn As Integer, ByVal dicShapes As Dictionary(Of String, Visio.Shape)) As Boolean
 
-        Dim i As Int32, strMoveOut As String = "Connections.X" & (iCnxn + 1)
+        Dim i As Int32
 
         For i = 1 To shpTarget.FromConnects.Count
             If shpTarget.FromConnects.Item(i).ToCell.Row = iCnxn And shpTarget.FromConnects.Item(i).ToCell.Section = Visio.VisSectionIndices.visSectionConnectionPts Then
@@ -2931,9 +2927,9 @@ Public Class nicDrawing
             If shpSource.RowCount(Visio.VisSectionIndices.visSectionConnectionPts) > 1 Then
                 Dim iPointType As Integer = CInt(shpSource.CellsSRC(Visio.VisSectionIndices.visSectionConnectionPts, 0, Visio.VisCellIndices.visCnnctType).ResultIU)
                 If iPointType = CInt(shpTarget.CellsSRC(Visio.VisSectionIndices.visSectionConnectionPts, 1, Visio.VisCellIndices.visCnnctType).ResultIU) And (iTargetPoint - iOrigPoint) Mod 2 <> 0 Then
-                    Dim s1 As Double
-                    s1 = CDbl(Format(shpSource.CellsSRC(Visio.VisSectionIndices.visSectionConnectionPts, 0, Visio.VisCellIndices.visCnnctX).ResultIU, _places))
-                    If CInt(s1 * 10000) = CInt(CDbl(Format(shpSource.CellsSRC(Visio.VisSectionIndices.visSectionConnectionPts, 1, Visio.VisCellIndices.visCnnctX).ResultIU, _places)) * 10000) Then
+                    Dim dFirstX As Double
+                    dFirstX = CDbl(Format(shpSource.CellsSRC(Visio.VisSectionIndices.visSectionConnectionPts, 0, Visio.VisCellIndices.visCnnctX).ResultIU, _places))
+                    If CInt(dFirstX * 10000) = CInt(CDbl(Format(shpSource.CellsSRC(Visio.VisSectionIndices.visSectionConnectionPts, 1, Visio.VisCellIndices.visCnnctX).ResultIU, _places)) * 10000) Then
                         Return False
                     Else
                         Return True
@@ -3014,8 +3010,7 @@ Public Class nicDrawing
     ''' <summary>
     ''' Returns the distance in rows from iStart to the next row in the direction of travel that has
     ''' the same type and lies on the same line. The line is the same Y for a horizontal target and
-    ''' the same X for one that is not. Columns 0, 1 and 4 are the X, Y and type
-    ''' cells.
+    ''' the same X for one that is not.
     ''' </summary>
     Private Function getSkippedPoint(ByVal shpTarget As Visio.Shape, ByVal iStart As Integer, ByVal bSourceIsHorizontal As Boolean, ByVal bTargetIsHorizontal As Boolean, ByVal bDownwards As Boolean) As Integer
         Dim iSkipped As Integer = -1
@@ -3043,14 +3038,14 @@ Public Class nicDrawing
 
             If bTargetIsHorizontal Then
 
-                dMatch = shpTarget.CellsSRC(iSection, CType(iStart, Short), 1).ResultIU
+                dMatch = shpTarget.CellsSRC(iSection, CType(iStart, Short), Visio.VisCellIndices.visCnnctY).ResultIU
 
                 For iPoint = iFrom To iTo Step iIndex
 
-                    cnx = shpTarget.CellsSRC(iSection, CType(iPoint, Short), 0)
+                    cnx = shpTarget.CellsSRC(iSection, CType(iPoint, Short), Visio.VisCellIndices.visCnnctX)
 
-                    If shpTarget.CellsSRC(iSection, CType(iPoint, Short), 1).ResultIU = dMatch Then
-                        If shpTarget.CellsSRC(iSection, CType(iPoint, Short), 4).ResultIU = shpTarget.CellsSRC(iSection, CType(iStart, Short), 4).ResultIU Then
+                    If shpTarget.CellsSRC(iSection, CType(iPoint, Short), Visio.VisCellIndices.visCnnctY).ResultIU = dMatch Then
+                        If shpTarget.CellsSRC(iSection, CType(iPoint, Short), Visio.VisCellIndices.visCnnctType).ResultIU = shpTarget.CellsSRC(iSection, CType(iStart, Short), Visio.VisCellIndices.visCnnctType).ResultIU Then
                             Exit For
                         End If
                     End If
@@ -3059,13 +3054,13 @@ Public Class nicDrawing
 
             Else
 
-                dMatch = shpTarget.CellsSRC(iSection, CType(iStart, Short), 0).ResultIU
+                dMatch = shpTarget.CellsSRC(iSection, CType(iStart, Short), Visio.VisCellIndices.visCnnctX).ResultIU
 
                 For iPoint = iFrom To iTo Step iIndex
-                    cnx = shpTarget.CellsSRC(iSection, CType(iPoint, Short), 1)
+                    cnx = shpTarget.CellsSRC(iSection, CType(iPoint, Short), Visio.VisCellIndices.visCnnctY)
 
-                    If shpTarget.CellsSRC(iSection, CType(iPoint, Short), 0).ResultIU = dMatch Then
-                        If shpTarget.CellsSRC(iSection, CType(iPoint, Short), 4).ResultIU = shpTarget.CellsSRC(iSection, CType(iStart, Short), 4).ResultIU Then
+                    If shpTarget.CellsSRC(iSection, CType(iPoint, Short), Visio.VisCellIndices.visCnnctX).ResultIU = dMatch Then
+                        If shpTarget.CellsSRC(iSection, CType(iPoint, Short), Visio.VisCellIndices.visCnnctType).ResultIU = shpTarget.CellsSRC(iSection, CType(iStart, Short), Visio.VisCellIndices.visCnnctType).ResultIU Then
                             Exit For
                         End If
                     End If
@@ -3180,7 +3175,6 @@ Public Class nicDrawing
     ''' </summary>
     Private Function getEndPoint(ByVal celIn As Visio.Cell) As Visio.Cell
         Dim iRow, iCount As Integer
-        Dim shpX As Visio.Shape = Nothing
         Dim cnxRet As Visio.Cell = Nothing
         Dim iBaseY As Double
 
@@ -3281,15 +3275,15 @@ Public Class nicDrawing
             Me.AddAdviseEvents()
             Me.OpenAnchorBar()
         Else
-            Dim op As Boolean = False
-            Dim vis As Boolean = False
+            Dim bOpen As Boolean = False
+            Dim bVisible As Boolean = False
 
             For Each win1 As Visio.Window In Me.visioApplication.Windows
                 If win1.Document Is Me.visioDocument Then
                     For Each win2 As Visio.Window In win1.Windows
                         If win2.Caption = "MineRo Explorer" Then
-                            op = True
-                            vis = win2.Visible
+                            bOpen = True
+                            bVisible = win2.Visible
 
                         End If
                     Next win2
@@ -3298,7 +3292,7 @@ Public Class nicDrawing
 
             Next win1
 
-            If op Then
+            If bOpen Then
                 Me.theAnchorWindow.Visible = Not (Me.theAnchorWindow.Visible)
             Else
                 Me.theAnchorBar.Dispose()
