@@ -2,7 +2,7 @@ Imports System.IO
 Imports Microsoft.Office.Core
 Imports Visio = Microsoft.Office.Interop.Visio
 
-''' <summary>Jobs 4, 5 and 6: the Settings and About dialogs and the two BoM report buttons.</summary>
+''' <summary>The Settings and About dialogs and the two BoM report buttons.</summary>
 Public Class DialogTests
 
     ''' <summary>

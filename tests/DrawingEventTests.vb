@@ -1,6 +1,6 @@
 Imports Visio = Microsoft.Office.Interop.Visio
 
-''' <summary>Jobs 9 and 10: what the drawing and the application sink do with the document's and Visio's events.</summary>
+''' <summary>What the drawing and the application sink do with the document's and Visio's events.</summary>
 Public Class DrawingEventTests
 
     <Fact>

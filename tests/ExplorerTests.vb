@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports Visio = Microsoft.Office.Interop.Visio
 
 ''' <summary>
-''' Job 13, the drawing explorer tab, and the selection list of job 14, on a drawing whose page 1
+''' The drawing explorer tab and the Options tab's selection list, on a drawing whose page 1
 ''' holds a cabinet with two patch panels glued into it and a patch cord glued to the first panel,
 ''' and whose page 2 holds a second cabinet; the explorer is refreshed before each test.
 ''' </summary>

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Visio = Microsoft.Office.Interop.Visio
 
-''' <summary>Jobs 11, 12 and the country of 14: the product selector, search and options tabs of the MineRo Explorer panel.</summary>
+''' <summary>The product selector, search and options tabs of the MineRo Explorer panel.</summary>
 Public Class SelectorTests
 
     Private Shared ReadOnly Settings As Global.MineRo.MySettings = Global.MineRo.MySettings.Default

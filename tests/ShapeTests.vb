@@ -99,7 +99,7 @@ Friend NotInheritable Class Bench
     End Sub
 End Class
 
-''' <summary>Job 8: the NortavelIC marker commands a shape's actions queue on a drawing.</summary>
+''' <summary>The NortavelIC marker commands a shape's actions queue on a drawing.</summary>
 Public Class ShapeTests
 
     <Fact>

@@ -3,7 +3,7 @@ Imports System.Threading
 Imports Microsoft.Office.Core
 Imports Visio = Microsoft.Office.Interop.Visio
 
-''' <summary>Jobs 1, 2, 3 and 7: start-up and shut-down, the ribbon's routes, the explorer button, the document markers.</summary>
+''' <summary>Start-up and shut-down, the ribbon's routes, the explorer button, the document markers.</summary>
 Public Class StartTests
 
     Private Const MarkerCode As Short = Visio.VisEventCodes.visEvtApp + Visio.VisEventCodes.visEvtMarker

@@ -1,6 +1,6 @@
 Imports Visio = Microsoft.Office.Interop.Visio
 
-''' <summary>Job 15: the explorer tree follows Visio's Undo and Redo through the panel's undo units.</summary>
+''' <summary>The explorer tree follows Visio's Undo and Redo through the panel's undo units.</summary>
 Public Class UndoTests
 
     ''' <summary>The tree node keyed by a page's or shape's unique ID, or Nothing.</summary>
